@@ -1,0 +1,2 @@
+Namespace CustomControl.Theme
+End Namespace

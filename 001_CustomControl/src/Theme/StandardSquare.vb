@@ -1,0 +1,155 @@
+Imports System.Drawing
+Imports System.Drawing.Drawing2D
+Namespace CustomControl.Theme
+''' <summary>
+''' Bevelled square skin. Call DrawTheme before DrawText, because DrawText reads the image, layout
+''' and text-effects flag that DrawTheme stores.
+''' </summary>
+Public Class StandardSquare
+    Dim My As Rectangle
+    Dim TextEffects As Boolean
+    Dim m_ImageLayout As ImagePosition
+    Dim m_Image As Image
+    Dim m_ThemeColour As Color
+    Dim m_bOutLineIfDown As Boolean
+    Public Sub New(ByVal Owner As Rectangle)
+        My = Owner
+    End Sub
+
+    Private Sub DrawDisabledButtonBody(e As Graphics)
+        ' Drawing needs at least 6 pixels in each direction. For a 100 x 40 rectangle at 0, 0 the
+        ' outer fill is 1, 1, 97, 37, the lighter inner fill is 2, 2, 95, 35, and the line runs
+        ' along y = 36 from x = 2 to 97.
+        If (My.Height - 5) >= 1 AndAlso (My.Width - 5) >= 1 Then
+            Dim brush As SolidBrush
+            Dim x, y As Single
+            Dim LinePen As Pen = New Pen(Color.FromArgb(194, 197, 209))
+            brush = New Drawing.SolidBrush(Color.FromArgb(176, 178, 191))
+            e.FillRectangle(brush, My.Left + 1, My.Top + 1, My.Width - 3, My.Height - 3)
+            brush.Dispose()
+            brush = New Drawing.SolidBrush(Color.FromArgb(224, 226, 236))
+            e.FillRectangle(brush, My.Left + 2, My.Top + 2, My.Width - 5, My.Height - 5)
+            x = My.Left + 2
+            y = My.Top + My.Height - 4
+            e.DrawLine(LinePen, x, y, My.Left + My.Width - 3, y)
+
+            brush.Dispose()
+            LinePen.Dispose()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Focus and hover reuse the normal look.
+    ''' </summary>
+    Private Sub DrawFocusButtonBody(e As Graphics)
+        DrawButtonBody(e)
+    End Sub
+
+    Private Sub DrawDownButtonBody(e As Graphics)
+        If (My.Height - 5) >= 1 AndAlso (My.Width - 5) >= 1 Then
+            Dim darkpen As New Pen(Color.Black)
+            Dim lightpen As New Pen(Color.White)
+            darkpen.Width = 2
+            lightpen.Width = 2
+            Dim brush = New Drawing.SolidBrush(Me.m_ThemeColour)
+            e.FillRectangle(brush, My.Left + 1, My.Top + 1, My.Width - 2, My.Height - 2)
+            ' Two-pixel black lines on the top and left and white lines on the bottom and right
+            ' make the face look sunken. The normal look swaps the two colors.
+            e.DrawLine(darkpen, My.Left + 1, My.Top + 1, My.Right - 1, My.Top + 1)
+            e.DrawLine(darkpen, My.Left + 1, My.Top + 1, My.Left + 1, My.Bottom - 1)
+            e.DrawLine(lightpen, My.Left + 2, My.Bottom - 1, My.Right - 1, My.Bottom - 1)
+            e.DrawLine(lightpen, My.Right - 1, My.Bottom - 1, My.Right - 1, My.Top + 1)
+            e.DrawLine(darkpen, My.Left + 2, My.Top + 2, My.Right - 2, My.Top + 2)
+            e.DrawLine(darkpen, My.Left + 2, My.Top + 2, My.Left + 2, My.Bottom - 2)
+            e.DrawLine(lightpen, My.Left + 3, My.Bottom - 2, My.Right - 2, My.Bottom - 2)
+            e.DrawLine(lightpen, My.Right - 2, My.Bottom - 2, My.Right - 2, My.Top + 2)
+            darkpen.Dispose()
+            lightpen.Dispose()
+            brush.Dispose()
+            darkpen = Nothing
+            lightpen = Nothing
+            brush = Nothing
+        End If
+    End Sub
+
+    Private Sub DrawOverButtonBody(e As Graphics)
+        DrawButtonBody(e)
+    End Sub
+
+    Private Sub DrawButtonBody(e As Graphics)
+
+        If (My.Height - 5) >= 1 AndAlso (My.Width - 5) >= 1 Then
+            ' The pen named darkpen is white and lightpen is black. White top and left edges with
+            ' black bottom and right edges make the face look raised.
+            Dim darkpen As New Pen(Color.White)
+            Dim lightpen As New Pen(Color.Black)
+            darkpen.Width = 2
+            lightpen.Width = 2
+            Dim brush = New Drawing.SolidBrush(Me.m_ThemeColour)
+
+            ' The fill is inset one pixel on each side, so the outermost pixel ring keeps whatever
+            ' was drawn before.
+            e.FillRectangle(brush, My.Left + 1, My.Top + 1, My.Width - 2, My.Height - 2)
+            e.DrawLine(darkpen, My.Left + 1, My.Top + 1, My.Right - 1, My.Top + 1)
+            e.DrawLine(darkpen, My.Left + 1, My.Top + 1, My.Left + 1, My.Bottom - 1)
+            e.DrawLine(lightpen, My.Left + 2, My.Bottom - 1, My.Right - 1, My.Bottom - 1)
+            e.DrawLine(lightpen, My.Right - 1, My.Bottom - 1, My.Right - 1, My.Top + 1)
+            e.DrawLine(darkpen, My.Left + 2, My.Top + 2, My.Right - 2, My.Top + 2)
+            e.DrawLine(darkpen, My.Left + 2, My.Top + 2, My.Left + 2, My.Bottom - 2)
+            e.DrawLine(lightpen, My.Left + 3, My.Bottom - 2, My.Right - 2, My.Bottom - 2)
+            e.DrawLine(lightpen, My.Right - 2, My.Bottom - 2, My.Right - 2, My.Top + 2)
+            darkpen.Dispose()
+            lightpen.Dispose()
+            brush.Dispose()
+            darkpen = Nothing
+            lightpen = Nothing
+            brush = Nothing
+        End If
+
+    End Sub
+
+    Public Sub DrawTheme(ByVal e As Graphics, ByVal state As States, ByVal textfx As Boolean, ByVal backcolor As Color, imgLayout As ImagePosition, objImage As Image, bOutLineIfDown As Boolean)
+        Try
+            m_Image = objImage
+            m_ImageLayout = imgLayout
+            m_ThemeColour = backcolor
+            m_bOutLineIfDown = bOutLineIfDown
+            TextEffects = textfx
+
+            ' Case Else covers Normal and every state other than MouseDown and Disabled.
+            ' Exceptions while drawing are caught and dropped.
+            Select Case state ' Which state ?
+                Case States.MouseDown
+                    DrawDownButtonBody(e)
+
+                    If m_bOutLineIfDown = True Then
+                        Dim p As Pen
+                        p = New Pen(Color.Yellow)
+                        p.Width = 3
+                        ' The same yellow outline as the other skins: a 3-pixel pen centred on the
+                        ' rectangle inset by 2.
+                        e.DrawRectangle(p, New Rectangle(My.X + 2, My.Y + 2, My.Width - 4, My.Height - 4))
+                        p.Dispose()
+                        p = Nothing
+                    End If
+                Case States.Disabled
+                    DrawDisabledButtonBody(e)
+                Case Else
+                    DrawButtonBody(e)
+            End Select
+        Catch ex As Exception
+
+        End Try
+    End Sub
+    'Puts the tags and text in to a Label
+    '-----------------------------------------------
+    Public Sub DrawText(ByVal e As Graphics, ByVal s As States, ByVal text As String, ByVal objFont As Font, ByVal objTextColour As Color, ByVal bSizeToFit As Boolean, szBottomLeft As String, szBottomRight As String, ByVal eTextPosition As TextAlignment, ByVal arrTopLeftIcons As ArrayList, ByVal arrTopRightQtys As ArrayList)
+        ' Calls the DrawText sub to put the text onto the theme
+        cUtils.DrawText(m_Image, m_ImageLayout, e, s, text, objFont, objTextColour, bSizeToFit, My, TextEffects, szBottomLeft, szBottomRight, eTextPosition, arrTopLeftIcons, arrTopRightQtys)
+    End Sub
+    Public Sub DrawText(e As Graphics, s As States, text As String, font As Font, forecolor As Color, bSizeToFit As Boolean, szBottomLeft As String, szBottomRight As String, eTextPosition As TextAlignment, arrTopLeftIcons As ArrayList, arrTopRightQtys As ArrayList, szTopLeftText As String)
+        cUtils.DrawText(m_Image, m_ImageLayout, e, s, text, font, forecolor, bSizeToFit, My, TextEffects, szBottomLeft, szBottomRight, eTextPosition, arrTopLeftIcons, arrTopRightQtys, szTopLeftText)
+    End Sub
+
+End Class
+End Namespace
