@@ -777,7 +777,7 @@ Partial Public Class ComboBoxEx2
                             HandleKey(objButton)
 
                             If m_BeepDisabled = False Then
-                                DoClick()
+                                Sounds.DoClick()
                             End If
 
                             Dim bRepeatKey As Boolean
@@ -871,7 +871,7 @@ Partial Public Class ComboBoxEx2
                             HandleKey(objButton)
 
                             If m_BeepDisabled = False Then
-                                DoClick()
+                                Sounds.DoClick()
                             End If
                         End If
                     Next
@@ -973,7 +973,7 @@ Partial Public Class ComboBoxEx2
                             HandleKey(objButton)
 
                             If m_BeepDisabled = False Then
-                                DoClick()
+                                Sounds.DoClick()
                             End If
 
 

@@ -69,7 +69,7 @@ Partial Public Class CustomJournal
     Private m_bMouseDown As Boolean = False
 
     Private m_objRepeatKey As CustomJournalKey = Nothing
-    Private m_objCurrentItem As CustomJournalItem = Nothing
+    Private m_objCurrentItem As CJournalItem = Nothing
     Private m_objLastMouseArgs As MouseEventArgs = Nothing
 
     Private m_RepeatTimer As System.Windows.Forms.Timer = Nothing

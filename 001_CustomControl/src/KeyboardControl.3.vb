@@ -358,7 +358,7 @@ Partial Public Class KeyboardControl
             End If
 
 
-            objFont = GetFont(HeaderFontName, HeaderFontSize, HeaderFontStyle)
+            objFont = cFonts.GetFont(HeaderFontName, HeaderFontSize, HeaderFontStyle)
 
             Try
                 g.DrawString(szText, objFont, Me.m_DefaultFontColorBrush, r, m_sLeftFmt)
@@ -464,7 +464,7 @@ Partial Public Class KeyboardControl
 
         Dim objFont As Font
 
-        objFont = GetFont(HeaderFontName, HeaderFontSize, HeaderFontStyle)
+        objFont = cFonts.GetFont(HeaderFontName, HeaderFontSize, HeaderFontStyle)
 
 
         ' The sizes are measured during the first paint because a Graphics object is needed.

@@ -587,7 +587,7 @@ Partial Public Class KeyboardControl
 
                     End If
 
-                    If Me.m_eShowPageScrollKeys <> ePageScrollPos.NOSHOW Then
+                    If Me.m_eShowPageScrollKeys <> ePageScrollPos.eNone Then
 
                         For lRowCount = 0 To 1
 

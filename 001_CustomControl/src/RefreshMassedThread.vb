@@ -39,7 +39,7 @@ Namespace CustomControl
             Get
                 ' A thread inside Thread.Sleep reports WaitSleepJoin, so this reads False during
                 ' most pauses between refreshes.
-                Return Threader.ThreadState = ThreadState.Running
+                Return Threader.ThreadState = System.Threading.ThreadState.Running
             End Get
         End Property
 

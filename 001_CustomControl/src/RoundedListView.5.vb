@@ -511,7 +511,14 @@ Partial Public Class RoundedListview
 
         End Property
 
-        Public Property Item(ByVal lCol As Integer, ByVal lItemRow As Integer) As Object
+        ''' <summary>objItem(iRow) is the column count of that row (see Cols).</summary>
+        Default Public ReadOnly Property Item(ByVal iRow As Integer) As Integer
+            Get
+                Return Cols(iRow)
+            End Get
+        End Property
+
+        Default Public Property Item(ByVal lCol As Integer, ByVal lItemRow As Integer) As Object
             Get
                 ' A missing cell is returned as String.Empty rather than Nothing, so callers
                 ' always receive an object.
@@ -931,7 +938,7 @@ Partial Public Class RoundedListview
         ''' <summary>
         ''' An unknown column reports a width of 0.
         ''' </summary>
-        Public ReadOnly Property Size(ByVal iColIndex As Integer) As Integer
+        Public Property Size(ByVal iColIndex As Integer) As Integer
             Get
                 If (arrSize IsNot Nothing) Then
                     If (arrSize.Length < iColIndex + 1) Then
@@ -943,6 +950,14 @@ Partial Public Class RoundedListview
                     Return 0
                 End If
             End Get
+            Set(ByVal value As Integer)
+                If arrSize Is Nothing Then ReDim arrSize(0)
+                ' ReDim Preserve takes an upper bound, so setting column 3 on a one-slot array
+                ' makes it length 4 and keeps existing values. Arrays only ever grow. A negative
+                ' index leaves the length alone and the assignment throws.
+                If arrSize.Length < iColIndex + 1 Then ReDim Preserve arrSize(iColIndex)
+                arrSize(iColIndex) = value
+            End Set
         End Property
 
     End Class

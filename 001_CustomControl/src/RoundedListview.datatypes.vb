@@ -75,19 +75,6 @@ Partial Public Class RoundedListview
     Partial Private Class cExtendedListColoum
 
         ''' <summary>
-        ''' Write-only. Columns skipped while growing keep the Integer default of 0.
-        ''' </summary>
-        Public WriteOnly Property Size(ByVal iColIndex As Integer) As Integer
-            Set(ByVal value As Integer)
-                If arrSize Is Nothing Then ReDim arrSize(0)
-                ' ReDim Preserve takes an upper bound, so setting column 3 on a one-slot array
-                ' makes it length 4 and keeps existing values. Arrays only ever grow. A negative
-                ' index leaves the length alone and the assignment throws.
-                If arrSize.Length < iColIndex + 1 Then ReDim Preserve arrSize(iColIndex)
-                arrSize(iColIndex) = value
-            End Set
-        End Property
-        ''' <summary>
         ''' Both a column past the end and a grown slot that was never assigned read as
         ''' String.Empty, so callers never get Nothing here.
         ''' </summary>

@@ -1376,7 +1376,7 @@ Partial Public Class TablePlan
     End Function
     ''' <summary>
     ''' One list row per status entry with the requested status, so a table with several bills can
-    ''' appear several times. Tables with no entries appear only for eNotOpen, with a new status
+    ''' appear several times. Tables with no entries appear only for eAvailable, with a new status
     ''' entry built from the table. Seat records are skipped. Any exception returns an empty list
     ''' rather than a partial one.
     ''' </summary>
@@ -1404,7 +1404,7 @@ Partial Public Class TablePlan
                                         End If
                                     Next
                                 Else
-                                    If eType = TablePlanDetRec.TableStatus.eNotOpen Then
+                                    If eType = TablePlanDetRec.TableStatus.eAvailable Then
                                         objItem = New RoundedListview.RoundedListViewItem
                                         objItem.Item(1, 1) = objTable.m_lLevelNo
                                         objItem.Item(2, 1) = objTable.m_lTableNo
@@ -1419,7 +1419,7 @@ Partial Public Class TablePlan
                                     End If
                                 End If
                             Else
-                                If eType = TablePlanDetRec.TableStatus.eNotOpen Then
+                                If eType = TablePlanDetRec.TableStatus.eAvailable Then
                                     objItem = New RoundedListview.RoundedListViewItem
                                     objItem.Item(1, 1) = objTable.m_lLevelNo
                                     objItem.Item(2, 1) = objTable.m_lTableNo

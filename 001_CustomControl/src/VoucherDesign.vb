@@ -545,7 +545,7 @@ Public Class VoucherDesign
                 ' The payload is split on Chr(2). Part 0 is read by DragOver, followed by field
                 ' type, justification, maximum width, a label and the field text. Fewer than six
                 ' parts throws here. Val turns a non-numeric part into 0.
-                szDetails = szText.Split(Chr(2), StringSplitOptions.None)
+                szDetails = szText.Split(New Char() {Chr(2)}, StringSplitOptions.None)
                 Dim eFieldType As eFieldType = Val(szDetails(1))
                 Dim eJustification As StringAlignment = Val(szDetails(2))
                 Dim iMaxWidth As Integer = Val(szDetails(3))
@@ -592,7 +592,7 @@ Public Class VoucherDesign
         If e.Data.GetDataPresent(DataFormats.Text, True) Then
             bAllow = True
             szText = e.Data.GetData(DataFormats.Text).ToString()
-            iIndex = Val(szText.Split(Chr(2), StringSplitOptions.None)(0))
+            iIndex = Val(szText.Split(New Char() {Chr(2)}, StringSplitOptions.None)(0))
             ' A drop point exactly on the right or bottom border line is still accepted; anything
             ' beyond it is refused. When the data is not text, Effect is left as it came.
             If iX > m_iCols * m_iGridSpacing Then bAllow = False

@@ -225,7 +225,6 @@ Public Class fsButton
     End Property
 
     Private Sub DoOnPaintEvent(ByVal e As System.Windows.Forms.PaintEventArgs)
-        Dim bResult As Boolean
         Dim ButtonState As Theme.States
 
 
@@ -246,7 +245,7 @@ Public Class fsButton
             End If
         End If
 
-        bResult = Theme.cUtils.DrawButton(e.Graphics, Text, "", "", _Theme, 0, 0, Width, Height, ButtonState, _ThemeColor, Me.ForeColor, _ShowTextEffects, _ImagePosition, _Image, False, Font, , TextPosition)
+        Theme.cUtils.DrawButton(e.Graphics, Text, "", "", _Theme, 0, 0, Width, Height, ButtonState, _ThemeColor, Me.ForeColor, _ShowTextEffects, _ImagePosition, _Image, False, Font, False, TextPosition, Nothing, Nothing)
 
     End Sub
 
