@@ -1436,6 +1436,34 @@ Public Partial Class ButtonOptionsList
         End If
     End Sub
 
+    ''' <summary>
+    ''' Repeats the held scroll arrow (m_objRepeatKey, set in OnMouseDown) one item per tick, with
+    ''' the press's own limit, then marks the page block that holds the new top index. Each tick
+    ''' halves the interval down to 20 ms. OnMouseUp stops the timer.
+    ''' </summary>
+    Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
+        If m_objRepeatKey Is Nothing Then Exit Sub
+        Dim lIndex As Integer = m_iTopIndex
+
+        Select Case m_objRepeatKey.ObjectType
+            Case cScrollBlock.eNumType.eScrollUp
+                ScrollUp()
+            Case cScrollBlock.eNumType.eScrollDown
+                ' m_iMaxScroll - 1 is the start of the last page, as in OnMouseDown.
+                If m_iTopIndex < m_iMaxScroll - 1 Then
+                    ScrollDown()
+                End If
+        End Select
+        If lIndex <> m_iTopIndex Then
+            CalcScrollBlock()
+        End If
+        m_RepeatTimer.Enabled = False
+        If m_RepeatTimer.Interval > 20 Then
+            m_RepeatTimer.Interval = Math.Max(20, m_RepeatTimer.Interval \ 2)
+        End If
+        m_RepeatTimer.Enabled = True
+    End Sub
+
 
     ''' <summary>
     ''' Returns the program-selected buttons of the first row that has any, together with that row,

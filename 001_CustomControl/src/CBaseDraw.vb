@@ -131,5 +131,76 @@ Public Class cBaseDraw
     Public Sub Init(ByVal iHeight As Integer, iWidth As Integer)
     End Sub
 
+    ''' <summary>
+    ''' Paints the whole of r in objColour by Theme: eNormal a light-to-dark gradient, eIphone a
+    ''' glossy face (light upper half, a hard step to the darker lower half), eWindows10 flat with
+    ''' the title strip set by SetTitleHeight in objButtonColour. When bRounded the control is also
+    ''' clipped to a rounded rectangle. Brushes and region are kept until Reset (the forms call it
+    ''' on Resize); a new colour makes new brushes.
+    ''' </summary>
+    Public Sub DrawBase(ByVal objControl As Control, ByVal g As Graphics, ByVal r As Rectangle, ByVal iRadius As Integer,
+                        ByVal objColour As Color, ByVal bRounded As Boolean, ByVal objButtonColour As Color)
+        If r.Width < 1 OrElse r.Height < 1 Then Exit Sub
+        If bRounded Then
+            SetRoundedRegion(objControl, r, iRadius, m_objPrt, m_objRegon)
+        End If
+
+        If m_objc2 <> objColour Then
+            ' Built for another colour: drop the face brushes so they are made again below.
+            If m_objBrush1 IsNot Nothing Then m_objBrush1.Dispose() : m_objBrush1 = Nothing
+            If m_objBrush4 IsNot Nothing Then m_objBrush4.Dispose() : m_objBrush4 = Nothing
+            m_objBlend = Nothing
+        End If
+        m_objc2 = objColour
+
+        Select Case m_eTheme
+            Case eTheme.eWindows10
+                If m_objBrush1 Is Nothing Then m_objBrush1 = New SolidBrush(objColour)
+                g.FillRectangle(m_objBrush1, r)
+                If m_objTitleRect.Width > 0 AndAlso m_objTitleRect.Height > 0 Then
+                    If m_objBrush2 IsNot Nothing AndAlso m_objBrush2.Color <> objButtonColour Then
+                        m_objBrush2.Dispose() : m_objBrush2 = Nothing
+                    End If
+                    If m_objBrush2 Is Nothing Then m_objBrush2 = New SolidBrush(objButtonColour)
+                    g.FillRectangle(m_objBrush2, m_objTitleRect)
+                End If
+            Case Else
+                If m_objBrush4 Is Nothing Then
+                    m_objBlend = New ColorBlend()
+                    If m_eTheme = eTheme.eIphone Then
+                        m_objc1 = BrightenColour(objColour, 40)
+                        m_objc3 = DarkenColour(objColour, 10)
+                        m_objBlend.Colors = New Color() {m_objc1, BrightenColour(objColour, 15), objColour, m_objc3}
+                        m_objBlend.Positions = New Single() {0.0F, 0.5F, 0.51F, 1.0F}
+                    Else
+                        m_objc1 = BrightenColour(objColour, 20)
+                        m_objc3 = DarkenColour(objColour, 20)
+                        m_objBlend.Colors = New Color() {m_objc1, objColour, m_objc3}
+                        m_objBlend.Positions = New Single() {0.0F, 0.5F, 1.0F}
+                    End If
+                    ' One pixel taller than r, so the last row is not the wrap-around first colour.
+                    m_objBrush4 = New LinearGradientBrush(New Rectangle(r.X, r.Y - 1, r.Width, r.Height + 2), m_objc1, m_objc3, LinearGradientMode.Vertical)
+                    m_objBrush4.InterpolationColors = m_objBlend
+                End If
+                g.FillRectangle(m_objBrush4, r)
+        End Select
+    End Sub
+
+    ''' <summary>
+    ''' Clips objControl to a rounded rectangle the size of r, with corners of radius iRadius,
+    ''' unless objRegon already holds one (Reset frees it). The GDI handle goes to objPrt. When
+    ''' CreateRoundRectRgn fails (no gdi32) the control stays rectangular. Shared with
+    ''' RoundedPanel.
+    ''' </summary>
+    Friend Shared Sub SetRoundedRegion(ByVal objControl As Control, ByVal r As Rectangle, ByVal iRadius As Integer,
+                                       ByRef objPrt As IntPtr, ByRef objRegon As Region)
+        If objRegon IsNot Nothing Then Exit Sub
+        ' The right and bottom edges of a GDI region are exclusive, hence the + 1.
+        objPrt = NativeMethods.CreateRoundRectRgn(r.Left, r.Top, r.Right + 1, r.Bottom + 1, iRadius * 2, iRadius * 2)
+        If objPrt = IntPtr.Zero Then Exit Sub
+        objRegon = Region.FromHrgn(objPrt)
+        objControl.Region = objRegon
+    End Sub
+
 End Class
 End Namespace

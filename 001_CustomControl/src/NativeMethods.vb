@@ -47,6 +47,13 @@ Namespace CustomControl
         Private Const SHFS_SHOWSTARTICON As Integer = &H10
         Private Const SHFS_HIDESTARTICON As Integer = &H20
 
+        ' Monitor power broadcast: WM_SYSCOMMAND with SC_MONITORPOWER, lParam -1 = on, 2 = off.
+        Private Const HWND_BROADCAST As Integer = &HFFFF
+        Private Const WM_SYSCOMMAND As Integer = &H112
+        Private Const SC_MONITORPOWER As Integer = &HF170
+        Private Const MONITOR_ON As Integer = -1
+        Private Const MONITOR_OFF As Integer = 2
+
 #End Region
 
 #Region "variables"
@@ -208,16 +215,33 @@ Namespace CustomControl
         ''' <summary>
         ''' Wake up screen
         ''' </summary>
-        ''' <remarks></remarks>
+        ''' <remarks>Broadcasts monitor power on and marks the display as in use. Returns 0 when
+        ''' the calls fail or throw (no user32 or kernel32).</remarks>
         Public Shared Function WakeUpScreen() As Integer
+            Dim res As Integer
+            Try
+                res = SendMessage(New IntPtr(HWND_BROADCAST), WM_SYSCOMMAND, SC_MONITORPOWER, New IntPtr(MONITOR_ON))
+                SetThreadExecutionState(ES_DISPLAY_REQUIRED)
+            Catch ex As Exception
+
+            End Try
+            Return res
         End Function
 
 
         ''' <summary>
         ''' Turn off screen
         ''' </summary>
-        ''' <remarks></remarks>
+        ''' <remarks>Broadcasts monitor power off. Returns 0 when the call fails or throws (no
+        ''' user32).</remarks>
         Public Shared Function TurnoffScreen() As Integer
+            Dim res As Integer
+            Try
+                res = SendMessage(New IntPtr(HWND_BROADCAST), WM_SYSCOMMAND, SC_MONITORPOWER, New IntPtr(MONITOR_OFF))
+            Catch ex As Exception
+
+            End Try
+            Return res
         End Function
 
         ''' <summary>

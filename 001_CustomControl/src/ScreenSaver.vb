@@ -108,7 +108,7 @@ Partial Public Class ScreenSaver
         End Set
     End Property
 
-    Public Shared Sub InitScreenSaverTypeCombo(objCombo As CustomControl.ComboBoxEx)
+    Public Shared Sub InitScreenSaverTypeCombo(objCombo As CustomControl.ComboBoxEx2)
         objCombo.Items.Clear()
         objCombo.AddCol(1, 400)
         Dim objItem As New CustomControl.ComboBoxExItem()
@@ -452,7 +452,7 @@ Partial Public Class ScreenSaver
             ' Clearing the width forces the next paint to remeasure, in case the text or font has
             ' changed.
             Case enumMode.eScrollText : m_objStringSize.Width = 0
-            Case enumMode.ePowerSave : TurnOFFLCD()
+            Case enumMode.ePowerSave : NativeMethods.TurnoffScreen()
         End Select
         If m_eMode <> enumMode.ePowerSave Then
             DoDraw()

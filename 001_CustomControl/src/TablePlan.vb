@@ -288,7 +288,7 @@ Partial Public Class TablePlan
     ''' Row 0 is "&lt;&lt;NONE&gt;&gt;" with ItemData Nothing, so a caller can tell "no table"
     ''' apart. Then every table on every level follows, in collection order.
     ''' </summary>
-    Public Sub initCombo(ByRef objCombo As ComboBoxEx)
+    Public Sub initCombo(ByRef objCombo As ComboBoxEx2)
         Dim objTable As TablePlanDetRec
         Dim objItem As ComboBoxExItem
 
