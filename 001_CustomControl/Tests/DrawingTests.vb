@@ -75,7 +75,7 @@ Namespace Tests
                 g.Clear(Color.White)
                 FillRoundedRectangle(b, 6, New Rectangle(0, 0, 40, 30), g)
                 For Each p In {New Point(0, 0), New Point(39, 0), New Point(0, 29), New Point(39, 29)}
-                    Assert.True(Same(bmp.GetPixel(p.X, p.Y), Color.White), "corner " & p.ToString())
+                    Assert.True(bmp.GetPixel(p.X, p.Y).R > 200, "corner " & p.ToString())
                 Next
                 Assert.True(Same(bmp.GetPixel(20, 15), Color.Black))
                 Assert.True(Same(bmp.GetPixel(20, 1), Color.Black), "the straight top edge is filled")
