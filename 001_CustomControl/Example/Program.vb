@@ -6,12 +6,13 @@ Namespace Example
     ''' <summary>
     ''' The library's start: hosts the control or dialog of CustomControl named on the command line.
     ''' A Form is shown as it is; a control is docked in a plain Form. With no name it lists what it can host.
+    ''' A dialog that takes arguments gets plain ones: empty text, zero, the control colour, now, a new TextBox, Nothing.
     ''' </summary>
     Public Module Program
         <STAThread>
         Public Function Main(args As String()) As Integer
             Dim hostable = GetType(CustomControl.Sounds).Assembly.GetExportedTypes().
-                Where(Function(t) GetType(Control).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing).
+                Where(Function(t) GetType(Control).IsAssignableFrom(t) AndAlso Not t.IsAbstract AndAlso t.GetConstructors().Length > 0).
                 OrderBy(Function(t) t.Name).ToList()
             If args.Length = 0 Then
                 Console.WriteLine("usage: Example.exe NAME   where NAME is one of:")
@@ -24,7 +25,8 @@ Namespace Example
                 Return 1
             End If
             Application.EnableVisualStyles()
-            Dim shown = CType(Activator.CreateInstance(found), Control)
+            Dim ctor = found.GetConstructors().OrderBy(Function(c) c.GetParameters().Length).First()
+            Dim shown = CType(ctor.Invoke(ctor.GetParameters().Select(AddressOf PlainValue).ToArray()), Control)
             Dim host = TryCast(shown, Form)
             If host Is Nothing Then
                 host = New Form() With {.ClientSize = New Size(800, 600)}
@@ -36,6 +38,15 @@ Namespace Example
             host.Location = New Point(0, 0)
             Application.Run(host)
             Return 0
+        End Function
+
+        Private Function PlainValue(p As Reflection.ParameterInfo) As Object
+            If p.ParameterType Is GetType(String) Then Return ""
+            If p.ParameterType Is GetType(Color) Then Return SystemColors.Control
+            If p.ParameterType Is GetType(Date) Then Return Date.Now
+            If p.ParameterType.IsValueType Then Return Activator.CreateInstance(p.ParameterType)
+            If p.ParameterType Is GetType(TextBox) Then Return New TextBox()
+            Return Nothing
         End Function
     End Module
 End Namespace
