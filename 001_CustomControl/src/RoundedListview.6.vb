@@ -472,7 +472,8 @@ Partial Public Class RoundedListview
                 objKey.fsState = Theme.States.MouseDown
                 m_objRepeatKey = objKey
                 If Not m_BeepDisabled Then Sounds.DoClick()
-                If RepeatKey(objKey) Then
+                ' Only the single-row keys repeat while held; a page key acts once.
+                If RepeatKey(objKey) AndAlso (objKey.eKeyType = CustomJournalKey.enumButtonType.eScrollUp OrElse objKey.eKeyType = CustomJournalKey.enumButtonType.eScrollDown) Then
                     m_RepeatTimer.Interval = 500
                     m_RepeatTimer.Enabled = True
                 End If
@@ -653,7 +654,7 @@ Partial Public Class RoundedListview
     End Sub
 
     ''' <summary>
-    ''' Repeats the held scroll or page key, halving the period down to 20 ms.
+    ''' Repeats the held scroll key, halving the period down to 20 ms.
     ''' </summary>
     Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
         If m_objRepeatKey Is Nothing Then Exit Sub

@@ -1682,26 +1682,7 @@ Public Class TablePlanKey
 
                             If Not Item Is Nothing Then
                                 If MultiToggleMode AndAlso Not Item Is Nothing Then
-                                    Item.ToggleState = Not Item.ToggleState
-                                    ' The select-all item pushes its new toggle state onto every
-                                    ' item. Unticking any other item also unticks the select-all
-                                    ' item.
-                                    If Item.SelectAllItem Then
-
-                                        For Each objTItem As RoundedListview.RoundedListViewItem In Items
-                                            objTItem.ToggleState = Item.ToggleState
-                                        Next
-                                    Else
-                                        If Item.ToggleState = False Then
-                                            ' turn off select all
-                                            For Each objTItem As RoundedListview.RoundedListViewItem In Items
-                                                If objTItem.SelectAllItem Then
-                                                    objTItem.ToggleState = Item.ToggleState
-                                                End If
-                                            Next
-                                        End If
-                                    End If
-
+                                    KeyListLogic.ToggleItem(Item, Items)
                                 End If
 
                                 If m_bMultiSelectMode Then
@@ -1855,23 +1836,7 @@ Public Class TablePlanKey
 
             End Try
         Else
-
-
-            ' When the selection is on the top visible row, the view and the selection move up
-            ' together. Nothing happens at the first item, and nothing happens after ClearItems,
-            ' where the selection is -1.
-            If m_iCurrentSelected <= m_iTopIndex Then
-                'change a page
-                If m_iTopIndex > 0 Then
-                    m_iTopIndex -= 1
-                    m_iCurrentSelected -= 1
-                    SafeInvalidate()
-                End If
-
-            Else
-                m_iCurrentSelected -= 1
-                SafeInvalidate()
-            End If
+            If KeyListLogic.ScrollUp(m_iTopIndex, m_iCurrentSelected) Then SafeInvalidate()
         End If
     End Sub
     Delegate Sub DelegateScrollup()
@@ -1884,24 +1849,7 @@ Public Class TablePlanKey
 
             End Try
         Else
-            ' This moves back by one page. If that would reach or pass the first item, both
-            ' indexes go to 0. With top 12 and 5 in view, the top becomes 7. With top 5, both
-            ' become 0.
-            If m_iTopIndex - m_iItemsInView > 0 Then
-                If m_iTopIndex > 0 Then
-                    m_iTopIndex -= m_iItemsInView
-                    m_iCurrentSelected -= m_iItemsInView
-                    SafeInvalidate()
-                Else
-                    m_iTopIndex = 0
-                    m_iCurrentSelected = 0
-                    SafeInvalidate()
-                End If
-            Else
-                m_iCurrentSelected = 0
-                m_iTopIndex = 0
-                SafeInvalidate()
-            End If
+            If KeyListLogic.PageUp(m_iTopIndex, m_iCurrentSelected, m_iItemsInView) Then SafeInvalidate()
         End If
     End Sub
     Public Sub ScrollDOWN()
@@ -1921,16 +1869,7 @@ Public Class TablePlanKey
                 If CType(objItem, RECT_STRUCT).ItemIndex = m_iCurrentSelected Then Exit For
                 i += 1
             Next
-            If i >= m_iItemsInView Then
-                If m_arrItems.Count > m_iTopIndex + m_iItemsInView Then
-                    m_iTopIndex += 1
-                    m_iCurrentSelected += 1
-                    SafeInvalidate()
-                End If
-            Else
-                m_iCurrentSelected += 1
-                SafeInvalidate()
-            End If
+            If KeyListLogic.ScrollDown(m_iTopIndex, m_iCurrentSelected, i, m_iItemsInView, m_arrItems.Count) Then SafeInvalidate()
 
         End If
     End Sub
@@ -1945,22 +1884,7 @@ Public Class TablePlanKey
 
             End Try
         Else
-            If m_iCurrentSelected + m_iItemsInView >= m_iItemsInView Then
-                ' This advances by a page while items remain beyond the view. Otherwise only the
-                ' selection moves, to the last item.
-                If m_arrItems.Count > m_iTopIndex + m_iItemsInView Then
-                    m_iTopIndex += m_iItemsInView
-                    m_iCurrentSelected += m_iItemsInView
-                    SafeInvalidate()
-                Else
-                    m_iCurrentSelected = m_arrItems.Count - 1
-                    SafeInvalidate()
-
-                End If
-            Else
-                m_iCurrentSelected += m_iItemsInView
-                SafeInvalidate()
-            End If
+            If KeyListLogic.PageDown(m_iTopIndex, m_iCurrentSelected, m_iItemsInView, m_arrItems.Count) Then SafeInvalidate()
         End If
     End Sub
     ''' <summary>
@@ -1985,7 +1909,6 @@ Public Class TablePlanKey
     End Sub
     Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
         If m_objRepeatKey Is Nothing Then Exit Sub
-        Dim i As Integer
 
         Select Case m_objRepeatKey.eKeyType
             Case CustomJournalKey.enumButtonType.eScrollUp
@@ -1995,19 +1918,8 @@ Public Class TablePlanKey
         End Select
         ' The timer is stopped and restarted so the new interval takes effect from this tick.
         m_RepeatTimer.Enabled = False
-        ' Each repeat tick halves the interval. Integer conversion rounds half to even, so the
-        ' sequence runs 500, 250, 125, 62, 31, 16 and then holds at 20. Page keys never repeat
-        ' because only the scroll key types are handled here.
-        i = m_RepeatTimer.Interval / 2
-        If m_RepeatTimer.Interval > 20 Then
-            m_RepeatTimer.Interval = i
-        Else
-            Try
-                m_RepeatTimer.Interval = 20
-            Catch ex As Exception
-
-            End Try
-        End If
+        ' Page keys never repeat because only the scroll key types are handled here.
+        m_RepeatTimer.Interval = KeyListLogic.NextRepeatInterval(m_RepeatTimer.Interval)
         m_RepeatTimer.Enabled = True
     End Sub
     Private Sub CustomJournal_Resize(sender As Object, e As EventArgs) Handles Me.Resize
