@@ -45,7 +45,7 @@ Partial Public Class KeyboardControl
     ''' Stops the timer while a tick is handled so ticks do not pile up, and starts it again at the
     ''' end of the method.
     ''' </summary>
-    Private Sub m_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub m_Timer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles m_Timer.Tick
         Dim iSpeed As Integer
 
         If m_Timer IsNot Nothing Then

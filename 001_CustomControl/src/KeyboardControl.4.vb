@@ -33,7 +33,7 @@ Partial Public Class KeyboardControl
         m_iTitleHeight = 40
         m_iPageScrollSize = 40
         m_bShowTextPane = False
-        m_objTextPane_Text = String.Empty
+        m_objTextPaneText = String.Empty
         m_bPassword = False
         m_HeaderText = String.Empty
         m_szPaneText1 = String.Empty
@@ -278,7 +278,7 @@ Partial Public Class KeyboardControl
         End SyncLock
     End Sub
 
-    Private Sub m_StockQtyFlashTimer_Tick(sender As Object, e As System.EventArgs)
+    Private Sub m_StockQtyFlashTimer_Tick(sender As Object, e As System.EventArgs) Handles m_StockQtyFlashTimer.Tick
         Dim bVisible As Boolean = False
         Try
             ' If Visible cannot be read, the control is treated as hidden.
