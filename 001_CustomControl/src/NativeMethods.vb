@@ -530,7 +530,7 @@ Namespace CustomControl
 
 
         'Sound
-        <DllImport("kernel32.dll", EntryPoint:="GetShortPathNameA", CharSet:=CharSet.Unicode)> _
+        <DllImport("kernel32.dll", EntryPoint:="GetShortPathNameW", CharSet:=CharSet.Unicode)> _
         Friend Shared Function GetShortPathName(ByVal lpszLongPath As String, ByVal lpszShortPath As String, ByVal lBuffer As Long) As Long
         End Function
         Friend Declare Function MsgWaitForMultipleObjects Lib "User32" (ByVal nCount As Integer, ByVal pHandles As IntPtr, ByVal bWaitAll As Integer, ByVal dwMilliseconds As Integer, ByVal dwWakeMask As Integer) As Integer
