@@ -78,7 +78,7 @@ Public Class ListViewItemComparer : Implements IComparer
                 _result = -1
             ElseIf yItem Is Nothing Then
                 _result = 1
-            End If
+            Else
 
             ' The type name must match exactly and is case-sensitive; any other value, including
             ' Nothing, compares as plain text.
@@ -100,6 +100,7 @@ Public Class ListViewItemComparer : Implements IComparer
                     Dim yString As String = yItem.SubItems(m_column).Text
                     _result = String.Compare(xString, yString)
             End Select
+            End If
 
             ' Only Ascending keeps the result; Descending and None both reverse it.
             If (sortorder = TheSortOrder.Ascending) Then
