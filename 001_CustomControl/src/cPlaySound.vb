@@ -22,6 +22,7 @@ Public Class cPlaySound
         Dim objStream As System.IO.FileStream
         m_bRepeat = bRepeat
         m_iRepeatTimes = iRepeatTimes
+        m_iCurrentCount = 0
         m_objSoundStream = Nothing
         Try
             objStream = New System.IO.FileStream(szFile, IO.FileMode.Open)
