@@ -940,5 +940,67 @@ Public Class CustomJournalKey
         End Set
     End Property
 
+    ''' <summary>
+    ''' Keys are stored under their number as text. Calling this again for the same number
+    ''' updates the existing key instead of adding one. Shared by the controls that keep their
+    ''' keys in such a Hashtable (CustomJournal, TablePlanKey).
+    ''' </summary>
+    Public Shared Function InitKey(ByVal collKeys As Hashtable, ByVal iCol As Integer, ByVal cColour As Color, ByVal bVisible As Boolean, ByVal eType As enumButtonType, ByVal szText As String, ByVal eTheme As fsButton.Themes, ByVal objTextColor As Color, ByVal objImage As Image) As CustomJournalKey
+        Dim objKey As CustomJournalKey = Nothing
+        If collKeys.ContainsKey(CStr(iCol)) Then
+            objKey = collKeys.Item(CStr(iCol))
+        Else
+            objKey = New CustomJournalKey
+            collKeys.Add(CStr(iCol), objKey)
+        End If
+        objKey.szKeyText = szText
+        objKey.fsThemeColour = cColour
+        objKey.bVisible = bVisible
+        objKey.eKeyType = eType
+        objKey.fsTheme = eTheme
+        objKey.objTextColour = objTextColor
+        objKey.ButtonImage = objImage
+        Return objKey
+    End Function
+
+    ''' <summary>
+    ''' Draws the key as a themed button in its own rectangle with the given font. The caller owns
+    ''' the font.
+    ''' </summary>
+    Public Sub Draw(ByVal g As Graphics, ByVal objButtonFont As Font)
+        Theme.cUtils.DrawButton(g, szKeyText, BottomLeftText, BottomRightText, fsTheme,
+                        ixPos, iyPos, iWidth,
+                                    iHeight, fsState, fsThemeColour, objTextColour, False, Theme.ImagePosition.CentreNoSizing, ButtonImage, False, objButtonFont, True, Theme.TextAlignment.Centre, Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' True when the point lies inside the key's last drawn rectangle (edges excluded).
+    ''' </summary>
+    Public Function HitTest(ByVal x As Integer, ByVal y As Integer) As Boolean
+        Return x > ixPos And x < ixPos + iWidth And y > iyPos And y < iyPos + iHeight
+    End Function
+
+    ''' <summary>
+    ''' Speeds up a held key's repeat timer: each call halves the interval down to a 20 ms floor.
+    ''' The timer is stopped and restarted so the new interval takes effect from this tick.
+    ''' </summary>
+    Public Shared Sub RepeatFaster(ByVal objTimer As System.Windows.Forms.Timer)
+        Dim i As Integer
+        objTimer.Enabled = False
+        ' Integer conversion rounds half to even, so the sequence runs 500, 250, 125, 62, 31, 16
+        ' and then holds at 20.
+        i = objTimer.Interval / 2
+        If objTimer.Interval > 20 Then
+            objTimer.Interval = i
+        Else
+            Try
+                objTimer.Interval = 20
+            Catch ex As Exception
+
+            End Try
+        End If
+        objTimer.Enabled = True
+    End Sub
+
 End Class
 End Namespace

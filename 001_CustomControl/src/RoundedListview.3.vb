@@ -303,9 +303,7 @@ Partial Public Class RoundedListview
 
         Dim objButtonFont As Font = cFonts.GetFont(DefaultFontName, DefaultFontSize, FontStyle.Bold)
 
-        cUtils.DrawButton(g, KeyRec.szKeyText, KeyRec.BottomLeftText, KeyRec.BottomRightText, KeyRec.fsTheme,
-                        KeyRec.ixPos, KeyRec.iyPos, KeyRec.iWidth,
-                                    KeyRec.iHeight, KeyRec.fsState, KeyRec.fsThemeColour, KeyRec.objTextColour, False, ImagePosition.CentreNoSizing, KeyRec.ButtonImage, False, objButtonFont, True, TextAlignment.Centre, Nothing, Nothing)
+        KeyRec.Draw(g, objButtonFont)
 
         objButtonFont.Dispose() : objButtonFont = Nothing
     End Sub

@@ -1968,24 +1968,10 @@ Public Class TablePlanKey
     ''' updates the existing key instead of adding one.
     ''' </summary>
     Public Sub InitKey(ByVal iCol As Integer, ByVal cColour As Color, ByVal bVisible As Boolean, ByVal eType As CustomJournalKey.enumButtonType, ByVal szText As String, ByVal objTextColor As Color, Optional ByVal objImage As Image = Nothing)
-        Dim objKey As CustomJournalKey = Nothing
-        If m_CollKeys.ContainsKey(CStr(iCol)) Then
-            objKey = m_CollKeys.Item(CStr(iCol))
-        Else
-            objKey = New CustomJournalKey
-            m_CollKeys.Add(CStr(iCol), objKey)
-        End If
-        objKey.szKeyText = szText
-        objKey.fsThemeColour = cColour
-        objKey.bVisible = bVisible
-        objKey.eKeyType = eType
-        objKey.fsTheme = m_Theme
-        objKey.objTextColour = objTextColor
-        objKey.ButtonImage = objImage
+        CustomJournalKey.InitKey(m_CollKeys, iCol, cColour, bVisible, eType, szText, m_Theme, objTextColor, objImage)
     End Sub
     Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
         If m_objRepeatKey Is Nothing Then Exit Sub
-        Dim i As Integer
 
         Select Case m_objRepeatKey.eKeyType
             Case CustomJournalKey.enumButtonType.eScrollUp
@@ -1993,22 +1979,9 @@ Public Class TablePlanKey
             Case CustomJournalKey.enumButtonType.eScrollDown
                 ScrollDOWN()
         End Select
-        ' The timer is stopped and restarted so the new interval takes effect from this tick.
-        m_RepeatTimer.Enabled = False
-        ' Each repeat tick halves the interval. Integer conversion rounds half to even, so the
-        ' sequence runs 500, 250, 125, 62, 31, 16 and then holds at 20. Page keys never repeat
-        ' because only the scroll key types are handled here.
-        i = m_RepeatTimer.Interval / 2
-        If m_RepeatTimer.Interval > 20 Then
-            m_RepeatTimer.Interval = i
-        Else
-            Try
-                m_RepeatTimer.Interval = 20
-            Catch ex As Exception
-
-            End Try
-        End If
-        m_RepeatTimer.Enabled = True
+        ' Each repeat tick halves the interval down to 20 ms. Page keys never repeat because only
+        ' the scroll key types are handled here.
+        CustomJournalKey.RepeatFaster(m_RepeatTimer)
     End Sub
     Private Sub CustomJournal_Resize(sender As Object, e As EventArgs) Handles Me.Resize
         ' The legend cells are recomputed on every resize because their sizes follow Width and

@@ -349,21 +349,8 @@ Public Class frmRearScreen
     End Sub
 
     Private Function FormatVal(ByVal dValue As Double, ByVal szCurrencySymbol As String) As String
-        ' Used to format the value to that shown on till screens
-        Dim szRetVal As String = szCurrencySymbol & Format(dValue, "##,##0.00")
-
-        ' With a symbol, the minus goes before the symbol: -3.5 with "$" gives "-$3.50" rather
-        ' than "$-3.50". With no symbol the value stays as Format gives it, e.g. "-3.50". 1234.5
-        ' gives "1,234.50".
-        If szCurrencySymbol.Length > 0 Then
-            If dValue < 0 Then
-                dValue = dValue * -1
-                szRetVal = "-" & szCurrencySymbol & Format(dValue, "##,##0.00")
-            End If
-        End If
-
-        Return szRetVal
-
+        ' The journal formats values the same way.
+        Return CustomJournal.FormatVal(szCurrencySymbol, dValue)
     End Function
 
     Public Property PictureDelay() As Integer

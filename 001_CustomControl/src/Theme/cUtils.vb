@@ -1052,6 +1052,97 @@ Public Class cUtils
 
     End Sub
 
+
+    ''' <summary>
+    ''' Fills a control's header band: a flat fill for the flat round theme, otherwise a vertical
+    ''' Brighten/Darken gradient of the header colour, then the header bitmap (if any) in a square at
+    ''' the right end. Shared by KeyboardControl and CustomJournal.
+    ''' </summary>
+    Public Shared Sub PaintHeaderRect(ByVal g As Graphics, ByVal objHeadRec As Rectangle, ByVal HeaderBackColour As Color, ByVal HeaderTheme As fsButton.Themes, ByVal HeaderBitMapImage As Image)
+        ' A Transparent header colour skips the fill and leaves whatever is already painted there.
+        If HeaderBackColour <> Color.Transparent Then
+            Select Case HeaderTheme
+                Case fsButton.Themes.FlatRoundTheme
+                    Dim objBrush As SolidBrush
+                    objBrush = New SolidBrush(HeaderBackColour)
+                    g.FillRectangle(objBrush, New Rectangle(objHeadRec.Left, objHeadRec.Top, objHeadRec.Width, objHeadRec.Height))
+                    objBrush.Dispose()
+                    objBrush = Nothing
+                Case Else
+                    ' The gradient runs top colour, darker colour at a quarter of the height, then
+                    ' back to the top colour at the bottom.
+                    Dim objColorTop As Color = BrightenColour(HeaderBackColour, 3)
+                    Dim objColorBottom As Color = DarkenColour(HeaderBackColour, 8)
+                    Dim objGradientPath As LinearGradientBrush
+
+                    Dim objColorBlend As ColorBlend = New ColorBlend
+                    objColorBlend.Colors = New Color() {objColorTop, objColorBottom, objColorTop}
+                    objColorBlend.Positions = New Single() {0F, 0.25F, 1.0F} ' 0 = start, 0.5 = middle, 1 = end
+
+                    ' The gradient is set from y = 0, which matches the header because the header
+                    ' always starts at the top of the control.
+                    objGradientPath = New LinearGradientBrush(New Point(0, 0), New Point(0, objHeadRec.Height), objColorTop, objColorBottom)
+                    objGradientPath.InterpolationColors = objColorBlend
+                    objGradientPath.GammaCorrection = True
+
+                    g.FillRectangle(objGradientPath, New Rectangle(objHeadRec.Left, objHeadRec.Top, objHeadRec.Width, objHeadRec.Height))
+
+                    objGradientPath.Dispose()
+                    objGradientPath = Nothing
+
+            End Select
+        End If
+
+        If HeaderBitMapImage IsNot Nothing Then
+            Dim objImageRect As New Rectangle
+
+            objImageRect.Y = objHeadRec.Y
+            objImageRect.Height = objHeadRec.Height
+
+            ' The image area is a square as wide as the header is tall, at the right end of the
+            ' header. For example, a 400 x 30 header gives an area at x = 370 that is 30 wide.
+            objImageRect.X = objHeadRec.Width - objHeadRec.Height
+            objImageRect.Width = objHeadRec.Width - objImageRect.X
+
+            Dim imgWidth As Integer = HeaderBitMapImage.Width
+            Dim imgHeight As Integer = HeaderBitMapImage.Height
+            Dim areawidth As Integer = objImageRect.Width
+            Dim areaheight As Integer = objImageRect.Height
+            ' The image is only shrunk, never enlarged, and the smaller ratio keeps its aspect.
+            ' For example, 60 x 40 in a 30 x 30 area uses ratio 0.5, giving 30 x 20 drawn 5 px
+            ' down.
+            If HeaderBitMapImage.Height > areaheight Or HeaderBitMapImage.Width > areawidth Then
+                Dim ratioW As Double
+                Dim ratioH As Double
+                Dim orgW As Integer = HeaderBitMapImage.Width
+                Dim orgH As Integer = HeaderBitMapImage.Height
+                Dim newW As Integer = areawidth
+                Dim newH As Integer = areaheight
+
+                ratioW = CType(newW / orgW, Double)
+                ratioH = CType(newH / orgH, Double)
+
+                If ratioW < ratioH Then
+                    imgWidth = CInt((orgW * ratioW))
+                    imgHeight = CInt((orgH * ratioW))
+                Else
+                    imgWidth = CInt((orgW * ratioH))
+                    imgHeight = CInt((orgH * ratioH))
+                End If
+            End If
+
+            '"Y" pixel position where the image should start in order to 'center' it vertically,
+            'Half of area height, half of image height, and the difference is the Y
+            Dim y As Integer = CInt(objImageRect.Height / 2 - imgHeight / 2)
+
+            '"X" pixel position where the image should start in order to 'center' it horizontally,
+            'Half of area width, half of image width, and the difference is the X
+            Dim x As Integer = CInt(objImageRect.Width / 2 - imgWidth / 2)
+
+            DrawTransparentImage(HeaderBitMapImage, New Rectangle(objImageRect.X + x, objImageRect.Y + y, imgWidth, imgHeight), g, Color.FromArgb(0, 255, 255))
+        End If
+    End Sub
+
 End Class
 
 
