@@ -660,10 +660,21 @@ Partial Public Class CustomJournal
     End Sub
 
     ''' <summary>
-    ''' Creates key iKey, or updates it when it exists, in the control's theme.
+    ''' Creates key iKey, or updates it when it exists, in the control's theme. The row of user
+    ''' keys (keys 3 to 6) along the bottom is as high as the scroll keys' row while any of them
+    ''' is visible, and takes no room otherwise.
     ''' </summary>
     Public Sub InitKey(ByVal iKey As Integer, ByVal objColour As Color, ByVal bVisible As Boolean, ByVal eType As CustomJournalKey.enumButtonType, ByVal szText As String, ByVal objImage As Image)
         CustomJournalKey.InitKey(m_CollKeys, iKey, objColour, bVisible, eType, szText, m_Theme, m_objJournalTextColour, objImage)
+        If iKey >= 3 AndAlso iKey <= 6 Then
+            m_iExtraKeyHeight = 0
+            For i As Integer = 3 To 6
+                If m_CollKeys.ContainsKey(CStr(i)) AndAlso CType(m_CollKeys(CStr(i)), CustomJournalKey).bVisible Then
+                    m_iExtraKeyHeight = m_iBottomHeight
+                End If
+            Next
+            SafeInvalidate(False)
+        End If
     End Sub
 
     ''' <summary>
@@ -1176,6 +1187,13 @@ Partial Public Class CustomJournal
 
         Dim rQty, rDesc, rPrice, rExtra As Rectangle
         GetColRects(objItem, rQty, rDesc, rPrice, rExtra)
+        ' Text keeps 2 pixels off the bevel at either side.
+        If m_eFormat = enumFormat.eJournalWithDate Then
+            rExtra.Offset(2, 0)
+        Else
+            rQty.Offset(2, 0)
+        End If
+        If m_eFormat <> enumFormat.eJournalWithDelete Then rPrice.Width -= 2
 
         Dim objFont As Font = GetItemFont(objItem)
         Dim objBrushText As New SolidBrush(objColour)
