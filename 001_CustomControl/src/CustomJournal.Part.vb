@@ -1187,12 +1187,9 @@ Partial Public Class CustomJournal
 
         Dim rQty, rDesc, rPrice, rExtra As Rectangle
         GetColRects(objItem, rQty, rDesc, rPrice, rExtra)
-        ' Text keeps 2 pixels off the bevel at either side.
-        If m_eFormat = enumFormat.eJournalWithDate Then
-            rExtra.Offset(2, 0)
-        Else
-            rQty.Offset(2, 0)
-        End If
+        ' Text keeps 2 pixels off the bevel at either side (the date column is measured to fit
+        ' its text exactly, so it is left as it is).
+        If m_eFormat <> enumFormat.eJournalWithDate Then rQty.Offset(2, 0)
         If m_eFormat <> enumFormat.eJournalWithDelete Then rPrice.Width -= 2
 
         Dim objFont As Font = GetItemFont(objItem)
