@@ -5,7 +5,8 @@ Namespace Tests
     ''' <summary>
     ''' CustomJournal as a till uses it: lines added, consolidated, inserted, removed and error
     ''' corrected, the subtotal strip, selection by tap, the click events, the scroll keys with
-    ''' their held repeat, the user keys and the transaction keys.
+    ''' their held repeat, the user keys and the transaction keys; and frmRearScreen, which mirrors a
+    ''' till's journal or shows two LCD lines.
     ''' </summary>
     Public Class CustomJournalTests
 
@@ -378,6 +379,54 @@ Namespace Tests
                 j.Tap(20, 60)
                 j.Tap(280, 60)
                 Assert.Equal({False, True}, moves.ToArray())
+            End Using
+        End Sub
+
+        '---------------------------------------------------------------- frmRearScreen
+
+        <Fact>
+        Public Sub TheRearScreenMirrorsTheTillJournal()
+            Using till As New TestJournal(), rear As New frmRearScreen()
+                till.AddItem(Line("Burger"), "a", 2, 10, False, False, False, False)
+                Dim marker = New CustomJournal.CJournalItem(CustomJournal.CJournalItem.eJournalLineType.eJournalLine, String.Empty, 0, -1, -1, "Store",
+                    CustomJournal.eLineTypes.eTrackStoreMarker, 0, False, "$", False, 0, False, False, False, String.Empty, False, 0, False, Now, False, String.Empty)
+                till.AddItem(marker, "m", 0, 0, False, False, False, False)
+                till.AddItem(Line("Chips"), "b", 1, 2.5, True, False, False, False)
+                till.SubTotal = 10
+                Dim mirror = rear.Controls.OfType(Of CustomJournal)().First()
+                rear.FillJournal(till)              ' two-line mode: no journal
+                Assert.Equal(0, mirror.Items.Count)
+                rear.ScreenSystem = frmRearScreen.eScreenSystem.eJournal
+                rear.FillJournal(till)
+                Dim lines = mirror.Items.Cast(Of CustomJournal.CJournalItem)().ToList()
+                Assert.Equal({"Burger", "Chips"}, lines.Select(Function(i) i.Description).ToArray())
+                Assert.Equal(2, lines(0).TotalQty)
+                Assert.Equal(10.0, lines(0).TotalVal)
+                Assert.True(lines(1).ErrorCorrected)
+                Assert.Equal(10.0, mirror.SubTotal)
+                rear.AddSubTotal(-2.5)
+                Assert.Equal(7.5, mirror.SubTotal)
+                rear.ClearJournal()
+                Assert.Equal(0, mirror.Items.Count)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TheRearScreenShowsTheLcdLinesWithTheValueRightJustified()
+            Using rear As New frmRearScreen()
+                Dim lcd1 = CType(rear.Controls("LcdPanel1"), LcdPanel)
+                Dim lcd2 = CType(rear.Controls("LcdPanel2"), LcdPanel)
+                rear.AddLine1WithValue("Burger", "$", 1, 1234.5, True, frmRearScreen.eLineType.eItem)
+                rear.AddLine2WithValue("Refund", "$", 1, -3.5, True, frmRearScreen.eLineType.eItem)
+                Assert.StartsWith("Burger ", lcd1.Text)
+                Assert.EndsWith(" $1,234.50", lcd1.Text)
+                Assert.EndsWith(" -$3.50", lcd2.Text)
+                rear.AddLine1WithValue("Total", "$", 1, 5, False, frmRearScreen.eLineType.eTotal)
+                Assert.Equal("Total", lcd1.Text)
+                ' In journal mode the panels are left alone.
+                rear.ScreenSystem = frmRearScreen.eScreenSystem.eJournal
+                rear.AddLine1WithValue("Chips", "$", 1, 2, True, frmRearScreen.eLineType.eItem)
+                Assert.Equal("Total", lcd1.Text)
             End Using
         End Sub
 

@@ -580,6 +580,9 @@ Public Class frmRearScreen
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
+        ' As in the other constructor: the designer leaves the journal visible, which the default
+        ' two-line screen does not show.
+        ShowHideControls()
     End Sub
 
     Public Property TerminalNo() As Integer
