@@ -83,21 +83,6 @@ Friend NotInheritable Class KeyListLogic
     End Function
 
     ''' <summary>
-    ''' The next period of a held key's repeat timer.
-    ''' </summary>
-    Public Shared Function NextRepeatInterval(ByVal iInterval As Integer) As Integer
-        Dim i As Integer
-        ' Each repeat tick halves the interval. Integer conversion rounds half to even, so the
-        ' sequence runs 500, 250, 125, 62, 31, 16 and then holds at 20.
-        i = iInterval / 2
-        If iInterval > 20 Then
-            Return i
-        Else
-            Return 20
-        End If
-    End Function
-
-    ''' <summary>
     ''' Flips one item's toggle. The select-all item pushes its new toggle state onto every item;
     ''' unticking any other item also unticks the select-all item.
     ''' </summary>

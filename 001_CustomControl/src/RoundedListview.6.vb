@@ -205,24 +205,11 @@ Partial Public Class RoundedListview
     ''' the existing key instead of adding one.
     ''' </summary>
     Private Sub InitKey(ByVal iKey As Integer, ByVal objColour As Color, ByVal bVisible As Boolean, ByVal eType As CustomJournalKey.enumButtonType, ByVal szText As String, ByVal objTextColour As Color, Optional ByVal objImage As Image = Nothing)
-        Dim objKey As CustomJournalKey
-        If m_CollKeys.ContainsKey(CStr(iKey)) Then
-            objKey = CType(m_CollKeys.Item(CStr(iKey)), CustomJournalKey)
-        Else
-            objKey = New CustomJournalKey
-            m_CollKeys.Add(CStr(iKey), objKey)
-        End If
-        objKey.szKeyText = szText
-        objKey.fsThemeColour = objColour
-        objKey.bVisible = bVisible
-        objKey.eKeyType = eType
-        objKey.fsTheme = m_eButtonTheme
-        objKey.objTextColour = objTextColour
-        objKey.ButtonImage = objImage
+        CustomJournalKey.InitKey(m_CollKeys, iKey, objColour, bVisible, eType, szText, m_eButtonTheme, objTextColour, objImage)
     End Sub
 
     Private Function KeyHit(ByVal objKey As CustomJournalKey, ByVal x As Integer, ByVal y As Integer) As Boolean
-        Return objKey.bVisible AndAlso x > objKey.ixPos AndAlso x < objKey.ixPos + objKey.iWidth AndAlso y > objKey.iyPos AndAlso y < objKey.iyPos + objKey.iHeight
+        Return objKey.bVisible AndAlso objKey.HitTest(x, y)
     End Function
 
     Private Sub PlaceKey(ByVal szKey As String, ByVal bVisible As Boolean, ByVal x As Integer, ByVal y As Integer, ByVal iWidth As Integer, ByVal iHeight As Integer, ByVal g As Graphics)
@@ -659,10 +646,7 @@ Partial Public Class RoundedListview
     Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
         If m_objRepeatKey Is Nothing Then Exit Sub
         RepeatKey(m_objRepeatKey)
-        ' The timer is stopped and restarted so the new interval takes effect from this tick.
-        m_RepeatTimer.Enabled = False
-        m_RepeatTimer.Interval = KeyListLogic.NextRepeatInterval(m_RepeatTimer.Interval)
-        m_RepeatTimer.Enabled = True
+        CustomJournalKey.RepeatFaster(m_RepeatTimer)
     End Sub
 
     ''' <summary>

@@ -1892,20 +1892,7 @@ Public Class TablePlanKey
     ''' updates the existing key instead of adding one.
     ''' </summary>
     Public Sub InitKey(ByVal iCol As Integer, ByVal cColour As Color, ByVal bVisible As Boolean, ByVal eType As CustomJournalKey.enumButtonType, ByVal szText As String, ByVal objTextColor As Color, Optional ByVal objImage As Image = Nothing)
-        Dim objKey As CustomJournalKey = Nothing
-        If m_CollKeys.ContainsKey(CStr(iCol)) Then
-            objKey = m_CollKeys.Item(CStr(iCol))
-        Else
-            objKey = New CustomJournalKey
-            m_CollKeys.Add(CStr(iCol), objKey)
-        End If
-        objKey.szKeyText = szText
-        objKey.fsThemeColour = cColour
-        objKey.bVisible = bVisible
-        objKey.eKeyType = eType
-        objKey.fsTheme = m_Theme
-        objKey.objTextColour = objTextColor
-        objKey.ButtonImage = objImage
+        CustomJournalKey.InitKey(m_CollKeys, iCol, cColour, bVisible, eType, szText, m_Theme, objTextColor, objImage)
     End Sub
     Private Sub m_RepeatTimer_Tick(sender As Object, e As EventArgs) Handles m_RepeatTimer.Tick
         If m_objRepeatKey Is Nothing Then Exit Sub
@@ -1916,11 +1903,9 @@ Public Class TablePlanKey
             Case CustomJournalKey.enumButtonType.eScrollDown
                 ScrollDOWN()
         End Select
-        ' The timer is stopped and restarted so the new interval takes effect from this tick.
-        m_RepeatTimer.Enabled = False
-        ' Page keys never repeat because only the scroll key types are handled here.
-        m_RepeatTimer.Interval = KeyListLogic.NextRepeatInterval(m_RepeatTimer.Interval)
-        m_RepeatTimer.Enabled = True
+        ' Each repeat tick halves the interval down to 20 ms. Page keys never repeat because only
+        ' the scroll key types are handled here.
+        CustomJournalKey.RepeatFaster(m_RepeatTimer)
     End Sub
     Private Sub CustomJournal_Resize(sender As Object, e As EventArgs) Handles Me.Resize
         ' The legend cells are recomputed on every resize because their sizes follow Width and
