@@ -97,8 +97,8 @@ Namespace Tests
 
         ''' <summary>Height of a one-line row: the text height of "A" plus ItemPadding, as the list lays it out.</summary>
         Private Shared Function RowHeight(l As RoundedListview) As Integer
-            Using g = l.CreateGraphics()
-                Return CInt(g.MeasureString("A", l.Font).Height) + l.ItemPadding
+            Using g = l.CreateGraphics(), objFont = cFonts.GetFont(l.DefaultFontName, l.DefaultFontSize, l.Font.Style)
+                Return CInt(g.MeasureString("A", objFont).Height) + l.ItemPadding
             End Using
         End Function
 
