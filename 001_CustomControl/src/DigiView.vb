@@ -6,7 +6,7 @@ Public Class DigiView
     Inherits Control
 
     Private m_iDigits As Integer
-    Private m_szStringData As String
+    Private m_szStringData As String = String.Empty
 
     ''' <summary>
     ''' VB string comparison treats Nothing and an empty string as equal, so switching between them

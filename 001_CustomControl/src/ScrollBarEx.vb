@@ -121,7 +121,7 @@ Public Class ScrollBarEx
 
     Private Sub DrawItem(objGraphics As Graphics, objItem As cScrollBlock, eState As Theme.States)
 
-        Theme.cUtils.DrawButton(objGraphics, String.Empty, String.Empty, String.Empty, fsButton.Themes.SoftTouch, objItem.Rect.X, objItem.Rect.Y, objItem.Rect.Width, objItem.Rect.Height, Theme.States.Normal, Color.LightGray, ForeColor, False, Theme.ImagePosition.CentreNoSizing, objItem.ButtonImage, False, Nothing, False, Theme.TextAlignment.Centre, Nothing, Nothing)
+        Theme.cUtils.DrawButton(objGraphics, String.Empty, String.Empty, String.Empty, fsButton.Themes.SoftTouch, objItem.Rect.X, objItem.Rect.Y, objItem.Rect.Width, objItem.Rect.Height, eState, Color.LightGray, ForeColor, False, Theme.ImagePosition.CentreNoSizing, objItem.ButtonImage, False, Nothing, False, Theme.TextAlignment.Centre, Nothing, Nothing)
 
     End Sub
 
@@ -153,8 +153,7 @@ Public Class ScrollBarEx
                         ' step 53 and value 2 give Left 126.
                         objBlock.Left = m_iButtonSize + m_iCurrentValue * iWidth
                     Else
-                        objBlock.Width = ClientRectangle.Width
-                        objBlock.Height = m_iButtonSize
+                        objBlock.Top = m_iButtonSize + m_iCurrentValue * iWidth
                     End If
 
                     Invalidate()
@@ -291,7 +290,7 @@ Public Class ScrollBarEx
                     Else
                         objComponent.Width = ClientRectangle.Width
                         objComponent.Height = iBlockWidth
-
+                        objComponent.Top = m_iButtonSize + CurrentValue * iBlockWidth
                     End If
             End Select
 
@@ -392,10 +391,13 @@ Public Class ScrollBarEx
             End If
 
             iX = m_iButtonSize
+            ' The track runs along X, or along Y for a vertical bar.
+            Dim iPos As Integer = e.X
+            If ScrollType = eScrollType.eVScroll Then iPos = e.Y
             ' Walks the steps from the first button onward. A point exactly on a step boundary
             ' matches neither step. With zero items the loop does not run and nothing is selected.
             For iCount = 0 To Items - 1
-                If e.X > iX And e.X < (iX + iBlockWidth) Then
+                If iPos > iX And iPos < (iX + iBlockWidth) Then
                     CurrentValue = iCount
                     Return True
                 End If

@@ -300,11 +300,10 @@ Public Class UpDownEx
     Private Sub InvalidateTextRegion()
         Dim objRect As New Rectangle
         objRect.X = 0
-        objRect.Y = m_iOriginalHeight
+        objRect.Y = 0
         objRect.Width = Me.Width
-        ' Height works out to minus m_iOriginalHeight: 40 gives 40 - 80 = -40. The rectangle's
-        ' Bottom is therefore 0 and its Top is m_iOriginalHeight.
-        objRect.Height = m_iOriginalHeight - (m_iOriginalHeight * 2)
+        ' The closed area, from the top down to the closed height.
+        objRect.Height = m_iOriginalHeight
         Me.Invalidate(objRect)
     End Sub
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
