@@ -652,6 +652,21 @@ Namespace Tests
             End Using
         End Sub
 
+        <Theory>
+        <InlineData(UpDownEx.eButtonPos.eLeft, 10, 60)>
+        <InlineData(UpDownEx.eButtonPos.eRight, 110, 50)>
+        Public Sub UpDownSideButtonsStackUpOverDown(ePos As UpDownEx.eButtonPos, iButtonX As Integer, iTextX As Integer)
+            ' 120 by 40: two 20 px square buttons, up above down.
+            Using u As New UpDownEx() With {.Size = New Size(120, 40), .BeepDisabled = True, .ButtonPosition = ePos}
+                Tap(u, iButtonX, 10)
+                Assert.Equal(1L, u.Value)
+                Tap(u, iTextX, 20) ' the text is no button
+                Tap(u, iButtonX, 30)
+                Tap(u, iButtonX, 30)
+                Assert.Equal(9L, u.Value)
+            End Using
+        End Sub
+
         <Fact>
         Public Sub UpDownHeldButtonRepeats()
             Using f As New Form(), u = Spinner()
@@ -711,13 +726,32 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub UpDownDropDownScrollKeysMoveTheList()
+            Using f As New Form() With {.ClientSize = New Size(400, 600)}, u As New UpDownEx() With {.Size = New Size(120, 40), .BeepDisabled = True, .ButtonPosition = UpDownEx.eButtonPos.eDropDown}
+                f.Controls.Add(u)
+                f.Show()
+                u.InitRange(1, 31, 15)
+                Tap(u, 100, 20)   ' open: 15 is the first row
+                Tap(u, 100, 380)  ' scroll-down key at the bottom right
+                Paint(u).Dispose()
+                Tap(u, 40, 60)
+                Assert.Equal(16L, u.Value)
+                Tap(u, 100, 60)   ' scroll-up key below the drop button
+                Tap(u, 100, 60)
+                Paint(u).Dispose()
+                Tap(u, 40, 60)
+                Assert.Equal(14L, u.Value)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UpDownDropDownFitsInsideItsParent()
-            Using f As New Form() With {.ClientSize = New Size(400, 200)}, u As New UpDownEx() With {.Size = New Size(120, 40), .BeepDisabled = True, .ButtonPosition = UpDownEx.eButtonPos.eDropDown}
+            Using f As New Form() With {.ClientSize = New Size(400, 300)}, u As New UpDownEx() With {.Bounds = New Rectangle(0, 60, 120, 40), .BeepDisabled = True, .ButtonPosition = UpDownEx.eButtonPos.eDropDown}
                 f.Controls.Add(u)
                 f.Show()
                 Tap(u, 100, 20)
-                ' (n + 1) * 40 must stay within the parent height less 20.
-                Dim iRows As Integer = (f.Height - 20 - 40) \ 40
+                ' Top + (n + 1) * 40 must stay within the parent height less 20.
+                Dim iRows As Integer = (f.Height - 20 - 60 - 40) \ 40
                 Assert.True(iRows < 10, "the parent is too short for ten rows")
                 Assert.Equal(iRows, u.MaxDropItems)
                 Assert.Equal(iRows * 40, u.Height)

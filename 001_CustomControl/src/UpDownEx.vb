@@ -884,10 +884,10 @@ Public Class UpDownEx
                         Threading.Thread.Sleep(0)
                         Dim iNewMaxDropItems As Integer = 0
 
-                        iBottom = m_iOriginalHeight
+                        iBottom = Me.Top + m_iOriginalHeight
                         ' Counts how many rows fit below the closed row inside the parent. With a
-                        ' 40 high row and iParentHeight 300, counting stops once (n + 1) * 40
-                        ' passes 300, which gives 6.
+                        ' 40 high row at Top 0 and iParentHeight 300, counting stops once (n + 1) *
+                        ' 40 passes 300, which gives 6.
                         For iItem As Integer = 1 To MaxDropItems
                             iBottom += m_iOriginalHeight
                             If iBottom > iParentHeight Then Exit For
