@@ -62,6 +62,7 @@ Public Class frmPopupDateTime
         m_dtDateTime = dtDatetime
         Me.BackColor = Color.Transparent
         m_Control = exControl
+        m_iTop = iTop
         m_Colour1 = objCol1
         m_objButtonThemeColour = objButtonThemeColour
         m_objParent = objParent
