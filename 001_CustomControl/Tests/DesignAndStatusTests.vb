@@ -498,5 +498,349 @@ Namespace Tests
             End Using
         End Sub
 
+
+        '---------------------------------------------------------------- ScreenSaver
+
+        ''' <summary>A shown screen saver on a black form; disposing stops its worker thread.</summary>
+        Private Shared Function NewSaver(host As Form) As ScreenSaver
+            Dim ss As New ScreenSaver() With {.Bounds = New Rectangle(0, 0, 300, 200), .BackColor = Color.Black}
+            host.ClientSize = New Size(300, 200)
+            host.Controls.Add(ss)
+            host.Show()
+            Return ss
+        End Function
+
+        ''' <summary>Left-most column holding the colour c, or -1.</summary>
+        Private Shared Function LeftMost(bmp As Bitmap, c As Color) As Integer
+            For x As Integer = 0 To bmp.Width - 1
+                If Count(bmp, New Rectangle(x, 0, 1, bmp.Height), c, 60) > 0 Then Return x
+            Next
+            Return -1
+        End Function
+
+        <Fact>
+        Public Sub ScreenSaverScrollsItsTextToTheLeft()
+            Using host As New Form(), ss = NewSaver(host)
+                ss.TextColour = Color.Yellow
+                ss.Mode = ScreenSaver.enumMode.eScrollText
+                ss.ScrollText = "Welcome"
+                ss.StartScreenSaver()
+                Dim x0 As Integer = -1
+                Assert.True(WaitFor(Function()
+                                        Using bmp = Snap(ss)
+                                            x0 = LeftMost(bmp, Color.Yellow)
+                                        End Using
+                                        Return x0 >= 0
+                                    End Function, 2000), "text drawn")
+                Assert.InRange(x0, 140, 160)
+                Dim x1 As Integer = x0
+                Assert.True(WaitFor(Function()
+                                        Using bmp = Snap(ss)
+                                            x1 = LeftMost(bmp, Color.Yellow)
+                                        End Using
+                                        Return x1 >= 0 AndAlso x1 < x0 - 5
+                                    End Function, 3000), "text moved left from " & x0 & " to " & x1)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ScreenSaverShowsItsPicturesInTurn()
+            Dim files As New List(Of String)
+            Try
+                For Each c In {Color.Red, Color.Lime}
+                    Dim szFile = IO.Path.Combine(IO.Path.GetTempPath(), "ctlB-ss-" & Guid.NewGuid().ToString("N") & ".png")
+                    Using bmp As New Bitmap(20, 20), g = Graphics.FromImage(bmp)
+                        g.Clear(c)
+                        bmp.Save(szFile, Imaging.ImageFormat.Png)
+                    End Using
+                    files.Add(szFile)
+                Next
+                Using host As New Form(), ss = NewSaver(host)
+                    ss.Mode = ScreenSaver.enumMode.ePictures
+                    files.ForEach(AddressOf ss.AddFile)
+                    Assert.Equal(2, ss.FileCount)
+                    ss.StartScreenSaver()
+                    ' The run starts with the second file, stretched over the whole control.
+                    Assert.True(WaitFor(Function()
+                                            Using bmp = Snap(ss)
+                                                Return Count(bmp, New Rectangle(0, 0, 300, 200), Color.Lime, 10) > 50000
+                                            End Using
+                                        End Function, 2000), "second picture")
+                    ss.PictureDelay = 1
+                    Assert.True(WaitFor(Function()
+                                            Using bmp = Snap(ss)
+                                                Return Count(bmp, New Rectangle(0, 0, 300, 200), Color.Red, 10) > 50000
+                                            End Using
+                                        End Function, 4000), "first picture next")
+                    ss.StopScreenSaver()
+                    Assert.Equal(0, ss.FileCount)
+                End Using
+            Finally
+                files.ForEach(AddressOf IO.File.Delete)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub ScreenSaverRaisesTimeOutOnceAfterTheTimeGiven()
+            Using host As New Form(), ss = NewSaver(host)
+                Dim n As Integer = 0
+                AddHandler ss.OnTimeOut, Sub(o, e) Threading.Interlocked.Increment(n)
+                ss.SetAutoCloseTimeOut(1)
+                Assert.Equal(0, n)
+                Assert.True(WaitFor(Function() n > 0, 4000), "time-out")
+                WaitFor(Function() False, 1300)
+                Assert.Equal(1, n)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ScreenSaverInPowerSaveDrawsNothing()
+            Using host As New Form(), ss = NewSaver(host)
+                ss.TextColour = Color.Yellow
+                ss.ScrollText = "Welcome"
+                ss.Mode = ScreenSaver.enumMode.ePowerSave
+                ss.StartScreenSaver()
+                WaitFor(Function() False, 300)
+                Using bmp = Snap(ss)
+                    Assert.Equal(-1, LeftMost(bmp, Color.Yellow))
+                End Using
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(-5, True)>
+        <InlineData(5, False)>
+        <InlineData(12, True)>
+        Public Sub ScreenSaverPictureIsDueOnceItsTimeHasComeOrTheClockWentBack(iAhead As Integer, bDue As Boolean)
+            Using host As New Form(), ss = NewSaver(host)
+                Dim mi = GetType(ScreenSaver).GetMethod("TimerNowDue", Flags)
+                Assert.Equal(bDue, CBool(mi.Invoke(ss, {Date.Now.AddSeconds(iAhead), 10})))
+            End Using
+        End Sub
+
+
+        '---------------------------------------------------------------- ReceiptDesign / VoucherDesign
+
+        ''' <summary>Shows a designer with 10-pixel cells in a form big enough for the whole grid.</summary>
+        Private Shared Function ShowDesigner(Of T As ScrollableControl)(host As Form, c As T) As T
+            host.StartPosition = FormStartPosition.Manual
+            host.Location = New Point(0, 0)
+            host.ClientSize = New Size(620, 660)
+            c.Bounds = New Rectangle(0, 0, 600, 640)
+            c.AllowDrop = True
+            host.Controls.Add(c)
+            host.Show()
+            CObj(c).GridSpacing = 10
+            Return c
+        End Function
+
+        ''' <summary>A palette entry dragged over (or dropped on) client point x, y of the designer.</summary>
+        Private Shared Function Drag(c As Control, name As String, eLine As Integer, szText As String, iMaxWidth As Integer, x As Integer, y As Integer) As DragEventArgs
+            Dim szPayload = String.Join(Chr(2), {eLine.ToString(), "17", "0", iMaxWidth.ToString(), "label", szText})
+            Dim p = c.PointToScreen(New Point(x, y))
+            Dim e As New DragEventArgs(New DataObject(DataFormats.Text, szPayload), 0, p.X, p.Y, DragDropEffects.All, DragDropEffects.None)
+            Input(c, name, e)
+            Return e
+        End Function
+
+        ''' <summary>Press at one point, move to a second and release there.</summary>
+        Private Shared Sub DragMouse(c As Control, x0 As Integer, y0 As Integer, x1 As Integer, y1 As Integer)
+            Mouse(c, "OnMouseDown", x0, y0)
+            Input(c, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, x1, y1, 0))
+            Mouse(c, "OnMouseUp", x1, y1)
+        End Sub
+
+        ''' <summary>Dark pixels inside the cells of a field, its outline left out.</summary>
+        Private Shared Function Ink(c As Control, iCol As Integer, iRow As Integer, iCells As Integer) As Integer
+            Using bmp = Snap(c)
+                Return Dark(bmp, New Rectangle(iCol * 10 + 2, iRow * 10 + 2, iCells * 10 - 4, 6))
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' The receipt layout: zone 6 (footers) moved to row 10 with two body rows, and one free
+        ''' field of the "any" line type at column 5, row 20.
+        ''' </summary>
+        Private Shared Function NewReceipt(host As Form) As ReceiptDesign
+            Dim rd = ShowDesigner(host, New ReceiptDesign())
+            rd(6) = 10
+            rd.SeperatorHeight(6) = 2
+            rd.AddObject(New ReceiptDesign.ObjectClass() With {.Col = 5, .Row = 20, .MaxWidth = 8, .Text = "TOTAL", .LineType = ReceiptDesign.eLineType.eAny})
+            rd.SaveNewSnapshot()
+            Return rd
+        End Function
+
+        <Theory>
+        <InlineData(ReceiptDesign.eLineType.eAny, 52, 302, True)>          ' outside every zone
+        <InlineData(ReceiptDesign.eLineType.eItems, 52, 302, False)>
+        <InlineData(ReceiptDesign.eLineType.eFooters, 52, 112, True)>      ' body of the footer zone
+        <InlineData(ReceiptDesign.eLineType.eAny, 52, 112, True)>
+        <InlineData(ReceiptDesign.eLineType.eItems, 52, 112, False)>
+        <InlineData(ReceiptDesign.eLineType.eFooters, 52, 102, False)>     ' its header row
+        <InlineData(ReceiptDesign.eLineType.eAny, 480, 302, False)>        ' right of the grid
+        Public Sub ReceiptDesignTakesAFieldOnlyWhereItsLineTypeFits(eLine As ReceiptDesign.eLineType, x As Integer, y As Integer, bOK As Boolean)
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim dropped As ReceiptDesign.ReceiptDesignEventArgs = Nothing
+                AddHandler rd.OnItemDropped, Sub(o, e) dropped = e
+                Dim e1 = Drag(rd, "OnDragOver", eLine, "CASH", 6, x, y)
+                Assert.Equal(If(bOK, DragDropEffects.Link, DragDropEffects.None), e1.Effect)
+                If Not bOK Then Return
+                Drag(rd, "OnDragDrop", eLine, "CASH", 6, x, y)
+                Assert.NotNull(dropped)
+                Assert.Equal(eLine, dropped.LineType)
+                Dim objNew = CType(rd.GetObjects(rd.GetObjects.Count - 1), ReceiptDesign.ObjectClass)
+                Assert.Equal({5, y \ 10, 6, If(y > 200, 0, 6)}, {objNew.Col, objNew.Row, objNew.MaxWidth, objNew.Zone})
+                Assert.Equal("CASH", objNew.Text)
+                Assert.True(Ink(rd, 5, y \ 10, 6) > 10, "the field is drawn with its text")
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignMovesAFieldDraggedWithTheMouse()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim obj = CType(rd.GetObjects(0), ReceiptDesign.ObjectClass)
+                Assert.True(Ink(rd, 5, 20, 8) > 10)
+                DragMouse(rd, 62, 205, 92, 245)
+                Assert.Equal({8, 24}, {obj.Col, obj.Row})
+                Assert.Equal(0, Ink(rd, 5, 20, 8))
+                Assert.True(Ink(rd, 8, 24, 8) > 10, "drawn at its new place")
+                ' Onto a zone header it may not go: it stays.
+                DragMouse(rd, 92, 245, 92, 102)
+                Assert.Equal({8, 24}, {obj.Col, obj.Row})
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignWidensAFieldDraggedByItsRightEdge()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim obj = CType(rd.GetObjects(0), ReceiptDesign.ObjectClass)
+                DragMouse(rd, 130, 205, 160, 205)
+                Assert.Equal(11, obj.MaxWidth)
+                DragMouse(rd, 160, 205, 0, 205)
+                Assert.Equal(1, obj.MaxWidth)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignResizesTheGridByItsEdgesButNotOverAField()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim changes As New List(Of Integer())
+                AddHandler rd.RowColsChanged, Sub(o, e) changes.Add({e.Rows, e.Cols})
+                DragMouse(rd, 100, 531, 100, 400)       ' bottom edge: 40 rows less the 6 zone headers
+                DragMouse(rd, 471, 100, 300, 100)       ' right edge
+                Assert.Equal({34, 30}, {rd.Rows, rd.Cols})
+                Assert.Equal({New Integer() {34, 47}, New Integer() {34, 30}}, changes.ToArray())
+                DragMouse(rd, 301, 100, 50, 100)        ' not left of the field's end
+                Assert.Equal(13, rd.Cols)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignMovesAZoneWithItsFieldsAndSizesIt()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim obj As New ReceiptDesign.ObjectClass() With {.Col = 2, .Row = 11, .MaxWidth = 5, .Text = "BYE", .LineType = ReceiptDesign.eLineType.eFooters, .Zone = 6}
+                rd.AddObject(obj)
+                DragMouse(rd, 50, 102, 50, 152)         ' header of zone 6, five rows down
+                Assert.Equal(15, rd(6))
+                Assert.Equal(16, obj.Row)
+                DragMouse(rd, 50, 180, 50, 210)         ' its bottom line (row 18) to row 21
+                Assert.Equal(5, rd.SeperatorHeight(6))
+                ' A zone may not be moved onto another one.
+                DragMouse(rd, 50, 152, 50, 42)
+                Assert.Equal(15, rd(6))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignAsksToEditADoubleClickedField()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim edited As Object = Nothing
+                AddHandler rd.OnItemEdit, Sub(o, e) edited = e.Item
+                Mouse(rd, "OnMouseDoubleClick", 300, 300, 2)
+                Assert.Null(edited)
+                Mouse(rd, "OnMouseDoubleClick", 70, 205, 2)
+                Assert.Same(rd.GetObjects(0), edited)
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(95, 0)>
+        <InlineData(100, 6)>
+        <InlineData(109, 6)>
+        <InlineData(110, 6)>
+        <InlineData(129, 6)>
+        <InlineData(130, 0)>
+        Public Sub ReceiptDesignZoneCoversItsHeaderAndBodyRows(y As Integer, iZone As Integer)
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim z = rd.InZone(0, y)
+                If iZone = 0 Then
+                    Assert.True(z Is Nothing OrElse z.ZoneNo <> 6)
+                Else
+                    Assert.Equal(iZone, z.ZoneNo)
+                    Assert.Equal(y < 110, z.InHeader)
+                End If
+            End Using
+        End Sub
+
+        Private Shared Function NewVoucher(host As Form) As VoucherDesign
+            Dim vd = ShowDesigner(host, New VoucherDesign())
+            vd.AddObject(New VoucherDesign.ObjectClass() With {.Col = 5, .Row = 20, .MaxWidth = 8, .Text = "VOUCHER"})
+            vd.SaveNewSnapshot()
+            Return vd
+        End Function
+
+        <Theory>
+        <InlineData(52, 302, True)>
+        <InlineData(480, 302, False)>
+        <InlineData(52, 480, False)>
+        Public Sub VoucherDesignTakesAFieldDroppedOnTheGrid(x As Integer, y As Integer, bOK As Boolean)
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim dropped As VoucherDesign.ObjectClass = Nothing
+                AddHandler vd.OnItemDropped, Sub(o, e) dropped = e.ItemObject
+                Dim e1 = Drag(vd, "OnDragOver", 0, "GIFT", 6, x, y)
+                Assert.Equal(If(bOK, DragDropEffects.Move, DragDropEffects.None), e1.Effect)
+                If Not bOK Then Return
+                Drag(vd, "OnDragDrop", 0, "GIFT", 6, x, y)
+                Assert.Same(vd.GetObjects(1), dropped)
+                Assert.Equal({5, 30, 6}, {dropped.Col, dropped.Row, dropped.MaxWidth})
+                Assert.Equal("GIFT", dropped.Text)
+                Assert.True(Ink(vd, 5, 30, 6) > 10, "the field is drawn with its text")
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub VoucherDesignMovesAndWidensAFieldWithTheMouse()
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim obj = CType(vd.GetObjects(0), VoucherDesign.ObjectClass)
+                DragMouse(vd, 62, 205, 92, 245)
+                Assert.Equal({8, 24}, {obj.Col, obj.Row})
+                Assert.True(Ink(vd, 8, 24, 8) > 10, "drawn at its new place")
+                DragMouse(vd, 160, 245, 200, 245)
+                Assert.Equal(12, obj.MaxWidth)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub VoucherDesignResizesTheGridByItsEdges()
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim changes As New List(Of Integer())
+                AddHandler vd.RowColsChanged, Sub(o, e) changes.Add({e.Rows, e.Cols})
+                DragMouse(vd, 100, 471, 100, 400)
+                DragMouse(vd, 471, 100, 50, 100)        ' not left of the field's end
+                Assert.Equal({40, 13}, {vd.Rows, vd.Cols})
+                Assert.Equal({New Integer() {40, 47}, New Integer() {40, 13}}, changes.ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub VoucherDesignAsksToEditADoubleClickedField()
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim edited As Object = Nothing
+                AddHandler vd.OnItemEdit, Sub(o, e) edited = e.ItemObject
+                Mouse(vd, "OnMouseDoubleClick", 70, 205, 2)
+                Assert.Same(vd.GetObjects(0), edited)
+            End Using
+        End Sub
+
     End Class
 End Namespace
