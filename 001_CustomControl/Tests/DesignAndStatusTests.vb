@@ -842,5 +842,70 @@ Namespace Tests
             End Using
         End Sub
 
+
+        <Theory>
+        <InlineData("StatusBar")>
+        <InlineData("StatusBarControl")>
+        Public Sub StatusBarFlashesAPaneImageOnAndOff(kind As String)
+            Using b As New Bar(kind), icon As New Bitmap(16, 16)
+                Using g = Graphics.FromImage(icon)
+                    g.Clear(Color.Red)
+                End Using
+                b.Add(eSignedOn, 0, 200, "", icon)
+                b.Late.FlashImage(eSignedOn) = True
+                Dim bShown, bHidden As Boolean
+                WaitFor(Function()
+                            Using bmp = Snap(b.Ctl)
+                                If Count(bmp, New Rectangle(0, 0, 200, 30), Color.Red, 30) > 100 Then bShown = True Else bHidden = True
+                            End Using
+                            Return bShown AndAlso bHidden
+                        End Function, 3500)
+                Assert.True(bShown, "image shown")
+                Assert.True(bHidden, "image hidden")
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData("StatusBar", StringAlignment.Near, 0, 40)>
+        <InlineData("StatusBar", StringAlignment.Far, 160, 200)>
+        <InlineData("StatusBar", StringAlignment.Center, 80, 120)>
+        <InlineData("StatusBarControl", StringAlignment.Near, 0, 40)>
+        <InlineData("StatusBarControl", StringAlignment.Far, 160, 200)>
+        <InlineData("StatusBarControl", StringAlignment.Center, 80, 120)>
+        Public Sub StatusBarPlacesThePaneImageByItsAlignment(kind As String, eAlign As StringAlignment, x0 As Integer, x1 As Integer)
+            Using b As New Bar(kind), icon As New Bitmap(16, 16)
+                Using g = Graphics.FromImage(icon)
+                    g.Clear(Color.Red)
+                End Using
+                b.Add(eSignedOn, 0, 200, "", icon)
+                Dim t As New Threading.Thread(Sub() b.Late.SafeSetPaneBitMapAlignment(eSignedOn, eAlign))
+                t.Start()
+                Assert.True(WaitFor(Function() Not t.IsAlive, 3000))
+                Using bmp = Snap(b.Ctl)
+                    Dim n = Count(bmp, New Rectangle(0, 0, 200, 30), Color.Red, 30)
+                    Assert.True(n > 100)
+                    Assert.Equal(n, Count(bmp, New Rectangle(x0, 0, x1 - x0, 30), Color.Red, 30))
+                End Using
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData("StatusBar")>
+        <InlineData("StatusBarControl")>
+        Public Sub StatusBarRedrawsItsPanesAtANewSizeOrStraightOnScreen(kind As String)
+            For Each bDirect In {False, True}
+                Using b As New Bar(kind)
+                    b.Late.WinDblBuffer = bDirect
+                    b.Add(eSignedOn, 0, 200, "")
+                    b.Late.BackPaneColor1 = Color.FromArgb(200, 40, 40)
+                    Snap(b.Ctl).Dispose()
+                    b.Ctl.Height = 50
+                    Using bmp = Snap(b.Ctl)
+                        Assert.True(Count(bmp, New Rectangle(10, 36, 180, 8), Color.FromArgb(200, 40, 40), 40) > 1000, "pane fills the new height, direct " & bDirect)
+                    End Using
+                End Using
+            Next
+        End Sub
+
     End Class
 End Namespace
