@@ -13,26 +13,26 @@ Namespace Tests
 
         '---------------------------------------------------------------- helpers
 
-        Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+        Friend Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
 
         ''' <summary>Calls a protected On... input method of the control (MouseDown, DragDrop, KeyUp ...).</summary>
-        Private Shared Sub Input(c As Control, name As String, e As EventArgs)
+        Friend Shared Sub Input(c As Control, name As String, e As EventArgs)
             GetType(Control).GetMethod(name, Flags, Nothing, {e.GetType()}, Nothing).Invoke(c, {e})
         End Sub
 
-        Private Shared Sub Mouse(c As Control, name As String, x As Integer, y As Integer, Optional clicks As Integer = 1)
+        Friend Shared Sub Mouse(c As Control, name As String, x As Integer, y As Integer, Optional clicks As Integer = 1)
             Input(c, name, New MouseEventArgs(MouseButtons.Left, clicks, x, y, 0))
         End Sub
 
         ''' <summary>A left click as Windows sends it: button down and up messages through the control's WndProc.</summary>
-        Private Shared Sub ClickMessage(c As Control, x As Integer, y As Integer)
+        Friend Shared Sub ClickMessage(c As Control, x As Integer, y As Integer)
             Dim wnd = GetType(Control).GetMethod("WndProc", Flags)
             Dim lParam As New IntPtr((y << 16) Or x)
             wnd.Invoke(c, {Message.Create(c.Handle, &H201, New IntPtr(1), lParam)})
             wnd.Invoke(c, {Message.Create(c.Handle, &H202, IntPtr.Zero, lParam)})
         End Sub
 
-        Private Shared Function Field(Of T)(o As Object, name As String) As T
+        Friend Shared Function Field(Of T)(o As Object, name As String) As T
             Dim t0 As Type = o.GetType()
             Do While t0 IsNot Nothing
                 Dim fi = t0.GetField(name, Flags)
@@ -42,12 +42,12 @@ Namespace Tests
             Throw New MissingFieldException(name)
         End Function
 
-        Private Shared Sub SetField(o As Object, name As String, value As Object)
+        Friend Shared Sub SetField(o As Object, name As String, value As Object)
             o.GetType().GetField(name, Flags).SetValue(o, value)
         End Sub
 
         ''' <summary>Pumps messages until cond holds or ms have passed.</summary>
-        Private Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
+        Friend Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
             Dim sw = Diagnostics.Stopwatch.StartNew()
             Do While sw.ElapsedMilliseconds < ms
                 Application.DoEvents()
@@ -57,14 +57,14 @@ Namespace Tests
             Return cond()
         End Function
 
-        Private Shared Function Snap(c As Control) As Bitmap
+        Friend Shared Function Snap(c As Control) As Bitmap
             Dim bmp As New Bitmap(c.Width, c.Height)
             c.DrawToBitmap(bmp, New Rectangle(0, 0, c.Width, c.Height))
             Return bmp
         End Function
 
         ''' <summary>Number of pixels in r that are close to colour c.</summary>
-        Private Shared Function Count(bmp As Bitmap, r As Rectangle, c As Color, Optional tol As Integer = 40) As Integer
+        Friend Shared Function Count(bmp As Bitmap, r As Rectangle, c As Color, Optional tol As Integer = 40) As Integer
             Dim n As Integer = 0
             For x As Integer = Math.Max(0, r.Left) To Math.Min(bmp.Width, r.Right) - 1
                 For y As Integer = Math.Max(0, r.Top) To Math.Min(bmp.Height, r.Bottom) - 1
@@ -75,14 +75,14 @@ Namespace Tests
             Return n
         End Function
 
-        Private Shared Function Dark(bmp As Bitmap, r As Rectangle) As Integer
+        Friend Shared Function Dark(bmp As Bitmap, r As Rectangle) As Integer
             Return Count(bmp, r, Color.Black, 90)
         End Function
 
         '---------------------------------------------------------------- frmPopupDateTime / frmPopupTime
 
         ''' <summary>Presses the up (or down) arrow of a spinner through its mouse input.</summary>
-        Private Shared Sub Spin(u As UpDownEx, bUp As Boolean, Optional times As Integer = 1)
+        Friend Shared Sub Spin(u As UpDownEx, bUp As Boolean, Optional times As Integer = 1)
             For i As Integer = 1 To times
                 Dim y As Integer = If(bUp, 5, u.Height - 5)
                 Mouse(u, "OnMouseDown", u.Width \ 2, y)

@@ -37,6 +37,7 @@ Public Class frmPopupDate
 
         ' Add any initialization after the InitializeComponent() call.
         Me.m_Control = exControl
+        Me.m_iTop = iTop
         Me.m_Colour1 = objCol1
         Me.m_objButtonThemeColour = objButtonThemeColour
         Me.m_objParent = objParent

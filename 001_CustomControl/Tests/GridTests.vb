@@ -1,0 +1,208 @@
+Imports System.Collections
+Imports System.Linq
+Imports CustomControl
+Imports Xunit
+Imports H = Tests.DesignAndStatusTests
+
+Namespace Tests
+    ''' <summary>
+    ''' The grids and calendars that wait for CustomJournal's key class: CalendarControl with its
+    ''' pop-up frmPopupDate, BookingGrid, CustomGridView and ReportView, driven through their own
+    ''' input as a host uses them.
+    ''' </summary>
+    Public Class GridTests
+
+        '---------------------------------------------------------------- CalendarControl
+
+        ''' <summary>A shown calendar, 700 wide so each day is 100 pixels, painted once so its layout is known.</summary>
+        Private Shared Function NewCalendar(host As Form, dt As Date) As CalendarControl
+            host.ClientSize = New Size(720, 420)
+            Dim cal As New CalendarControl() With {.Bounds = New Rectangle(0, 0, 703, 403), .BeepDisabled = True}
+            host.Controls.Add(cal)
+            host.Show()
+            cal.SelectedDate = dt
+            H.Snap(cal).Dispose()
+            Return cal
+        End Function
+
+        ''' <summary>Centre of the cell where the calendar drew the day dt.</summary>
+        Private Shared Function DayPoint(cal As CalendarControl, dt As Date) As Point
+            For Each objDay In H.Field(Of ArrayList)(cal, "m_arrDayMatrix")
+                If objDay.m_dtDate = dt Then
+                    Dim r As Rectangle = objDay.m_objRec
+                    Return New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2)
+                End If
+            Next
+            Throw New ArgumentException("not shown: " & dt)
+        End Function
+
+        Private Shared Function KeyPoint(c As Control, szKey As String) As Point
+            Dim objKey = CType(H.Field(Of Hashtable)(c, "m_CollKeys")(szKey), CustomJournalKey)
+            Return New Point(objKey.ixPos + objKey.iWidth \ 2, objKey.iyPos + objKey.iHeight \ 2)
+        End Function
+
+        Private Shared Sub Click(c As Control, p As Point)
+            H.Mouse(c, "OnMouseDown", p.X, p.Y)
+            H.Mouse(c, "OnMouseUp", p.X, p.Y)
+        End Sub
+
+        <Fact>
+        Public Sub CalendarSelectsTheDayClicked()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                Dim changed As New List(Of Date)
+                AddHandler cal.OnChangeDay, Sub(o, e) changed.Add(e.DateSelected)
+                Dim p = DayPoint(cal, New Date(2026, 12, 23))
+                Dim before As Color
+                Using bmp = H.Snap(cal)
+                    before = bmp.GetPixel(p.X - 30, p.Y + 10)
+                End Using
+                Click(cal, p)
+                Assert.Equal(New Date(2026, 12, 23), cal.SelectedDate)
+                Assert.Equal({New Date(2026, 12, 23)}, changed.ToArray())
+                Using bmp = H.Snap(cal)
+                    Assert.NotEqual(before.ToArgb(), bmp.GetPixel(p.X - 30, p.Y + 10).ToArgb())
+                End Using
+                ' A day of the next month shown greyed at the end moves the calendar on.
+                Click(cal, DayPoint(cal, New Date(2027, 1, 2)))
+                Assert.Equal(New Date(2027, 1, 2), cal.SelectedDate)
+                Assert.Equal("January", cal.MonthText)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarArrowsTurnTheMonth()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 3, 31))
+                Dim changed As New List(Of Date)
+                AddHandler cal.OnChangeDay, Sub(o, e) changed.Add(e.DateSelected)
+                Click(cal, New Point(15, 15))                  ' left arrow
+                Click(cal, New Point(700 - 15, 15))            ' right arrow
+                Assert.Equal({New Date(2026, 2, 28), New Date(2026, 3, 28)}, changed.ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarShowsTheCountOfADay()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                Dim p = DayPoint(cal, New Date(2026, 12, 9))
+                ' The count is written small along the bottom of the day, from its left edge.
+                Dim r As New Rectangle(p.X - 48, p.Y, 30, 20)
+                Dim before As Integer
+                Using bmp = H.Snap(cal)
+                    before = H.Dark(bmp, r)
+                End Using
+                cal.addCount(New Date(2026, 12, 9, 14, 30, 0), 3)
+                cal.addCount(New Date(2026, 12, 9), 4)
+                Using bmp = H.Snap(cal)
+                    Assert.True(H.Dark(bmp, r) > before + 5, "count drawn at the bottom of the day")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarSelectsAnAppointmentAndReportsADoubleClick()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                cal.ClearAppointments()
+                cal.AddApointMent("Smith 19:00", 42)
+                cal.AddApointMent("Jones 20:00", 43)
+                H.Snap(cal).Dispose()
+                Dim objRec As Rectangle = H.Field(Of ArrayList)(cal, "m_arrApointMents")(1).m_objRec
+                Dim p As New Point(objRec.X + 50, objRec.Y + objRec.Height \ 2)
+                Click(cal, p)
+                Assert.Equal(43, cal.SelectedApointment.ItemData)
+                Dim opened As CalendarControl.cApointmentRec = Nothing
+                AddHandler cal.OnDoubleClickApointMent, Sub(o, e) opened = e.ApointMent
+                H.Mouse(cal, "OnMouseDoubleClick", p.X, p.Y, 2)
+                Assert.Equal("Jones 20:00", opened.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarScrollKeyMovesTheAppointmentsOneRowPerClickAndRepeatsWhileHeld()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                Dim down = KeyPoint(cal, "DOWN")
+                Click(cal, down)
+                H.WaitFor(Function() False, 1200)
+                Assert.Equal(2, H.Field(Of Integer)(cal, "m_iStartRow"))
+                ' Held, the key repeats until the last appointment is at the top.
+                H.Mouse(cal, "OnMouseDown", down.X, down.Y)
+                Assert.True(H.WaitFor(Function() H.Field(Of Integer)(cal, "m_iStartRow") = 10, 4000), "held key repeats")
+                H.Mouse(cal, "OnMouseUp", down.X, down.Y)
+                Click(cal, KeyPoint(cal, "UP"))
+                H.WaitFor(Function() False, 700)
+                Assert.Equal(9, H.Field(Of Integer)(cal, "m_iStartRow"))
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(2021, 2, 4)>      ' 28 days from a Monday
+        <InlineData(2026, 12, 5)>
+        <InlineData(2021, 8, 6)>      ' 31 days from a Sunday
+        Public Sub CalendarShowsWholeWeeksFromMonday(iYear As Integer, iMonth As Integer, iRows As Integer)
+            Using host As New Form(), cal = NewCalendar(host, New Date(iYear, iMonth, 10))
+                Assert.Equal(iRows, cal.CalRows)
+                Dim days = H.Field(Of ArrayList)(cal, "m_arrDayMatrix").Cast(Of Object).Select(Function(d) CDate(d.m_dtDate)).ToList()
+                Assert.Equal(iRows * 7, days.Count)
+                Assert.Equal(DayOfWeek.Monday, days(0).DayOfWeek)
+                Assert.True(days(0) <= New Date(iYear, iMonth, 1) AndAlso days.Last() >= New Date(iYear, iMonth, 1).AddMonths(1).AddDays(-1))
+            End Using
+        End Sub
+
+        '---------------------------------------------------------------- frmPopupDate
+
+        Private Shared Function NewPopupDate(tb As TextBox, dt As Date, Optional parent As Control = Nothing, Optional iTop As Integer = 100) As frmPopupDate
+            Return New frmPopupDate(iTop, 0, tb, 0, Color.SteelBlue, Color.White, parent, True, dt, Color.LightGreen)
+        End Function
+
+        <Fact>
+        Public Sub DatePopupReturnsTheDayPickedOnOK()
+            Using tb As New TextBox(), f = NewPopupDate(tb, New Date(2024, 3, 15))
+                f.Show()
+                Dim cal = CType(f.Controls("CalendarControl1"), CalendarControl)
+                H.Snap(cal).Dispose()
+                Click(cal, DayPoint(cal, New Date(2024, 3, 27)))
+                Dim ok = CType(f.Controls("btnOK"), fsButton)
+                H.ClickMessage(ok, 10, 10)
+                Assert.Equal(DialogResult.OK, f.DialogResult)
+                Assert.Equal(New Date(2024, 3, 27), f.DateTimeValue)
+                Assert.Equal(CStr(New Date(2024, 3, 27)), tb.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DatePopupCancelKeepsTheDatePassedIn()
+            Using tb As New TextBox() With {.Text = "before"}, f = NewPopupDate(tb, New Date(2024, 3, 15))
+                f.Show()
+                Dim cal = CType(f.Controls("CalendarControl1"), CalendarControl)
+                H.Snap(cal).Dispose()
+                Click(cal, DayPoint(cal, New Date(2024, 3, 27)))
+                H.ClickMessage(CType(f.Controls("btnExit"), fsButton), 10, 10)
+                Assert.Equal(DialogResult.Cancel, f.DialogResult)
+                Assert.Equal(New Date(2024, 3, 15), f.DateTimeValue)
+                Assert.Equal("before", tb.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DatePopupWithoutADateOpensOnToday()
+            Using tb As New TextBox(), f = NewPopupDate(tb, Date.MinValue)
+                Assert.Equal(Date.Today, CType(f.Controls("CalendarControl1"), CalendarControl).SelectedDate)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DatePopupOpensAtTheTopAskedForOrCentredOnItsParent()
+            Using tb As New TextBox(), f = NewPopupDate(tb, Date.Today, iTop:=40)
+                f.Show()
+                Assert.Equal(40, f.Top)
+            End Using
+            Using p As New Form() With {.StartPosition = FormStartPosition.Manual, .Bounds = New Rectangle(20, 30, 800, 700)},
+                  tb As New TextBox(), f = NewPopupDate(tb, Date.Today, p)
+                p.Show()
+                f.Show()
+                Assert.InRange(f.Top, p.Top + p.Height \ 2 - f.Height \ 2 - 1, p.Top + p.Height \ 2 - f.Height \ 2 + 1)
+                Assert.InRange(f.Left, p.Left + p.Width \ 2 - f.Width \ 2 - 1, p.Left + p.Width \ 2 - f.Width \ 2 + 1)
+            End Using
+        End Sub
+
+    End Class
+End Namespace
