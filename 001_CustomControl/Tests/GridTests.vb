@@ -204,5 +204,77 @@ Namespace Tests
             End Using
         End Sub
 
+
+        '---------------------------------------------------------------- BookingGrid
+
+        Private Shared Function NewBooking(host As Form, Optional iWidth As Integer = 600, Optional iHeight As Integer = 300) As BookingGrid
+            host.ClientSize = New Size(iWidth + 20, iHeight + 20)
+            Dim bg As New BookingGrid() With {.Bounds = New Rectangle(0, 0, iWidth, iHeight), .BackColor = Color.White}
+            host.Controls.Add(bg)
+            host.Show()
+            Return bg
+        End Function
+
+        <Theory>
+        <InlineData(9, 0, 22, 0, 15, 52)>
+        <InlineData(9, 0, 10, 0, 30, 2)>
+        <InlineData(10, 0, 10, 0, 15, 0)>
+        Public Sub BookingGridHasAColumnForEachIntervalBeforeTheEnd(h0 As Integer, m0 As Integer, h1 As Integer, m1 As Integer, iStep As Integer, iCols As Integer)
+            Using host As New Form(), bg = NewBooking(host)
+                bg.SetTimeSpan(h0, m0, h1, m1, iStep, 30)
+                Dim cols = H.Field(Of Hashtable)(bg, "m_arrCols")
+                Assert.Equal(iCols, cols.Count)
+                If iCols > 0 Then Assert.Equal(New TimeSpan(h1, m1, 0).Add(TimeSpan.FromMinutes(-iStep)).ToString("hh\:mm"), CType(cols(iCols), BookingGrid.cTimeSlot).Title)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub BookingGridDrawsATitledRowOfCellsUnderTheTimes()
+            Using host As New Form(), bg = NewBooking(host)
+                bg.SetTimeSpan(9, 0, 11, 0, 30, 60)
+                bg.AddRow(1, "Table 1")
+                bg.AddRow(3, "Table 3")
+                Using bmp = H.Snap(bg)
+                    ' Row titles on the left, four columns of cells 60 wide, three rows (row 2 untitled).
+                    Assert.True(H.Dark(bmp, New Rectangle(0, 20, bg.RowTitleWidth - 2, 28)) > 20, "title")
+                    Dim cell = CType(H.Field(Of Hashtable)(bg, "m_arrData")("3:4"), BookingGrid.cBookingCell)
+                    Assert.Equal(60, cell.Rect.Width)
+                    Assert.True(H.Dark(bmp, New Rectangle(cell.Rect.Right, cell.Rect.Top, 1, cell.Rect.Height)) > 20, "cell outline")
+                    Assert.True(H.Dark(bmp, New Rectangle(bg.RowTitleWidth, 0, 60, 14)) > 10, "time label")
+                End Using
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(False, True)>       ' more rows than fit
+        <InlineData(True, False)>       ' more time slots than fit
+        <InlineData(True, True)>
+        Public Sub BookingGridScrollKeysShowAndScrollWhatDoesNotFit(bManyCols As Boolean, bManyRows As Boolean)
+            Using host As New Form(), bg = NewBooking(host)
+                bg.ShowScrollKeys = True
+                bg.SetTimeSpan(9, 0, If(bManyCols, 22, 10), 0, 15, 40)
+                For i As Integer = 1 To If(bManyRows, 30, 2)
+                    bg.AddRow(i, "R" & i)
+                Next
+                Dim szKeys = If(bManyRows, {"UP", "DOWN"}, New String() {}).Concat(If(bManyCols, {"LEFT", "RIGHT"}, New String() {})).ToArray()
+                ' The screen paints of a shown grid place its keys.
+                H.WaitFor(Function() szKeys.All(Function(k) bg.ClientRectangle.Contains(KeyPoint(bg, k))), 2000)
+                For Each szKey In szKeys
+                    Dim p = KeyPoint(bg, szKey)
+                    Assert.True(bg.ClientRectangle.Contains(p), szKey & " key inside the control at " & p.ToString())
+                Next
+                Dim szScroll = If(bManyRows, "DOWN", "RIGHT")
+                Dim szField = If(bManyRows, "m_iStartRow", "m_iStartCol")
+                Click(bg, KeyPoint(bg, szScroll))
+                H.WaitFor(Function() False, 700)
+                Assert.Equal(2, H.Field(Of Integer)(bg, szField))
+                Using bmp = H.Snap(bg)
+                    ' The key is drawn where it is hit.
+                    Dim p = KeyPoint(bg, szScroll)
+                    Assert.NotEqual(Color.White.ToArgb(), bmp.GetPixel(p.X, p.Y).ToArgb())
+                End Using
+            End Using
+        End Sub
+
     End Class
 End Namespace

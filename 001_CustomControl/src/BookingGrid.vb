@@ -367,13 +367,17 @@ Partial Public Class BookingGrid
         objView = New Rectangle(0, 0, Me.Width, Me.Height)
 
         ' Space for the keys is reserved only if a scroll flag was set earlier. The flags are set
-        ' later in this same pass, so the reservation first applies on the next paint.
+        ' later in this same pass, so the reservation first applies on the next paint, which is
+        ' asked for at the end of this one. LEFT and RIGHT sit in a strip below the grid, UP and
+        ' DOWN in a strip right of it.
+        Dim bHadHScroll As Boolean = Me.m_bShowHScroll
+        Dim bHadVScroll As Boolean = Me.m_bShowVScroll
         If Me.m_bShowScrollKeys Then
             If Me.m_bShowHScroll Then
-                objView.Width = Me.Width - m_iKeySize
+                objView.Height = Me.Height - m_iKeySize
             End If
             If Me.m_bShowVScroll Then
-                objView.Height = Me.Height - m_iKeySize
+                objView.Width = Me.Width - m_iKeySize
             End If
         End If
 
@@ -593,6 +597,9 @@ Partial Public Class BookingGrid
         objTimeFormat.Dispose()
         objRowTitleformat.Dispose()
         Me.DrawScrollKeys(g, objView)
+        If Me.m_bShowScrollKeys AndAlso (bHadHScroll <> Me.m_bShowHScroll Or bHadVScroll <> Me.m_bShowVScroll) Then
+            Invalidate()
+        End If
     End Sub
 
     Private Sub DrawScrollKeys(g As Graphics, objGridView As Rectangle)
@@ -603,7 +610,7 @@ Partial Public Class BookingGrid
             If m_bShowVScroll Then
                 ' The vertical keys sit in the strip right of the grid, with UP at its top and
                 ' DOWN at its bottom.
-                g.FillRectangle(Brushes.LightGray, 0, objGridView.Top + objGridView.Height, objGridView.Top + objGridView.Width, m_iKeySize)
+                g.FillRectangle(Brushes.LightGray, Me.Width - m_iKeySize, 0, Me.Width - m_iKeySize, Me.Height)
 
                 objKey = CType(m_CollKeys.Item("UP"), CustomJournalKey)
                 objKey.iHeight = m_iKeySize
@@ -625,7 +632,7 @@ Partial Public Class BookingGrid
             ' The horizontal keys sit under the grid, with LEFT at its left edge and RIGHT at its
             ' right edge.
             If m_bShowHScroll Then
-                g.FillRectangle(Brushes.LightGray, Me.Width - m_iKeySize, 0, Me.Width - m_iKeySize, Me.Height)
+                g.FillRectangle(Brushes.LightGray, 0, objGridView.Top + objGridView.Height, objGridView.Top + objGridView.Width, m_iKeySize)
 
                 objKey = CType(m_CollKeys.Item("LEFT"), CustomJournalKey)
                 objKey.iHeight = m_iKeySize
