@@ -36,7 +36,7 @@ Namespace Tests
             Throw New ArgumentException("not shown: " & dt)
         End Function
 
-        Private Shared Function KeyPoint(c As Control, szKey As String) As Point
+        Private Shared Function KeyPoint(c As Control, szKey As Object) As Point
             Dim objKey = CType(H.Field(Of Hashtable)(c, "m_CollKeys")(szKey), CustomJournalKey)
             Return New Point(objKey.ixPos + objKey.iWidth \ 2, objKey.iyPos + objKey.iHeight \ 2)
         End Function
@@ -273,6 +273,118 @@ Namespace Tests
                     Dim p = KeyPoint(bg, szScroll)
                     Assert.NotEqual(Color.White.ToArgb(), bmp.GetPixel(p.X, p.Y).ToArgb())
                 End Using
+            End Using
+        End Sub
+
+
+        '---------------------------------------------------------------- CustomGridView
+
+        ''' <summary>A shown 3 x 10 grid, 300 x 220 with its scroll keys, each cell named "r:c".</summary>
+        Private Shared Function NewGrid(host As Form) As CustomGridView
+            host.ClientSize = New Size(320, 240)
+            Dim gv As New CustomGridView() With {.Bounds = New Rectangle(0, 0, 300, 220), .Cols = 3}
+            host.Controls.Add(gv)
+            host.Show()
+            For r As Integer = 1 To 10
+                For Each objCell As CustomGridView.cGridCell In gv.AddRow()
+                    objCell.Item = objCell.Row & ":" & objCell.Col
+                Next
+            Next
+            H.Snap(gv).Dispose()
+            Return gv
+        End Function
+
+        ''' <summary>Centre of the cell drawn at visible row iRow, column iCol (1-based, 100 x 30 cells).</summary>
+        Private Shared Function CellPoint(iRow As Integer, iCol As Integer, Optional iTop As Integer = 0) As Point
+            Return New Point((iCol - 1) * 100 + 50, iTop + (iRow - 1) * 30 + 15)
+        End Function
+
+        <Fact>
+        Public Sub GridShowsTheTextOfItsCells()
+            Using host As New Form(), gv = NewGrid(host)
+                Assert.Equal(10, gv.Rows)
+                gv.Cell(2, 2).Item = ""
+                Using bmp = H.Snap(gv)
+                    Assert.True(H.Dark(bmp, New Rectangle(102, 32, 96, 26)) = 0, "emptied cell")
+                    Assert.True(H.Dark(bmp, New Rectangle(102, 62, 96, 26)) > 10, "cell 3:2")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridSelectsAndReportsTheCellClickedButNotAReadOnlyOne()
+            Using host As New Form(), gv = NewGrid(host)
+                Dim clicked As New List(Of String)
+                AddHandler gv.OnCellClick, Sub(o, e) clicked.Add(CStr(e.Cell.Item))
+                Click(gv, CellPoint(3, 2))
+                Assert.Equal({"3:2"}, clicked.ToArray())
+                Assert.Equal("3:2", gv.SeletedCell.Item)
+                Using bmp = H.Snap(gv)
+                    Assert.True(H.Count(bmp, New Rectangle(100, 60, 101, 31), Color.Blue, 60) > 100, "selected cell outlined")
+                End Using
+                gv.Cell(4, 2).ReadOnlyCell = True
+                Click(gv, CellPoint(4, 2))
+                Assert.Equal("3:2", gv.SeletedCell.Item)
+                Assert.Single(clicked)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridScrollKeysMoveTheFirstRowAndColumnShown()
+            Using host As New Form(), gv = NewGrid(host)
+                Click(gv, KeyPoint(gv, 2))                   ' down
+                Click(gv, KeyPoint(gv, 4))                   ' right
+                H.WaitFor(Function() False, 700)
+                H.Snap(gv).Dispose()
+                Click(gv, CellPoint(1, 1))
+                Assert.Equal("2:2", gv.SeletedCell.Item)
+                Click(gv, KeyPoint(gv, 1))                   ' up
+                H.Snap(gv).Dispose()
+                Click(gv, CellPoint(1, 1))
+                Assert.Equal("1:2", gv.SeletedCell.Item)
+                ' Every cell shown is the one hit, whatever was shown there before.
+                For i As Integer = 1 To 3
+                    Click(gv, KeyPoint(gv, 2))
+                Next
+                H.Snap(gv).Dispose()
+                For iRow As Integer = 1 To 6
+                    For iCol As Integer = 1 To 2
+                        Click(gv, CellPoint(iRow, iCol))
+                        Assert.Equal((iRow + 3) & ":" & (iCol + 1), gv.SeletedCell.Item)
+                    Next
+                Next
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridShowsColumnHeadersAboveTheRows()
+            Using host As New Form(), gv = NewGrid(host)
+                gv(1).HeaderText = "Name"
+                gv.ShowHeaders = True
+                H.Snap(gv).Dispose()
+                Using bmp = H.Snap(gv)
+                    Assert.True(H.Dark(bmp, New Rectangle(2, 2, 96, 26)) > 10, "header")
+                End Using
+                Click(gv, CellPoint(1, 1, 30))
+                Assert.Equal("1:1", gv.SeletedCell.Item)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridMovesAndDeletesRowsKeepingTheSelectionOnTheMovedRow()
+            Using host As New Form(), gv = NewGrid(host)
+                Click(gv, CellPoint(3, 1))
+                gv.MoveRowUp(3)
+                Assert.Equal("3:1", gv.SeletedCell.Item)
+                Assert.Equal(2, gv.SeletedCell.Row)
+                Assert.Equal("2:1", gv.Cell(3, 1).Item)
+                gv.MoveRowDown(2)
+                Assert.Equal("3:1", gv.Cell(3, 1).Item)
+                Assert.Equal(3, gv.SeletedCell.Row)
+                gv.DeleteRow(1)
+                Assert.Equal(9, gv.Rows)
+                Assert.Equal("2:3", gv.Cell(1, 3).Item)
+                Assert.Equal("10:1", gv.Cell(9, 1).Item)
             End Using
         End Sub
 

@@ -624,7 +624,9 @@ Public Class CustomGridView
         End If
 
         ' Every row from the first visible one to Rows is laid out, even past the bottom edge, and
-        ' its location is stored for hit-testing. The bitmap clips the drawing.
+        ' its location is stored for hit-testing. The bitmap clips the drawing. Locations of
+        ' cells scrolled out of view are dropped first, so a click only finds cells shown now.
+        m_arrCellLocations.Clear()
         For iRow = m_iyArrayPos To m_iRows
 
             If m_arrRows.ContainsKey(iRow) Then
