@@ -388,5 +388,137 @@ Namespace Tests
             End Using
         End Sub
 
+
+        '---------------------------------------------------------------- ReportView
+
+        ''' <summary>A shown 400 x 240 report: a red heading and 30 two-column lines, "Item n" and "n.00".</summary>
+        Private Shared Function NewReport(host As Form) As ReportView
+            host.ClientSize = New Size(420, 260)
+            Dim rv As New ReportView() With {.Bounds = New Rectangle(0, 0, 400, 240), .BackColor = Color.White, .BeepDisabled = True}
+            host.Controls.Add(rv)
+            host.Show()
+            Dim szFont = cFonts.DefaultFontName()
+            rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
+            rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
+            rv.AddHeading("Sales", szFont)
+            For i As Integer = 1 To 30
+                rv.AddLine({"Item " & i, i & ".00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+            Next
+            H.Snap(rv).Dispose()
+            Return rv
+        End Function
+
+        Private Shared Function TopRow(rv As ReportView) As Long
+            Return H.Field(Of Long)(rv, "m_lStartRow")
+        End Function
+
+        <Fact>
+        Public Sub ReportShowsItsHeadingAndLinesInTheirColumns()
+            Using host As New Form(), rv = NewReport(host)
+                Assert.Equal(30, rv.DetailLines)
+                Dim objLine = rv.GetLineType(1)
+                Using bmp = H.Snap(rv)
+                    Assert.True(H.Count(bmp, New Rectangle(0, 0, 200, objLine.Y1), Color.Red, 80) > 10, "red heading")
+                    Dim band As New Rectangle(0, objLine.Y1, 400, objLine.Y2 - objLine.Y1)
+                    Assert.True(H.Dark(bmp, New Rectangle(0, band.Y, 100, band.Height)) > 10, "first column at the left")
+                    Assert.True(H.Dark(bmp, New Rectangle(300, band.Y, 50, band.Height)) > 5, "second column right-aligned")
+                    Assert.Equal(0, H.Dark(bmp, New Rectangle(200, band.Y, 90, band.Height)))
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportScrollKeysMoveOneLinePerClickAndRepeatWhileHeld()
+            Using host As New Form(), rv = NewReport(host)
+                Dim n As Integer = 0
+                AddHandler rv.OnScroll, Sub(o, e) n += 1
+                Click(rv, KeyPoint(rv, "2"))
+                H.WaitFor(Function() False, 700)
+                Assert.Equal(2L, TopRow(rv))
+                Assert.True(n > 0, "OnScroll")
+                Dim down = KeyPoint(rv, "2")
+                H.Mouse(rv, "OnMouseDown", down.X, down.Y)
+                Assert.True(H.WaitFor(Function() TopRow(rv) >= 6, 3000), "held key repeats")
+                H.Mouse(rv, "OnMouseUp", down.X, down.Y)
+                Dim stopped = TopRow(rv)
+                H.WaitFor(Function() False, 700)
+                Assert.Equal(stopped, TopRow(rv))
+                Click(rv, KeyPoint(rv, "1"))
+                Assert.Equal(stopped - 1, TopRow(rv))
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(False)>
+        <InlineData(True)>
+        Public Sub ReportPageKeysPageOrTellTheHost(bEvents As Boolean)
+            Using host As New Form(), rv = NewReport(host)
+                rv.PageKeysTriggerEvents = bEvents
+                Dim pages As New List(Of String)
+                AddHandler rv.OnPageDownPressed, Sub(o, e) pages.Add("down")
+                AddHandler rv.OnPageUpPressed, Sub(o, e) pages.Add("up")
+                Dim inView = H.Field(Of Long)(rv, "m_lLinesInView")
+                Click(rv, KeyPoint(rv, "4"))
+                If bEvents Then
+                    Assert.Equal({"down"}, pages.ToArray())
+                    Assert.Equal(1L, TopRow(rv))
+                Else
+                    Assert.Empty(pages)
+                    Assert.Equal(1L + inView, TopRow(rv))
+                    H.Snap(rv).Dispose()
+                    Click(rv, KeyPoint(rv, "3"))
+                    Assert.Equal(1L, TopRow(rv))
+                End If
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportSelectsTheBlockOfLinesTapped()
+            Using host As New Form(), rv = NewReport(host)
+                rv.BlockSelectMode = True
+                rv.ItemData(3) = "A"
+                rv.ItemData(4) = "A"
+                rv.ItemData(5) = "B"
+                Dim objLine = rv.GetLineType(3)
+                Click(rv, New Point(50, (objLine.Y1 + objLine.Y2) \ 2))
+                Assert.Equal("A", rv.SelectedKey)
+                Assert.Equal({False, True, True, False}, {2, 3, 4, 5}.Select(Function(i) rv.GetLineType(i).Selected).ToArray())
+                Using bmp = H.Snap(rv)
+                    Assert.True(H.Count(bmp, New Rectangle(0, objLine.Y1, 350, objLine.Y2 - objLine.Y1), Color.FromArgb(252, 254, 150), 10) > 500, "highlighted")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportFollowsADragAndCoastsAfterAFling()
+            Using host As New Form(), rv = NewReport(host)
+                H.Mouse(rv, "OnMouseDown", 100, 200)
+                For y As Integer = 180 To 100 Step -20
+                    H.Input(rv, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 100, y, 0))
+                Next
+                Dim dragged = TopRow(rv)
+                Assert.True(dragged >= 4, "drag scrolled to " & dragged)
+                H.Mouse(rv, "OnMouseUp", 100, 100)
+                Assert.True(H.WaitFor(Function() TopRow(rv) > dragged, 2000), "coasts on after release")
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportDrawsAnImageLine()
+            Using host As New Form(), rv = NewReport(host), logo As New Bitmap(40, 20)
+                Using g = Graphics.FromImage(logo)
+                    g.Clear(Color.Red)
+                End Using
+                rv.ClearReport()
+                rv.ColInfo(1, New ReportViewCol(0, 300, StringAlignment.Near, 10, cFonts.DefaultFontName()))
+                rv.ColInfo(2, New ReportViewCol(300, 50, StringAlignment.Near, 10, cFonts.DefaultFontName()))
+                Dim lRow = rv.AddImage(logo, 2, New Rectangle(0, 0, 40, 20))
+                Assert.Equal(1L, lRow)
+                Using bmp = H.Snap(rv)
+                    Assert.True(H.Count(bmp, New Rectangle(0, 0, 360, 40), Color.Red, 10) > 600, "image drawn centred in its column")
+                End Using
+            End Using
+        End Sub
+
     End Class
 End Namespace

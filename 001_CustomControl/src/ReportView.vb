@@ -1412,7 +1412,9 @@ EndFunct:
                         Dim szText As String
                         For iColumn = 1 To lMaxCols
                             Dim objData As ReportViewColData = Me.m_Lines(lPrintRowCntr).ColData(iColumn)
-                            Dim objInfo As ReportViewCol = objData.CollInfo
+                            ' An image line has only its own column; the columns before it stay
+                            ' empty and are skipped like cells without column info.
+                            Dim objInfo As ReportViewCol = If(objData Is Nothing, Nothing, objData.CollInfo)
                             If objInfo IsNot Nothing Then
                                 If Me.m_Lines(lPrintRowCntr).LineType = ReportViewLine.enumLineTypes.eIMAGE Then
                                     If objData.Image IsNot Nothing Then
@@ -1537,7 +1539,7 @@ EndFunct:
                             Dim objInfo As ReportViewCol = Nothing
                             For iColumn = 1 To lMaxCols
                                 objData = Me.m_Lines(lPrintRowCntr).ColData(iColumn)
-                                objInfo = objData.CollInfo
+                                objInfo = If(objData Is Nothing, Nothing, objData.CollInfo)
                                 If objInfo IsNot Nothing AndAlso objInfo.Width > 0 Then
                                     If objData.Image IsNot Nothing Then
 
