@@ -520,5 +520,24 @@ Namespace Tests
             End Using
         End Sub
 
+
+        <Fact>
+        Public Sub ReportUnderlinesTheColumnsAskedFor()
+            Using host As New Form(), rv = NewReport(host)
+                rv.ClearReport()
+                Dim szFont = cFonts.DefaultFontName()
+                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
+                rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
+                rv.AddLine({"Total", "9.00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+                rv.AddUnderLine({False, True}, szFont, 10, FontStyle.Regular, True)
+                Using bmp = H.Snap(rv)
+                    Dim objLine = rv.GetLineType(2)
+                    Dim band As New Rectangle(0, objLine.Y1, 400, objLine.Y2 - objLine.Y1)
+                    Assert.Equal(0, H.Dark(bmp, New Rectangle(0, band.Y, 199, band.Height)))
+                    Assert.True(H.Dark(bmp, New Rectangle(201, band.Y, 148, band.Height)) >= 140, "line under the second column")
+                End Using
+            End Using
+        End Sub
+
     End Class
 End Namespace
