@@ -907,5 +907,18 @@ Namespace Tests
             Next
         End Sub
 
+
+        <Fact>
+        Public Sub ReceiptDesignPlacesADropInTheScrolledViewWhereItIsShown()
+            Using host As New Form(), rd = NewReceipt(host)
+                rd.Size = New Size(300, 200)
+                rd.AutoScrollPosition = New Point(0, 100)
+                Assert.Equal(-100, rd.AutoScrollPosition.Y)
+                Drag(rd, "OnDragDrop", ReceiptDesign.eLineType.eAny, "TIP", 4, 52, 152)
+                Dim objNew = CType(rd.GetObjects(rd.GetObjects.Count - 1), ReceiptDesign.ObjectClass)
+                Assert.Equal({5, 25}, {objNew.Col, objNew.Row})
+            End Using
+        End Sub
+
     End Class
 End Namespace
