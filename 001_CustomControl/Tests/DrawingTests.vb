@@ -134,6 +134,29 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub BottomRightTextIsDrawnAtTheRight()
+            For Each szTopLeft In {Nothing, ""}
+                Using bmp As New Bitmap(200, 60), g = Graphics.FromImage(bmp), f As New Font(FontFamily.GenericSansSerif, 12)
+                    g.Clear(Color.White)
+                    If szTopLeft Is Nothing Then
+                        Theme.cUtils.DrawButton(g, "", "", "99", fsButton.Themes.NoTheme, 0, 0, 200, 60, Theme.States.Normal, Color.White, Color.Black, False,
+                                                Theme.ImagePosition.CentreNoSizing, Nothing, False, f, False, Theme.TextAlignment.Centre, Nothing, Nothing)
+                    Else
+                        Theme.cUtils.DrawButton(g, "", "", "99", fsButton.Themes.NoTheme, 0, 0, 200, 60, Theme.States.Normal, Color.White, Color.Black, False,
+                                                Theme.ImagePosition.CentreNoSizing, Nothing, False, f, False, Theme.TextAlignment.Centre, Nothing, Nothing, szTopLeft)
+                    End If
+                    Dim iLeft As Integer = 0, iRight As Integer = 0
+                    For x As Integer = 0 To 199
+                        For y As Integer = 38 To 59
+                            If bmp.GetPixel(x, y).R < 128 Then If x < 100 Then iLeft += 1 Else iRight += 1
+                        Next
+                    Next
+                    Assert.True(iRight > 0 AndAlso iLeft = 0, "left " & iLeft & ", right " & iRight)
+                End Using
+            Next
+        End Sub
+
         <Theory>
         <InlineData(fsButton.Themes.SoftGlassXP)>
         <InlineData(fsButton.Themes.Aqua)>

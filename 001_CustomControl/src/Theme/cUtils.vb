@@ -506,7 +506,7 @@ Public Class cUtils
 
             Dim objRightText As New StringFormat
             Dim objSmallFont As Font = cFonts.GetFont(objFont.Name, 10, FontStyle.Regular)
-            objRightText.Alignment = StringAlignment.Near
+            objRightText.Alignment = StringAlignment.Far
             objRightText.LineAlignment = StringAlignment.Center
 
             e.DrawString(szBottomRight, objSmallFont, b, dimdestinationrect, objRightText)
@@ -856,7 +856,7 @@ Public Class cUtils
 
             Dim objRightText As New StringFormat
             Dim objSmallFont As Font = cFonts.GetFont(objFont.Name, 10, FontStyle.Regular)
-            objRightText.Alignment = StringAlignment.Near
+            objRightText.Alignment = StringAlignment.Far
             objRightText.LineAlignment = StringAlignment.Center
 
             e.DrawString(szBottomRight, objSmallFont, b, dimdestinationrect, objRightText)
