@@ -84,8 +84,8 @@ Namespace Tests
         Public Sub CalendarShowsTheCountOfADay()
             Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
                 Dim p = DayPoint(cal, New Date(2026, 12, 9))
-                ' The count is written small along the bottom of the day, from its left edge.
-                Dim r As New Rectangle(p.X - 48, p.Y, 30, 20)
+                ' The count is written small at the bottom right of the day.
+                Dim r As New Rectangle(p.X + 18, p.Y, 30, 20)
                 Dim before As Integer
                 Using bmp = H.Snap(cal)
                     before = H.Dark(bmp, r)
