@@ -1,0 +1,164 @@
+Imports System.Reflection
+Imports CustomControl
+Imports Xunit
+
+Namespace Tests
+    Public Class OnScreenKeyboardTests
+        Implements IDisposable
+
+        Private ReadOnly m_frmHost As New Form With {.ClientSize = New Size(700, 300)}
+        Private ReadOnly m_txtEdit As New TextBox With {.Width = 300}
+        Private ReadOnly m_objKeyboard As New OnScreenKeyboard With {.Top = 40, .Size = New Size(650, 200), .BeepDisabled = True}
+
+        Public Sub New()
+            m_frmHost.Controls.Add(m_txtEdit)
+            m_frmHost.Controls.Add(m_objKeyboard)
+            m_objKeyboard.FocusControl = m_txtEdit
+            m_frmHost.Show()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            m_frmHost.Dispose()
+        End Sub
+
+        ''' <summary>Presses the key whose caption (unshifted character) is szKey through the keyboard's own mouse input.</summary>
+        Friend Shared Sub Press(objKeyboard As OnScreenKeyboard, szKey As String)
+            Dim arrKeys = CType(GetType(OnScreenKeyboard).GetField("m_arrKeys", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(objKeyboard), ArrayList)
+            Dim objKey = arrKeys.Cast(Of OnScreenKeyboard.cKey)().First(Function(k) k.szKeyText = szKey)
+            Dim ptCentre As New Point(objKey.ButtonRect.X + objKey.ButtonRect.Width \ 2, objKey.ButtonRect.Y + objKey.ButtonRect.Height \ 2)
+            Dim e As New MouseEventArgs(MouseButtons.Left, 1, ptCentre.X, ptCentre.Y, 0)
+            For Each szMethod In {"OnMouseDown", "OnMouseUp"}
+                GetType(Control).GetMethod(szMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(objKeyboard, New Object() {e})
+            Next
+        End Sub
+
+        Private Sub Type(ParamArray arrKeys As String())
+            For Each szKey In arrKeys
+                Press(m_objKeyboard, szKey)
+            Next
+        End Sub
+
+        <Fact>
+        Public Sub KeysTypeAtTheCaretAndBackRemovesTheCharBeforeIt()
+            m_txtEdit.Text = "ac"
+            m_txtEdit.Select(1, 0)
+            Type("b", "Space")
+            Assert.Equal("ab c", m_txtEdit.Text)
+            Type("Back")
+            Assert.Equal("abc", m_txtEdit.Text)
+            Assert.Equal(2, m_txtEdit.SelectionStart)
+        End Sub
+
+        <Theory>
+        <InlineData(False, "Aa!1")>
+        <InlineData(True, "Aa11")>
+        Public Sub ShiftLastsOneKeyAndShiftsDigitsUnlessDontShiftNumbers(bDontShiftNumbers As Boolean, szExpected As String)
+            m_objKeyboard.DontShiftNumbers = bDontShiftNumbers
+            Type("Shift", "a", "a", "Shift", "1", "1")
+            Assert.Equal(szExpected, m_txtEdit.Text)
+        End Sub
+
+        <Fact>
+        Public Sub CapsLockStaysOnAndShiftTurnsItBackForOneLetter()
+            Type("Caps", "a", "b", "Shift", "c", "1", "Caps", "d")
+            Assert.Equal("ABc1d", m_txtEdit.Text)
+            Assert.False(m_objKeyboard.CapsLock)
+        End Sub
+
+        <Fact>
+        Public Sub MaxCharsStopsTypingButLetsASelectionBeReplaced()
+            m_objKeyboard.MaxChars = 2
+            Type("a", "b", "c")
+            Assert.Equal("ab", m_txtEdit.Text)
+            m_txtEdit.Select(0, 1)
+            Type("x")
+            Assert.Equal("xb", m_txtEdit.Text)
+        End Sub
+
+        <Fact>
+        Public Sub AddEuroGivesAEuroKey()
+            m_objKeyboard.AddEuro()
+            Type("€", "1", "Back")
+            Assert.Equal("€", m_txtEdit.Text)
+        End Sub
+
+        <Fact>
+        Public Sub ArrowPadMovesTheCaretOfTheTextBox()
+            Dim objPad As New OnScreenKeyboard With {.ArrowKeys = True, .Top = 250, .Size = New Size(170, 108), .BeepDisabled = True, .FocusControl = m_txtEdit}
+            m_frmHost.Controls.Add(objPad)
+            m_txtEdit.Multiline = True
+            m_txtEdit.Height = 60
+            m_txtEdit.Text = "abc" & vbCrLf & "de"
+            m_txtEdit.Select(m_txtEdit.TextLength, 0)
+            Press(objPad, ChrW(&H2190))         ' left: d|e
+            Press(objPad, ChrW(&H2191))         ' up:   a|bc
+            Type("x")
+            Press(objPad, "End")
+            Type("y")
+            Press(objPad, "Home")
+            Type("z")
+            Press(objPad, ChrW(&H2193))         ' down: |de
+            Press(objPad, ChrW(&H2192))
+            Type("w")
+            Assert.Equal("zaxbcy" & vbCrLf & "dew", m_txtEdit.Text)
+        End Sub
+
+        <Theory>
+        <InlineData(False, "OnButton Enter OnButtonEnter AfterOnButton", "")>
+        <InlineData(True, "OnButton Enter AfterOnButton", vbCrLf)>
+        Public Sub EnterRaisesOnButtonEnterUnlessMultiLine(bMultiLine As Boolean, szEvents As String, szText As String)
+            Dim arrSeen As New List(Of String)
+            m_objKeyboard.MultiLine = bMultiLine
+            m_txtEdit.Multiline = bMultiLine
+            AddHandler m_objKeyboard.OnButton, Sub(s, e) arrSeen.Add("OnButton " & e.ButtonText)
+            AddHandler m_objKeyboard.OnButtonEnter, Sub(s, e) arrSeen.Add("OnButtonEnter")
+            AddHandler m_objKeyboard.AfterOnButton, Sub(s, e) arrSeen.Add("AfterOnButton")
+            Type("Enter")
+            Assert.Equal(szEvents, String.Join(" ", arrSeen))
+            Assert.Equal(szText, m_txtEdit.Text)
+        End Sub
+
+        <Fact>
+        Public Sub UserKeyIsHiddenUntilItHasACaptionAndTypesNothing()
+            Dim arrSeen As New List(Of OnScreenKeyboard.OnButtonEventArgs)
+            AddHandler m_objKeyboard.OnButton, Sub(s, e) arrSeen.Add(e)
+            Type("")
+            Assert.Empty(arrSeen)
+            m_objKeyboard.UserKey1 = "Messages"
+            Type("Messages")
+            m_objKeyboard.InitKey(7, 4, "Done", OnScreenKeyboard.eKeyTypes.eUserKey1)
+            Type("Done")
+            Assert.Equal({"Messages", "Done"}, arrSeen.Select(Function(e) e.ButtonText))
+            Assert.True(arrSeen.All(Function(e) e.ButtonKey.IsUserKey))
+            Assert.Equal("", m_txtEdit.Text)
+        End Sub
+
+        ''' <summary>A list like RoundedListview: searches on OnKeyPress, scrolls on ProcessCmdKey.</summary>
+        Private Class KeyList
+            Inherits Control
+            Public szSeen As String = ""
+            Protected Overrides Sub OnKeyPress(e As KeyPressEventArgs)
+                MyBase.OnKeyPress(e)
+                szSeen &= If(e.KeyChar = ChrW(8), "<back>", e.KeyChar.ToString())
+                e.Handled = True
+            End Sub
+            Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+                If keyData = Keys.Down Then szSeen &= "<down>" : Return True
+                Return MyBase.ProcessCmdKey(msg, keyData)
+            End Function
+        End Class
+
+        <Fact>
+        Public Sub AnotherControlGetsTheKeysThroughItsOwnKeyHandling()
+            Dim objList As New KeyList With {.Top = 250}
+            m_frmHost.Controls.Add(objList)
+            m_objKeyboard.FocusControl = Nothing
+            m_objKeyboard.FocusHandle = objList.Handle
+            Dim objPad As New OnScreenKeyboard With {.ArrowKeys = True, .Size = New Size(170, 108), .BeepDisabled = True, .FocusControl = objList}
+            Type("Shift", "b", "Back")
+            Press(objPad, ChrW(&H2193))
+            Assert.Equal("B<back><down>", objList.szSeen)
+            Assert.Equal("", m_txtEdit.Text)
+        End Sub
+    End Class
+End Namespace
