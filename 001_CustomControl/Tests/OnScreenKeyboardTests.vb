@@ -161,4 +161,87 @@ Namespace Tests
             Assert.Equal("", m_txtEdit.Text)
         End Sub
     End Class
+
+    ''' <summary>frmPopupKeyboard: the keyboard dialog that edits a TextBox and copies the text back on OK.</summary>
+    Public Class PopupKeyboardTests
+
+        Private Shared Function NewPopup(txtTarget As TextBox) As frmPopupKeyboard
+            Return New frmPopupKeyboard(txtTarget, Color.Navy, Color.Blue, Color.LightGray, Color.White, fsButton.Themes.SoftTouch,
+                                        True, 0, False, "Name", Color.Black, frmPopupKeyboard.enumLookAndFeel.eStandard)
+        End Function
+
+        Private Shared Function Keyboard(frm As Form) As OnScreenKeyboard
+            Return CType(frm.Controls("InputKeyboard1"), OnScreenKeyboard)
+        End Function
+
+        ''' <summary>A left click as the window gets it: button down, then up (which makes the Click).</summary>
+        Private Shared Sub Click(ctl As Control)
+            Dim lParam As New IntPtr((10 << 16) Or 10)
+            ctl.WindowTarget.OnMessage(Message.Create(ctl.Handle, &H201, New IntPtr(1), lParam))
+            ctl.WindowTarget.OnMessage(Message.Create(ctl.Handle, &H202, IntPtr.Zero, lParam))
+        End Sub
+
+        ''' <summary>ShowDialog, ended with Abort after 10 s should the dialog not close itself.</summary>
+        Private Shared Sub ShowGuarded(frm As frmPopupKeyboard)
+            Using tmrGuard As New Timer With {.Interval = 10000}
+                AddHandler tmrGuard.Tick, Sub() frm.DialogResult = DialogResult.Abort
+                tmrGuard.Start()
+                frm.ShowDialog()
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub EnterClosesWithOkAndGivesTheTextToTheControl()
+            Using txtTarget As New TextBox With {.Text = "old"}, frm = NewPopup(txtTarget)
+                AddHandler frm.Shown, Sub()
+                                          frm.Text = ""
+                                          For Each szKey In {"Shift", "o", "k", "Enter"}
+                                              OnScreenKeyboardTests.Press(Keyboard(frm), szKey)
+                                          Next
+                                      End Sub
+                ShowGuarded(frm)
+                Assert.Equal(DialogResult.OK, frm.DialogResult)
+                Assert.Equal("Ok", txtTarget.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ExitButtonClosesWithCancelAndLeavesTheControl()
+            Using txtTarget As New TextBox With {.Text = "old"}, frm = NewPopup(txtTarget)
+                AddHandler frm.Shown, Sub()
+                                          OnScreenKeyboardTests.Press(Keyboard(frm), "x")
+                                          Click(frm.Controls("btnExit"))
+                                      End Sub
+                ShowGuarded(frm)
+                Assert.Equal(DialogResult.Cancel, frm.DialogResult)
+                Assert.Equal("old", txtTarget.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub UserKeyOffersTheMessagesAndThePickedOneClosesWithOk()
+            Using txtTarget As New TextBox, frm = NewPopup(txtTarget), tmrPick As New Timer With {.Interval = 200}
+                frm.AddMessage("Table ready")
+                frm.AddMessage("Call back")
+                Dim szTitle As String = Nothing
+                ' The message list is a modal frmSelectItem: pick its second row and press its OK.
+                AddHandler tmrPick.Tick, Sub()
+                                             Dim frmSelect = Application.OpenForms.OfType(Of frmSelectItem)().FirstOrDefault()
+                                             If frmSelect Is Nothing Then Return
+                                             tmrPick.Stop()
+                                             szTitle = frmSelect.Title
+                                             CType(frmSelect.Controls("RoundedListview1"), RoundedListview).SelectedIndex = 1
+                                             frmSelect.CloseForm(DialogResult.OK)
+                                         End Sub
+                AddHandler frm.Shown, Sub()
+                                          tmrPick.Start()
+                                          OnScreenKeyboardTests.Press(Keyboard(frm), "Messages")
+                                      End Sub
+                ShowGuarded(frm)
+                Assert.Equal("Select Message", szTitle)
+                Assert.Equal(DialogResult.OK, frm.DialogResult)
+                Assert.Equal("Call back", frm.Text)
+            End Using
+        End Sub
+    End Class
 End Namespace
