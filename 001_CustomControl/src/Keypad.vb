@@ -166,6 +166,8 @@ Public Class Keypad
 
     ''' <summary>
     ''' The control whose Text shows the entry (masked when Password). Nothing shows it nowhere.
+    ''' Its text is left as it is until the entry changes, so a dialog can show the old value there
+    ''' and read it back when nothing was typed.
     ''' </summary>
     Public Property DisplayControl() As Control
         Get
@@ -173,7 +175,6 @@ Public Class Keypad
         End Get
         Set(ByVal value As Control)
             m_objDisplay = value
-            UpdateDisplay()
         End Set
     End Property
 
@@ -623,8 +624,9 @@ Public Class Keypad
 
     Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
         ' The off-screen buffer paints the whole background, so the base paint is only needed
-        ' without it.
-        If Not m_bUseDoubleBuffer Then
+        ' without it, or when the pad is transparent: then the base paints what the parent shows
+        ' there, and the buffer, left clear between the keys, is drawn over it.
+        If Not m_bUseDoubleBuffer OrElse BackColor = Color.Transparent Then
             MyBase.OnPaintBackground(e)
         End If
     End Sub

@@ -6,8 +6,8 @@ Namespace CustomControl
 Public Class frmPopupMessage
     Inherits System.Windows.Forms.Form
 #Region "Private Properties"
-    Private m_szTitle As String
-    Private m_szPrompt As String
+    Private m_szTitle As String = String.Empty
+    Private m_szPrompt As String = String.Empty
     Private m_yScale As Integer = 1
     Private WithEvents m_Timer As New Timer
     Private m_Colour1 As Color
