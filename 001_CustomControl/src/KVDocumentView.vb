@@ -2176,6 +2176,8 @@ Public Class KVDocumentView
                     ' The start column never goes below 0.
                     If Me.m_iStartCol < 0 Then Me.m_iStartCol = 0
                 Case cScrollBlock.eNumType.eScrollRight
+                    ' The start column stops at the last page, as for a single press.
+                    If Me.m_iStartCol < (Me.m_iMaxCols + 1 - Me.m_iItemsInView) Then Me.m_iStartCol += 1
             End Select
 
             If Not Me.m_arrScrollBlocks Is Nothing AndAlso Me.m_arrScrollBlocks.Length > 0 Then
