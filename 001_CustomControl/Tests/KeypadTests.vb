@@ -174,12 +174,19 @@ Namespace Tests
             Return New frmPopupKeypad(txt, iDp, Color.DarkBlue, Color.Blue, Color.SteelBlue, Color.White, fsButton.Themes.LiquidChromeXP, True, "Arial", 12, FontStyle.Regular, Color.White, False)
         End Function
 
+        ''' <summary>
+        ''' The dialog starts with the text box's text (empty for "0"); typing replaces it, and Enter
+        ''' with nothing typed hands it back.
+        ''' </summary>
         <Theory>
-        <InlineData(False, 0, "12.5", "125")>
-        <InlineData(True, 2, "3.4", "3.40")>
-        <InlineData(True, 0, "42", "42")>
-        Public Sub PopupKeypadReturnsTheEntryOnEnter(ByVal bFormat As Boolean, ByVal iDp As Integer, ByVal szKeys As String, ByVal szExpected As String)
-            Using txt As New TextBox() With {.Text = "0"}, frm As frmPopupKeypad = NewPopupKeypad(txt, iDp)
+        <InlineData("0", False, 0, "12.5", "125")>
+        <InlineData("0", True, 2, "3.4", "3.40")>
+        <InlineData("0", True, 0, "42", "42")>
+        <InlineData("7.5", False, 2, "", "7.5")>
+        <InlineData("7.5", True, 2, "", "7.50")>
+        <InlineData("7.5", False, 2, "6", "6")>
+        Public Sub PopupKeypadReturnsTheEntryOnEnter(ByVal szStart As String, ByVal bFormat As Boolean, ByVal iDp As Integer, ByVal szKeys As String, ByVal szExpected As String)
+            Using txt As New TextBox() With {.Text = szStart}, frm As frmPopupKeypad = NewPopupKeypad(txt, iDp)
                 frm.FormatAsValue = bFormat
                 For Each c As Char In szKeys & "E"
                     Press(PadOf(frm), c)
