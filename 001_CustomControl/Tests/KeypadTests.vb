@@ -156,6 +156,36 @@ Namespace Tests
             End Using
         End Sub
 
+        ''' <summary>
+        ''' WantABCText writes the phone letters in the lower part of the digit keys 2 to 9 only.
+        ''' </summary>
+        <Theory>
+        <InlineData("2"c, True)>
+        <InlineData("1"c, False)>
+        Public Sub WantABCTextWritesTheLettersUnderTheDigits(ByVal cKey As Char, ByVal bLetters As Boolean)
+            Using lbl As New Label(), pad As PressableKeypad = NewPad(lbl, False)
+                Dim p As Point = StandardKeyAt(cKey)
+                Dim r As Rectangle = pad(p.X, p.Y).m_rect
+                Dim rLower As New Rectangle(r.X, r.Y + r.Height \ 2, r.Width, r.Height \ 2)
+                Dim fnLower As Func(Of List(Of Integer)) =
+                    Function()
+                        Dim arr As New List(Of Integer)
+                        Using bmp As New Bitmap(pad.Width, pad.Height)
+                            pad.DrawToBitmap(bmp, New Rectangle(0, 0, pad.Width, pad.Height))
+                            For y As Integer = rLower.Top To rLower.Bottom - 1
+                                For x As Integer = rLower.Left To rLower.Right - 1
+                                    arr.Add(bmp.GetPixel(x, y).ToArgb())
+                                Next
+                            Next
+                        End Using
+                        Return arr
+                    End Function
+                Dim arrPlain As List(Of Integer) = fnLower()
+                pad.WantABCText = True
+                Assert.Equal(bLetters, Not arrPlain.SequenceEqual(fnLower()))
+            End Using
+        End Sub
+
         ''' <summary>frmPopupKeypad's pad, found among its controls.</summary>
         Private Shared Function PadOf(ByVal frm As Form) As Keypad
             Return frm.Controls.OfType(Of Keypad)().Single()

@@ -127,7 +127,6 @@ Public Class Keypad
             Return m_iCols
         End Get
         Set(ByVal value As Integer)
-            If value < 1 Then value = 1
             If m_iCols <> value Then
                 m_iCols = value
                 LayoutKeys()
@@ -140,7 +139,6 @@ Public Class Keypad
             Return m_iRows
         End Get
         Set(ByVal value As Integer)
-            If value < 1 Then value = 1
             If m_iRows <> value Then
                 m_iRows = value
                 LayoutKeys()
@@ -156,7 +154,6 @@ Public Class Keypad
             Return m_iDecimalPlaces
         End Get
         Set(ByVal value As Integer)
-            If value < 0 Then value = 0
             If m_iDecimalPlaces <> value Then
                 m_iDecimalPlaces = value
                 Invalidate()
@@ -339,7 +336,6 @@ Public Class Keypad
         objKey.objImage = objImage
         objKey.eImagePos = eImagePos
         objKey.bSizeToFit = bSizeToFit
-        If iColSpan < 1 Then iColSpan = 1
         objKey.iColSpan = iColSpan
         objKey.szBottomText = If(szBottomText, String.Empty)
         objKey.objFont = objFont
