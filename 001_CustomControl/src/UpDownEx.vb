@@ -300,11 +300,10 @@ Public Class UpDownEx
     Private Sub InvalidateTextRegion()
         Dim objRect As New Rectangle
         objRect.X = 0
-        objRect.Y = m_iOriginalHeight
+        objRect.Y = 0
         objRect.Width = Me.Width
-        ' Height works out to minus m_iOriginalHeight: 40 gives 40 - 80 = -40. The rectangle's
-        ' Bottom is therefore 0 and its Top is m_iOriginalHeight.
-        objRect.Height = m_iOriginalHeight - (m_iOriginalHeight * 2)
+        ' The closed area, from the top down to the closed height.
+        objRect.Height = m_iOriginalHeight
         Me.Invalidate(objRect)
     End Sub
     Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
@@ -885,10 +884,10 @@ Public Class UpDownEx
                         Threading.Thread.Sleep(0)
                         Dim iNewMaxDropItems As Integer = 0
 
-                        iBottom = m_iOriginalHeight
+                        iBottom = Me.Top + m_iOriginalHeight
                         ' Counts how many rows fit below the closed row inside the parent. With a
-                        ' 40 high row and iParentHeight 300, counting stops once (n + 1) * 40
-                        ' passes 300, which gives 6.
+                        ' 40 high row at Top 0 and iParentHeight 300, counting stops once (n + 1) *
+                        ' 40 passes 300, which gives 6.
                         For iItem As Integer = 1 To MaxDropItems
                             iBottom += m_iOriginalHeight
                             If iBottom > iParentHeight Then Exit For
