@@ -244,4 +244,41 @@ Namespace Tests
             End Using
         End Sub
     End Class
+
+    ''' <summary>frmPopupKeyboardV2: the keyboard that slides up under the first form and types into an InputBox.</summary>
+    Public Class PopupKeyboardV2Tests
+
+        Private Shared Sub PumpUntil(fnDone As Func(Of Boolean))
+            Dim dtEnd As Date = Now.AddSeconds(10)
+            While Not fnDone() AndAlso Now < dtEnd
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+        End Sub
+
+        <Fact>
+        Public Sub KeysGoIntoTheInputBoxAndEnterEndsWithOnDialogClose()
+            Using frmHost As New Form With {.ClientSize = New Size(800, 400)}, objInput As New InputBox
+                frmHost.Controls.Add(objInput)
+                frmHost.Show()
+                Using frm As New frmPopupKeyboardV2(objInput, Color.Navy, Color.Blue, Color.LightGray, Color.White, fsButton.Themes.SoftTouch,
+                                                    True, 0, False, "", Color.Black, frmPopupKeyboardV2.enumLookAndFeel.eStandard)
+                    Dim bClosed As Boolean = False
+                    AddHandler frm.OnDialogClose, Sub() bClosed = True
+                    frm.ShowDialog()
+                    ' Wait until it has slid up (in steps of 4) to the bottom of the host form.
+                    PumpUntil(Function() frm.Top <= frmHost.Bottom - frm.Height + 4)
+                    Dim objKeyboard = CType(frm.Controls("InputKeyboard1"), OnScreenKeyboard)
+                    For Each szKey In {"c", "Back", "d", "e"}
+                        OnScreenKeyboardTests.Press(objKeyboard, szKey)
+                    Next
+                    Assert.Equal("de", objInput.TextControl.Text)
+                    OnScreenKeyboardTests.Press(objKeyboard, "Enter")
+                    PumpUntil(Function() bClosed)
+                    Assert.True(bClosed)
+                    Assert.Equal(DialogResult.OK, frm.DialogResult)
+                End Using
+            End Using
+        End Sub
+    End Class
 End Namespace
