@@ -6,7 +6,8 @@ Namespace Example
     ''' <summary>
     ''' The library's start: hosts the control or dialog of CustomControl named on the command line.
     ''' A Form is shown as it is; a control is docked in a plain Form. With no name it lists what it can host.
-    ''' A dialog that takes arguments gets plain ones: empty text, zero, the control colour, now, a new TextBox, Nothing.
+    ''' A dialog is made with its fullest constructor and plain arguments: its own parameter names as text, zero, a 12 pt size,
+    ''' the control colours, now, a new TextBox, Nothing.
     ''' </summary>
     Public Module Program
         <STAThread>
@@ -25,7 +26,7 @@ Namespace Example
                 Return 1
             End If
             Application.EnableVisualStyles()
-            Dim ctor = found.GetConstructors().OrderBy(Function(c) c.GetParameters().Length).First()
+            Dim ctor = found.GetConstructors().OrderByDescending(Function(c) c.GetParameters().Length).First()
             Dim shown = CType(ctor.Invoke(ctor.GetParameters().Select(AddressOf PlainValue).ToArray()), Control)
             Dim host = TryCast(shown, Form)
             If host Is Nothing Then
@@ -41,7 +42,9 @@ Namespace Example
         End Function
 
         Private Function PlainValue(p As Reflection.ParameterInfo) As Object
-            If p.ParameterType Is GetType(String) Then Return ""
+            If p.ParameterType Is GetType(String) Then Return System.Text.RegularExpressions.Regex.Replace(p.Name, "^[a-z]+", "")
+            If p.ParameterType Is GetType(Single) Then Return 12.0F
+            If p.ParameterType Is GetType(Color) AndAlso (p.Name.ToLower().Contains("text") OrElse p.Name.ToLower().Contains("prompt")) Then Return SystemColors.ControlText
             If p.ParameterType Is GetType(Color) Then Return SystemColors.Control
             If p.ParameterType Is GetType(Date) Then Return Date.Now
             If p.ParameterType.IsValueType Then Return Activator.CreateInstance(p.ParameterType)
