@@ -5,9 +5,9 @@ Imports System.Windows.Forms
 Namespace Example
     ''' <summary>
     ''' The library's start: hosts the control or dialog of CustomControl named on the command line.
-    ''' A Form is shown as it is; a control is docked in a plain Form. With no name it lists what it can host.
+    ''' A dialog is shown as it is over a plain main Form; a control is docked in that Form. With no name it lists what it can host.
     ''' A dialog is made with its fullest constructor and plain arguments: its own parameter names as text, zero, a 12 pt size,
-    ''' the control colours, now, a new TextBox, Nothing.
+    ''' the control colours, now, a new TextBox or InputBox, Nothing.
     ''' </summary>
     Public Module Program
         <STAThread>
@@ -26,19 +26,26 @@ Namespace Example
                 Return 1
             End If
             Application.EnableVisualStyles()
-            Dim ctor = found.GetConstructors().OrderByDescending(Function(c) c.GetParameters().Length).First()
-            Dim shown = CType(ctor.Invoke(ctor.GetParameters().Select(AddressOf PlainValue).ToArray()), Control)
-            Dim host = TryCast(shown, Form)
-            If host Is Nothing Then
-                host = New Form() With {.ClientSize = New Size(800, 600)}
+            Dim host As New Form() With {.ClientSize = New Size(800, 600), .Text = found.Name,
+                                         .StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0)}
+            If GetType(Form).IsAssignableFrom(found) Then
+                ' A dialog opens over the program's main window, as in a till program.
+                AddHandler host.Shown, Sub()
+                                           CType(Make(found), Form).ShowDialog(host)
+                                           host.Close()
+                                       End Sub
+            Else
+                Dim shown = Make(found)
                 shown.Dock = DockStyle.Fill
                 host.Controls.Add(shown)
             End If
-            host.Text = found.Name
-            host.StartPosition = FormStartPosition.Manual
-            host.Location = New Point(0, 0)
             Application.Run(host)
             Return 0
+        End Function
+
+        Private Function Make(found As Type) As Control
+            Dim ctor = found.GetConstructors().OrderByDescending(Function(c) c.GetParameters().Length).First()
+            Return CType(ctor.Invoke(ctor.GetParameters().Select(AddressOf PlainValue).ToArray()), Control)
         End Function
 
         Private Function PlainValue(p As Reflection.ParameterInfo) As Object
@@ -48,7 +55,7 @@ Namespace Example
             If p.ParameterType Is GetType(Color) Then Return SystemColors.Control
             If p.ParameterType Is GetType(Date) Then Return Date.Now
             If p.ParameterType.IsValueType Then Return Activator.CreateInstance(p.ParameterType)
-            If p.ParameterType Is GetType(TextBox) Then Return New TextBox()
+            If p.ParameterType Is GetType(TextBox) OrElse p.ParameterType Is GetType(CustomControl.InputBox) Then Return Activator.CreateInstance(p.ParameterType)
             Return Nothing
         End Function
     End Module
