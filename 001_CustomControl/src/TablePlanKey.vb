@@ -43,7 +43,11 @@ Public Class TablePlanKey
     Dim m_cHilightBackColour As Color = Color.White
     Dim m_szToggleOn As String
     Dim m_szToggleOff As String
-    Dim m_szKeySize As Integer = 70
+    ''' <summary>
+    ''' The scroll key width that Resize caps to the height available.
+    ''' </summary>
+    Private Const DEFAULT_KEYSIZE As Integer = 70
+    Dim m_szKeySize As Integer = DEFAULT_KEYSIZE
     Private m_Theme As fsButton.Themes = fsButton.Themes.SoftTouch
     Dim m_bShowScrollKeys As Boolean = True
     Dim m_szSearchChars As String = ""
@@ -202,6 +206,8 @@ Public Class TablePlanKey
         Set(value As Boolean)
             If m_bShowInfo <> value Then
                 m_bShowInfo = value
+                ' The legend takes another layout beside the list.
+                CalcRects()
                 SafeInvalidate()
             End If
 
@@ -522,6 +528,8 @@ Public Class TablePlanKey
         Set(value As Integer)
             If value <> m_iTitleHeaderHeight Then
                 m_iTitleHeaderHeight = value
+                ' The legend starts below the title band.
+                CalcRects()
                 SafeInvalidate()
             End If
         End Set
@@ -995,7 +1003,7 @@ Public Class TablePlanKey
                     For i = 0 To m_arrCols(iRows).lSize.Length - 1
                         Dim bToggle As Boolean = False
                         If Not m_arrCols(iRows).bToggleCol Is Nothing Then
-                            If m_arrCols(iRows).bToggleCol(i) = True Then
+                            If i < m_arrCols(iRows).bToggleCol.Length AndAlso m_arrCols(iRows).bToggleCol(i) = True Then
                                 bToggle = True
                             End If
                         End If
@@ -1285,8 +1293,8 @@ Public Class TablePlanKey
                         lWidth = m_arrCols(0).lSize(y)
                         ' The width of a header key that would run past the list's right limit is
                         ' trimmed so it stops at that limit.
-                        If X1 + m_arrCols(0).lSize(y) > Me.Width - m_szKeySize - lX Then
-                            lWidth = Me.Width - m_szKeySize - lX - X1
+                        If X1 + m_arrCols(0).lSize(y) > Me.Width - m_szKeySize Then
+                            lWidth = Me.Width - m_szKeySize - X1
                         End If
                         ' Header keys are stored under the names "7", "8" and up, one per column.
                         ' Names "1" and "2" stay free for the scroll keys. Column index 0 becomes
@@ -1305,9 +1313,8 @@ Public Class TablePlanKey
                         objKey.fsTheme = m_Theme
                         objKey.bVisible = True
                         objKey.ixPos = X1
-                        ' Header keys are drawn from the top of the control, across the title
-                        ' band.
-                        objKey.iyPos = 0
+                        ' Header keys sit just below the title band, above the list.
+                        objKey.iyPos = m_iTitleHeaderHeight
                         objKey.iHeight = m_iHeaderHeight
 
                         objKey.iWidth = lWidth
@@ -1440,6 +1447,7 @@ Public Class TablePlanKey
                         ' stored nor drawn. m_iItemsInView therefore counts only fully drawn
                         ' items, and the scroll and page methods rely on that count.
                         If y2 + lSlotCount.Height > Me.Height - iHdrY * 2 Then Exit For
+                        lSlotCount.x = iHdrX
                         lSlotCount.y = y2
                         lSlotCount.ItemIndex = x
                         m_collSlots.Add(lSlotCount, CStr(l))
@@ -1723,11 +1731,10 @@ Public Class TablePlanKey
                             End If
                         End If
                     Next
-                    ' Keys are looked up by their number as text, so only key names from 1 up to
-                    ' the current key count are tested here.
-                    For y = 1 To m_CollKeys.Count
-                        Dim szKey As String
-                        szKey = y
+                    ' Keys are stored by their number as text: "1" and "2" scroll, "7" and up are
+                    ' the column headers.
+                    For Each szKey As String In m_CollKeys.Keys
+                        y = CInt(szKey)
                         If m_CollKeys.ContainsKey(szKey) Then
                             Dim objKey As CustomJournalKey = m_CollKeys.Item(szKey)
                             If e.X > objKey.ixPos And e.X < objKey.ixPos + objKey.iWidth And e.Y > objKey.iyPos And e.Y < objKey.iyPos + objKey.iHeight Then
@@ -2017,7 +2024,8 @@ Public Class TablePlanKey
         Dim iHeight As Single
         iHeight = (Me.Height - m_iTitleHeaderHeight) / 2
         ' The scroll key size is capped at half the height below the title band. Height 130 with a
-        ' title of 30 gives 50. It is never raised again here when the control grows.
+        ' title of 30 gives 50, and a control that grows again gets the default size back.
+        m_szKeySize = DEFAULT_KEYSIZE
         If iHeight < m_szKeySize Then m_szKeySize = CInt(iHeight)
     End Sub
 
