@@ -99,6 +99,7 @@ Public Class TablePlanKey
         Set(value As Color)
             If m_objTableStatus_InUse <> value Then
                 m_objTableStatus_InUse = value
+                CalcRects()
                 SafeInvalidate()
             End If
         End Set
@@ -112,6 +113,7 @@ Public Class TablePlanKey
         Set(value As Color)
             If m_objTableStatus_BillPrinted <> value Then
                 m_objTableStatus_BillPrinted = value
+                CalcRects()
                 SafeInvalidate()
             End If
         End Set
@@ -125,6 +127,7 @@ Public Class TablePlanKey
         Set(value As Color)
             If m_objTableStatus_NotOpen <> value Then
                 m_objTableStatus_NotOpen = value
+                CalcRects()
                 SafeInvalidate()
             End If
         End Set
@@ -138,6 +141,7 @@ Public Class TablePlanKey
         Set(value As Color)
             If m_objTableStatus_Stored <> value Then
                 m_objTableStatus_Stored = value
+                CalcRects()
                 SafeInvalidate()
             End If
         End Set
