@@ -262,6 +262,26 @@ Namespace Tests
             Assert.Same(objTerrace, objTable)
         End Sub
 
+        <Fact>
+        Public Sub ALevelPictureIsDrawnBehindItsTables()
+            Dim szApp As String = IO.Path.Combine(IO.Path.GetTempPath(), "tableplan" & Guid.NewGuid().ToString("N"))
+            IO.Directory.CreateDirectory(IO.Path.Combine(szApp, "Images", "TablePlan"))
+            Try
+                Using bmp As New Bitmap(40, 30)
+                    Using g As Graphics = Graphics.FromImage(bmp)
+                        g.Clear(Color.Red)
+                    End Using
+                    bmp.Save(IO.Path.Combine(szApp, "Images", "TablePlan", "floor.png"), Imaging.ImageFormat.Png)
+                End Using
+                m_objPlan.AddHeader(szApp, 1, 300, 400, "floor.png", "Ground", False)
+                Assert.Equal("R", Hue(PlanPixel(350, 250)))
+                Assert.Equal("W", Hue(PlanPixel(50, 70)))
+            Finally
+                m_objPlan.ClearHeaders()
+                IO.Directory.Delete(szApp, True)
+            End Try
+        End Sub
+
         <Theory>
         <InlineData(2, 4, 1)>
         <InlineData(4, 1, 2)>

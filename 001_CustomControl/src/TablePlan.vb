@@ -1137,8 +1137,8 @@ Partial Public Class TablePlan
     End Function
     ''' <summary>
     ''' One header per level, keyed CStr(level). An existing header is updated in place rather than
-    ''' replaced. "Images\TablePlan\" is appended directly, so szAppPath must end with a path
-    ''' separator.
+    ''' replaced. The background image is looked for in the folder Images/TablePlan under
+    ''' szAppPath.
     ''' </summary>
     Public Function AddHeader(ByVal szAppPath As String, ByVal iLevel As Integer, ByVal iScreenHeight As Integer, ByVal iScreenWidth As Integer, ByVal szBackImage As String, ByVal szDescription As String, ByVal bIgnoreTableReservations As Boolean) As cTablePlanHeadRec
         Dim szKey As String, objHead As cTablePlanHeadRec
@@ -1155,7 +1155,7 @@ Partial Public Class TablePlan
         objHead.BackImage = szBackImage
         objHead.Description = szDescription
         objHead.m_bIgnoreTableReservations = bIgnoreTableReservations
-        objHead.InitImage(szAppPath & "Images\TablePlan\")
+        objHead.InitImage(IO.Path.Combine(szAppPath, "Images", "TablePlan") & IO.Path.DirectorySeparatorChar)
         Return objHead
     End Function
     Default ReadOnly Property Header(ByVal llevel As Integer) As cTablePlanHeadRec
