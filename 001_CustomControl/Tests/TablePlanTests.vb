@@ -191,6 +191,15 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub InSetupModeThePlanShowsTheGridUnderItsTables()
+            m_objPlan.ProgramMode = True
+            m_objPlan.CurrentLevel = 1
+            Assert.Equal(Color.Black.ToArgb(), PlanPixel(10, 10).ToArgb())
+            Assert.True(SameColour(m_objPlan.BackColor, PlanPixel(15, 10)))
+            Assert.Equal("W", Hue(PlanPixel(51, 71)))
+        End Sub
+
+        <Fact>
         Public Sub InSetupModeDraggingATableMovesItOnTheGridAndRaisesTableChanged()
             Dim objChanged As TablePlanDetRec = Nothing
             AddHandler m_objPlan.TableChanged, Sub(s, e) objChanged = e.Table
