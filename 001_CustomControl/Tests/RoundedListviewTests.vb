@@ -8,7 +8,7 @@ Namespace Tests
     ''' <summary>
     ''' RoundedListview driven as a host would: columns and items through its public members, taps,
     ''' drags and keys through the control's own input methods, checked by its events, its state and
-    ''' the pixels it paints. Then frmSelectItem, the dialog built on it.
+    ''' the pixels it paints. Then frmSelectItem and SearchListView, built on it.
     ''' </summary>
     Public Class RoundedListviewTests
 
@@ -583,6 +583,88 @@ Namespace Tests
                 Paint(l).Dispose()
                 Tap(l, l.Width * 3 \ 4, l.Height - 30)
                 Assert.Equal(DialogResult.Cancel, f.DialogResult)
+                f.Close()
+            End Using
+        End Sub
+
+        '---------------------------------------------------------------- SearchListView
+
+        Private Shared Function Child(Of T)(o As Object, name As String) As T
+            Return CType(o.GetType().GetProperty(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).GetValue(o), T)
+        End Function
+
+        ''' <summary>Presses and releases the on-screen key showing szText.</summary>
+        Private Shared Sub TapKey(k As OnScreenKeyboard, szText As String)
+            For Each f In GetType(OnScreenKeyboard).GetFields(BindingFlags.NonPublic Or BindingFlags.Instance)
+                Dim keys = TryCast(f.GetValue(k), IEnumerable)
+                If keys Is Nothing OrElse TypeOf keys Is String Then Continue For
+                For Each o In keys
+                    Dim objKey = TryCast(o, OnScreenKeyboard.cKey)
+                    If objKey IsNot Nothing AndAlso objKey.szKeyText = szText Then
+                        Dim r As Rectangle = objKey.ButtonRect
+                        Tap(k, r.X + r.Width \ 2, r.Y + r.Height \ 2)
+                        Return
+                    End If
+                Next
+            Next
+            Throw New ArgumentException("no key " & szText)
+        End Sub
+
+        Private Shared Function NewSearch(f As Form) As SearchListView
+            Dim s As New SearchListView()
+            s.Size = New Size(600, 400)
+            f.Controls.Add(s)
+            s.BeepDisabled = True
+            s.ListControl.AddCol(1, 1, 100, StringAlignment.Near, "Code")
+            s.ListControl.AddCol(2, 1, 200, StringAlignment.Near, "Name")
+            For i As Integer = 0 To 9
+                s.ListControl.AddItem(NewItem(i.ToString("00"), Names(i), i))
+            Next
+            f.Show()
+            Application.DoEvents()
+            Return s
+        End Function
+
+        <Fact>
+        Public Sub SearchListViewSearchesWhatItsKeyboardTypesAndEnterReturnsThePick()
+            Using f As New Form() With {.ClientSize = New Size(600, 400)}
+                Dim s = NewSearch(f)
+                Dim k = Child(Of OnScreenKeyboard)(s, "InputKeyboard1")
+                Assert.False(k.Visible)
+                ' A tap on the search bar brings up the keyboard.
+                Call_(Child(Of Control)(s, "StatusBar1"), "OnClick", EventArgs.Empty)
+                Assert.True(k.Visible)
+                TapKey(k, "b")
+                TapKey(k, "l")
+                Assert.Equal("bl", s.ListControl.SearchChars)
+                Assert.Equal("Blueberry", CStr(s.SelectedItem()(2, 1)))
+                Dim picked As Item = Nothing
+                Dim bOsk As Boolean = False
+                AddHandler s.OnButtonEnter, Sub(sender, bOskPress, objItem)
+                                                picked = objItem
+                                                bOsk = bOskPress
+                                            End Sub
+                TapKey(k, "Enter")
+                Assert.Equal(3, CInt(picked.ItemData))
+                Assert.True(bOsk)
+                Assert.False(s.OSKPress)
+                ' Done puts the keyboard away.
+                TapKey(k, "Done")
+                Assert.False(k.Visible)
+                f.Close()
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub SearchListViewPassesOnADoubleClickedItem()
+            Using f As New Form() With {.ClientSize = New Size(600, 400)}
+                Dim s = NewSearch(f)
+                Dim l = s.ListControl
+                Paint(l).Dispose()
+                Dim got As ListArgs = Nothing
+                AddHandler s.OnItemDoubleClicked, Sub(sender, e) got = e
+                Call_(l, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 150, RowY(l, 2), 0))
+                Assert.Equal(2, CInt(got.Item.ItemData))
                 f.Close()
             End Using
         End Sub
