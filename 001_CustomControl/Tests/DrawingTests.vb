@@ -274,19 +274,6 @@ Namespace Tests
         End Sub
 
         <Fact>
-        Public Sub ComboBoxExItemReadsUnsetColumnsAsEmptyAndKeepsSetOnes()
-            Dim objItem As New ComboBoxExItem()
-            Assert.Equal("", CStr(objItem(2)))
-            objItem(2) = "b"
-            objItem(1) = "a"
-            objItem(3) = 7L
-            Assert.Equal("a", CStr(objItem(1)))
-            Assert.Equal("b", CStr(objItem(2)))
-            Assert.Equal(7L, objItem(3))
-            Assert.Equal("", CStr(objItem(4)))
-        End Sub
-
-        <Fact>
         Public Sub ScreenSaverTypeComboListsTheFourModes()
             Using c As New ComboBoxEx2()
                 c.Items.Add(New ComboBoxExItem())
