@@ -12,10 +12,6 @@ Namespace Tests
 
         '---------------------------------------------------------------- helpers
 
-        Private Shared Function Same(a As Color, b As Color) As Boolean
-            Return a.ToArgb() = b.ToArgb()
-        End Function
-
         ''' <summary>Calls a protected On... method of the control with e.</summary>
         Private Shared Sub Raise(c As Control, sMethod As String, e As EventArgs)
             c.GetType().GetMethod(sMethod, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {e.GetType()}, Nothing).Invoke(c, {e})
@@ -24,23 +20,6 @@ Namespace Tests
         Private Shared Function Args(x As Integer, y As Integer) As MouseEventArgs
             Return New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
         End Function
-
-        Private Shared Sub Down(c As Control, x As Integer, y As Integer)
-            Raise(c, "OnMouseDown", Args(x, y))
-        End Sub
-
-        Private Shared Sub Up(c As Control, x As Integer, y As Integer)
-            Raise(c, "OnMouseUp", Args(x, y))
-        End Sub
-
-        Private Shared Sub Move(c As Control, x As Integer, y As Integer)
-            Raise(c, "OnMouseMove", Args(x, y))
-        End Sub
-
-        Private Shared Sub Tap(c As Control, x As Integer, y As Integer)
-            Down(c, x, y)
-            Up(c, x, y)
-        End Sub
 
         ''' <summary>What the control paints, at its own size (the control sits at 0,0).</summary>
         Private Shared Function Paint(c As Control) As Bitmap
@@ -70,21 +49,6 @@ Namespace Tests
             Next
             Return n
         End Function
-
-        ''' <summary>Pumps messages until cond holds or ms have passed.</summary>
-        Private Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
-            Dim sw = Diagnostics.Stopwatch.StartNew()
-            Do While sw.ElapsedMilliseconds < ms
-                Application.DoEvents()
-                If cond() Then Return True
-                Threading.Thread.Sleep(10)
-            Loop
-            Return cond()
-        End Function
-
-        Private Shared Sub Pump(ms As Integer)
-            WaitFor(Function() False, ms)
-        End Sub
 
         '---------------------------------------------------------------- BitSelector
 

@@ -78,14 +78,6 @@ Namespace Tests
             Return New Rectangle(item.XPos + 1, item.YPos, 250, item.Height)
         End Function
 
-        Private Shared Sub Pump(ms As Integer)
-            Dim sw = Diagnostics.Stopwatch.StartNew()
-            Do While sw.ElapsedMilliseconds < ms
-                Application.DoEvents()
-                Threading.Thread.Sleep(10)
-            Loop
-        End Sub
-
         '---------------------------------------------------------------- lines
 
         <Fact>

@@ -46,17 +46,6 @@ Namespace Tests
             o.GetType().GetField(name, Flags).SetValue(o, value)
         End Sub
 
-        ''' <summary>Pumps messages until cond holds or ms have passed.</summary>
-        Friend Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
-            Dim sw = Diagnostics.Stopwatch.StartNew()
-            Do While sw.ElapsedMilliseconds < ms
-                Application.DoEvents()
-                If cond() Then Return True
-                Threading.Thread.Sleep(10)
-            Loop
-            Return cond()
-        End Function
-
         Friend Shared Function Snap(c As Control) As Bitmap
             Dim bmp As New Bitmap(c.Width, c.Height)
             c.DrawToBitmap(bmp, New Rectangle(0, 0, c.Width, c.Height))

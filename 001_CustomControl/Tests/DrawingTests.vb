@@ -13,10 +13,6 @@ Namespace Tests
 
         Private Shared ReadOnly Back As Color = Color.FromArgb(255, 0, 255)
 
-        Private Shared Function Same(a As Color, b As Color) As Boolean
-            Return a.ToArgb() = b.ToArgb()
-        End Function
-
         ''' <summary>Number of pixels of bmp that differ from c.</summary>
         Private Shared Function CountOther(bmp As Bitmap, c As Color) As Integer
             Dim n As Integer = 0
@@ -27,21 +23,6 @@ Namespace Tests
             Next
             Return n
         End Function
-
-        ''' <summary>Pumps messages until cond holds or ms have passed.</summary>
-        Private Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
-            Dim sw = Diagnostics.Stopwatch.StartNew()
-            Do While sw.ElapsedMilliseconds < ms
-                Application.DoEvents()
-                If cond() Then Return True
-                Threading.Thread.Sleep(10)
-            Loop
-            Return cond()
-        End Function
-
-        Private Shared Sub Pump(ms As Integer)
-            WaitFor(Function() False, ms)
-        End Sub
 
         '---------------------------------------------------------------- colour rules
 

@@ -121,14 +121,14 @@ Namespace Tests
             Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
                 Dim down = KeyPoint(cal, "DOWN")
                 Click(cal, down)
-                H.WaitFor(Function() False, 1200)
+                WaitFor(Function() False, 1200)
                 Assert.Equal(2, H.Field(Of Integer)(cal, "m_iStartRow"))
                 ' Held, the key repeats until the last appointment is at the top.
                 H.Mouse(cal, "OnMouseDown", down.X, down.Y)
-                Assert.True(H.WaitFor(Function() H.Field(Of Integer)(cal, "m_iStartRow") = 10, 4000), "held key repeats")
+                Assert.True(WaitFor(Function() H.Field(Of Integer)(cal, "m_iStartRow") = 10, 4000), "held key repeats")
                 H.Mouse(cal, "OnMouseUp", down.X, down.Y)
                 Click(cal, KeyPoint(cal, "UP"))
-                H.WaitFor(Function() False, 700)
+                WaitFor(Function() False, 700)
                 Assert.Equal(9, H.Field(Of Integer)(cal, "m_iStartRow"))
             End Using
         End Sub
@@ -258,7 +258,7 @@ Namespace Tests
                 Next
                 Dim szKeys = If(bManyRows, {"UP", "DOWN"}, New String() {}).Concat(If(bManyCols, {"LEFT", "RIGHT"}, New String() {})).ToArray()
                 ' The screen paints of a shown grid place its keys.
-                H.WaitFor(Function() szKeys.All(Function(k) bg.ClientRectangle.Contains(KeyPoint(bg, k))), 2000)
+                WaitFor(Function() szKeys.All(Function(k) bg.ClientRectangle.Contains(KeyPoint(bg, k))), 2000)
                 For Each szKey In szKeys
                     Dim p = KeyPoint(bg, szKey)
                     Assert.True(bg.ClientRectangle.Contains(p), szKey & " key inside the control at " & p.ToString())
@@ -266,7 +266,7 @@ Namespace Tests
                 Dim szScroll = If(bManyRows, "DOWN", "RIGHT")
                 Dim szField = If(bManyRows, "m_iStartRow", "m_iStartCol")
                 Click(bg, KeyPoint(bg, szScroll))
-                H.WaitFor(Function() False, 700)
+                WaitFor(Function() False, 700)
                 Assert.Equal(2, H.Field(Of Integer)(bg, szField))
                 Using bmp = H.Snap(bg)
                     ' The key is drawn where it is hit.
@@ -334,7 +334,7 @@ Namespace Tests
             Using host As New Form(), gv = NewGrid(host)
                 Click(gv, KeyPoint(gv, 2))                   ' down
                 Click(gv, KeyPoint(gv, 4))                   ' right
-                H.WaitFor(Function() False, 700)
+                WaitFor(Function() False, 700)
                 H.Snap(gv).Dispose()
                 Click(gv, CellPoint(1, 1))
                 Assert.Equal("2:2", gv.SeletedCell.Item)
@@ -433,15 +433,15 @@ Namespace Tests
                 Dim n As Integer = 0
                 AddHandler rv.OnScroll, Sub(o, e) n += 1
                 Click(rv, KeyPoint(rv, "2"))
-                H.WaitFor(Function() False, 700)
+                WaitFor(Function() False, 700)
                 Assert.Equal(2L, TopRow(rv))
                 Assert.True(n > 0, "OnScroll")
                 Dim down = KeyPoint(rv, "2")
                 H.Mouse(rv, "OnMouseDown", down.X, down.Y)
-                Assert.True(H.WaitFor(Function() TopRow(rv) >= 6, 3000), "held key repeats")
+                Assert.True(WaitFor(Function() TopRow(rv) >= 6, 3000), "held key repeats")
                 H.Mouse(rv, "OnMouseUp", down.X, down.Y)
                 Dim stopped = TopRow(rv)
-                H.WaitFor(Function() False, 700)
+                WaitFor(Function() False, 700)
                 Assert.Equal(stopped, TopRow(rv))
                 Click(rv, KeyPoint(rv, "1"))
                 Assert.Equal(stopped - 1, TopRow(rv))
@@ -499,7 +499,7 @@ Namespace Tests
                 Dim dragged = TopRow(rv)
                 Assert.True(dragged >= 4, "drag scrolled to " & dragged)
                 H.Mouse(rv, "OnMouseUp", 100, 100)
-                Assert.True(H.WaitFor(Function() TopRow(rv) > dragged, 2000), "coasts on after release")
+                Assert.True(WaitFor(Function() TopRow(rv) > dragged, 2000), "coasts on after release")
             End Using
         End Sub
 

@@ -29,23 +29,6 @@ Namespace Tests
             Return m.Invoke(c, args)
         End Function
 
-        Private Shared Function Mouse(x As Integer, y As Integer) As MouseEventArgs
-            Return New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
-        End Function
-
-        Private Shared Sub Down(c As Control, x As Integer, y As Integer)
-            Call_(c, "OnMouseDown", Mouse(x, y))
-        End Sub
-
-        Private Shared Sub Up(c As Control, x As Integer, y As Integer)
-            Call_(c, "OnMouseUp", Mouse(x, y))
-        End Sub
-
-        Private Shared Sub Tap(c As Control, x As Integer, y As Integer)
-            Down(c, x, y)
-            Up(c, x, y)
-        End Sub
-
         Private Shared Function Key(c As Control, k As Keys) As Boolean
             Return CBool(Call_(c, "ProcessCmdKey", New Message(), k))
         End Function
@@ -64,24 +47,6 @@ Namespace Tests
                 Call_(c, "OnPaint", New PaintEventArgs(g, c.ClientRectangle))
             End Using
             Return bmp
-        End Function
-
-        Private Shared Function WaitFor(cond As Func(Of Boolean), ms As Integer) As Boolean
-            Dim sw = Diagnostics.Stopwatch.StartNew()
-            Do While sw.ElapsedMilliseconds < ms
-                Application.DoEvents()
-                If cond() Then Return True
-                Threading.Thread.Sleep(10)
-            Loop
-            Return cond()
-        End Function
-
-        Private Shared Sub Pump(ms As Integer)
-            WaitFor(Function() False, ms)
-        End Sub
-
-        Private Shared Function Same(a As Color, b As Color) As Boolean
-            Return a.ToArgb() = b.ToArgb()
         End Function
 
         ''' <summary>Pixels of bmp inside r that are not c.</summary>
@@ -337,13 +302,13 @@ Namespace Tests
                 Paint(l).Dispose()
                 ' A drag upwards shows the rows further down.
                 Down(l, 150, RowY(l, 5))
-                Call_(l, "OnMouseMove", Mouse(150, RowY(l, 5) - 100))
+                Move(l, 150, RowY(l, 5) - 100)
                 Assert.True(WaitFor(Function() l.TopIndex >= 3, 2000), "scrolled: " & l.TopIndex)
                 Up(l, 150, RowY(l, 5) - 100)
                 Assert.Equal(5, l.SelectedIndex)
                 ' The other way back.
                 Down(l, 150, RowY(l, 0))
-                Call_(l, "OnMouseMove", Mouse(150, RowY(l, 0) + 100))
+                Move(l, 150, RowY(l, 0) + 100)
                 Assert.True(WaitFor(Function() l.TopIndex = 0, 3000), "back: " & l.TopIndex)
                 Up(l, 150, RowY(l, 0) + 100)
             End Using
