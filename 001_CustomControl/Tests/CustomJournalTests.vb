@@ -4,9 +4,9 @@ Imports Xunit
 Namespace Tests
     ''' <summary>
     ''' CustomJournal as a till uses it: lines added, consolidated, inserted, removed and error
-    ''' corrected, the subtotal strip, selection by tap, the click events, the scroll keys with
-    ''' their held repeat, the user keys and the transaction keys; and frmRearScreen, which mirrors a
-    ''' till's journal or shows two LCD lines.
+    ''' corrected, the subtotal strip, the header, selection by tap, the click events, the scroll
+    ''' keys with their held repeat, the user keys and the transaction keys; and frmRearScreen, which
+    ''' mirrors a till's journal or shows two LCD lines.
     ''' </summary>
     Public Class CustomJournalTests
 
@@ -88,7 +88,11 @@ Namespace Tests
                 j.AddItem(Line("Burger"), "k3", 1, 6.0, False, False, True, True)   ' another price
                 j.AddItem(Line("Chips"), "k4", 1, 2.0, False, False, True, True)
                 j.AddItem(Line("Chips"), "k5", 1, 2.0, False, False, True, False)   ' not consolidated
-                Assert.Equal(4, j.Items.Count)
+                For i = 1 To 8
+                    j.AddItem(Line("Coffee"), "c" & i, 1, 0.7, False, False, True, True)
+                Next
+                Assert.Equal(5, j.Items.Count)
+                Assert.Equal(8, CType(j.Items(4), CustomJournal.CJournalItem).TotalQty)
                 Dim first = CType(j.Items(0), CustomJournal.CJournalItem)
                 Assert.Equal(3, first.TotalQty)
                 Assert.Equal(15.0, first.TotalVal)
@@ -199,6 +203,28 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub TheHeaderShowsTheSeatBillCoversAndMessageTheHostSets()
+            Using j As New TestJournal(), f = Host(j)
+                Using blank = Shot(j)
+                    j.SeatNo = 2
+                    j.BillNo = 3
+                    j.Covers = 4
+                    Using cols = Shot(j)
+                        ' With a seat the header is four columns 75 wide: table, seat, bill, covers.
+                        For x = 75 To 225 Step 75
+                            Assert.False(SameArea(blank, cols, New Rectangle(x, 0, 75, 27)), "column at " & x)
+                        Next
+                        j.MessageText = "Closed"
+                        Using msg = Shot(j)
+                            Assert.False(SameArea(blank, msg, New Rectangle(0, 0, 300, 40)))
+                            Assert.False(SameArea(cols, msg, New Rectangle(0, 0, 300, 40)))
+                        End Using
+                    End Using
+                End Using
+            End Using
+        End Sub
+
         '---------------------------------------------------------------- selection and events
 
         <Fact>
@@ -224,6 +250,29 @@ Namespace Tests
                     Assert.Equal(0, CountColour(bmp, RowOf(second), Color.LightBlue))
                     Assert.True(CountColour(bmp, RowOf(third), Color.LightBlue) > 100)
                 End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub AReleaseOffThePressedLineRaisesNoClick()
+            Using j As New TestJournal(), f = Host(j)
+                For i = 1 To 3
+                    j.AddItem(Line("Item " & i), "k" & i, 1, 1, False, False, False, False)
+                Next
+                Using Shot(j)
+                End Using
+                Dim n As Integer = 0
+                AddHandler j.OnJournalItemClicked, Sub(s, e) n += 1
+                AddHandler j.OnJournalAreaPressed, Sub(s, e) n += 1
+                Dim y1 = CType(j.Items(0), CustomJournal.CJournalItem).YPos + 2
+                Dim y3 = CType(j.Items(2), CustomJournal.CJournalItem).YPos + 2
+                ' A scroll key pressed and let go over a line; a line pressed and let go over another.
+                For Each yDown In {380, y3}
+                    j.Down(20, yDown)
+                    j.MoveTo(100, y1)
+                    j.Up(100, y1)
+                Next
+                Assert.Equal(0, n)
             End Using
         End Sub
 

@@ -175,6 +175,49 @@ Partial Public Class CustomJournal
         End Set
     End Property
 
+    Public Property JournalHilightColour() As Color
+        Get
+            Return m_objJournalHilightColour
+        End Get
+        Set(ByVal Value As Color)
+            m_objJournalHilightColour = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The text colour of lines sent to the kitchen printer or video.
+    ''' </summary>
+    Public Property SentToKPColour() As Color
+        Get
+            Return m_objSentToKPColour
+        End Get
+        Set(ByVal Value As Color)
+            m_objSentToKPColour = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    Public Property ButtonColour() As Color
+        Get
+            Return m_objButtonColour
+        End Get
+        Set(ByVal Value As Color)
+            m_objButtonColour = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    Public Property ButtonTheme() As fsButton.Themes
+        Get
+            Return m_Theme
+        End Get
+        Set(ByVal Value As fsButton.Themes)
+            m_Theme = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
     Public Property TableText() As String
         Get
             Return m_szTableText
@@ -430,6 +473,29 @@ Partial Public Class CustomJournal
         End Set
     End Property
 
+    ''' <summary>
+    ''' Any message text takes the whole header in place of the transaction columns.
+    ''' </summary>
+    Public Property MessageText() As String
+        Get
+            Return m_szMessageText
+        End Get
+        Set(ByVal Value As String)
+            m_szMessageText = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    Public Property FlashMessage() As Boolean
+        Get
+            Return m_bFlashMessage
+        End Get
+        Set(ByVal Value As Boolean)
+            m_bFlashMessage = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
     Public Property SeatingArea() As String
         Get
             Return m_szSeatAreaText
@@ -573,6 +639,39 @@ Partial Public Class CustomJournal
         End Get
         Set(ByVal Value As Long)
             m_lTransOffsetNo = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The seat shown in the header; 0 shows no seat column and -1 shows ALL.
+    ''' </summary>
+    Public Property SeatNo() As Long
+        Get
+            Return m_lSeatNo
+        End Get
+        Set(ByVal Value As Long)
+            m_lSeatNo = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    Public Property BillNo() As Long
+        Get
+            Return m_lBillNo
+        End Get
+        Set(ByVal Value As Long)
+            m_lBillNo = Value
+            SafeInvalidate(False)
+        End Set
+    End Property
+
+    Public Property Covers() As Long
+        Get
+            Return m_lCovers
+        End Get
+        Set(ByVal Value As Long)
+            m_lCovers = Value
             SafeInvalidate(False)
         End Set
     End Property
@@ -722,7 +821,7 @@ Partial Public Class CustomJournal
             Dim objLine As CJournalItem = CType(m_arrItems(i), CJournalItem)
             If Not objLine.ErrorCorrected AndAlso objLine.Description = objItem.Description AndAlso objLine.LineType = objItem.LineType _
                AndAlso objLine.CondimentItem = objItem.CondimentItem AndAlso objLine.JournalLineType = objItem.JournalLineType _
-               AndAlso objLine.TotalQty <> 0 AndAlso dQty <> 0 AndAlso objLine.TotalVal / objLine.TotalQty = dValue / dQty Then
+               AndAlso objLine.TotalQty <> 0 AndAlso dQty <> 0 AndAlso Math.Round(objLine.TotalVal / objLine.TotalQty, 2) = Math.Round(dValue / dQty, 2) Then
                 Return i
             End If
         Next
@@ -1033,8 +1132,10 @@ Partial Public Class CustomJournal
                 Case CustomJournalKey.enumButtonType.eNextTrans
                     RaiseEvent OnTransactionChange(Me, New cTransactionChangeEventArgs(True))
             End Select
-        ElseIf Not bOnKey Then
+        ElseIf Not bOnKey AndAlso KeyAt(m_objLastMouseArgs.X, m_objLastMouseArgs.Y) Is Nothing Then
+            ' Only a release over the line (or the empty area) that was pressed raises its event.
             Dim objItem As CJournalItem = ItemAt(e.X, e.Y)
+            If Not objItem Is ItemAt(m_objLastMouseArgs.X, m_objLastMouseArgs.Y) Then Exit Sub
             Dim objArgs As New CustomJournalEventArgs(objItem)
             If Not objItem Is Nothing Then
                 RaiseEvent OnJournalItemClicked(Me, objArgs)
