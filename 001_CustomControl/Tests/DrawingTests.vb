@@ -255,6 +255,30 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ComboShowsTheItemPickedWithTheWheel()
+            Using f As New Form() With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0), .ClientSize = New Size(400, 100)}, c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True}
+                f.Controls.Add(c)
+                f.Show()
+                c.AddCol(1, 200)
+                For Each szText In {"", "WWWWWWWW"}
+                    Dim objItem As New ComboBoxExItem()
+                    objItem(1) = szText
+                    c.Items.Add(objItem)
+                Next
+                Pump(300)
+                DesignAndStatusTests.Input(c, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, -120))
+                Pump(300)
+                Assert.Equal(1, c.SelectedIndex)
+                Using bmp As New Bitmap(200, 20)
+                    Using g = Graphics.FromImage(bmp)
+                        g.CopyFromScreen(c.PointToScreen(New Point(5, 5)), Point.Empty, bmp.Size)
+                    End Using
+                    Assert.True(DesignAndStatusTests.Dark(bmp, New Rectangle(0, 0, 200, 20)) > 20, "new item shown")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ScreenSaverTypeComboListsTheFourModes()
             Using c As New ComboBoxEx2()
                 c.Items.Add(New ComboBoxExItem())

@@ -330,6 +330,17 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub GridTapOnTheKeyStripUnderTheRowsSelectsNoCell()
+            Using host As New Form(), gv = NewGrid(host)
+                Dim clicked As New List(Of String)
+                AddHandler gv.OnCellClick, Sub(o, e) clicked.Add(CStr(e.Cell.Item))
+                Click(gv, New Point(150, 215))               ' between the left and right keys
+                Assert.Empty(clicked)
+                Assert.Null(gv.SeletedCell)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub GridScrollKeysMoveTheFirstRowAndColumnShown()
             Using host As New Form(), gv = NewGrid(host)
                 Click(gv, KeyPoint(gv, 2))                   ' down
@@ -504,6 +515,19 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ReportDragMovesNothingOnASidewaysMove()
+            Using host As New Form(), rv = NewReport(host)
+                H.Mouse(rv, "OnMouseDown", 100, 200)
+                For Each p In {New Point(100, 200), New Point(100, 150), New Point(100, 100), New Point(150, 100)}
+                    H.Input(rv, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, p.X, p.Y, 0))
+                Next
+                Assert.Equal(3L, TopRow(rv))
+                H.Mouse(rv, "OnMouseUp", 150, 100)
+                Assert.True(WaitFor(Function() TopRow(rv) > 3, 2000), "coasts on upward")
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ReportDrawsAnImageLine()
             Using host As New Form(), rv = NewReport(host), logo As New Bitmap(40, 20)
                 Using g = Graphics.FromImage(logo)
@@ -520,6 +544,16 @@ Namespace Tests
             End Using
         End Sub
 
+
+        <Fact>
+        Public Sub ReportGivesBackTheDetailsOfAnImageLine()
+            Using host As New Form(), rv = NewReport(host), logo As New Bitmap(40, 20)
+                Dim lRow = rv.AddImage(logo, 2, New Rectangle(0, 0, 40, 20))
+                Dim objDetails = rv.GetDetails(lRow)
+                Assert.Null(objDetails(0))
+                Assert.Equal(200, objDetails(1).CollInfo.Left)
+            End Using
+        End Sub
 
         <Fact>
         Public Sub ReportUnderlinesTheColumnsAskedFor()

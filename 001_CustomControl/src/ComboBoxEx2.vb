@@ -392,11 +392,10 @@ Partial Public Class ComboBoxEx2
     Private Sub InvalidateTextRegion()
         Dim r As Rectangle = Nothing
         r.X = 0
-        r.Y = m_iOriginalHeight
+        r.Y = 0
         r.Width = Width
-        ' The height works out to minus the header height. Example: 24 - 48 = -24, so the
-        ' rectangle is given from its bottom edge at y 24 upward.
-        r.Height = m_iOriginalHeight - (m_iOriginalHeight * 2)
+        ' The closed area, from the top down to the closed height.
+        r.Height = m_iOriginalHeight
         Invalidate(r)
     End Sub
 

@@ -623,11 +623,13 @@ Public Class CustomGridView
             iyPos += objRowProp.Height
         End If
 
-        ' Every row from the first visible one to Rows is laid out, even past the bottom edge, and
-        ' its location is stored for hit-testing. The bitmap clips the drawing. Locations of
-        ' cells scrolled out of view are dropped first, so a click only finds cells shown now.
+        ' Each row from the first visible one that starts inside the grid area is laid out and
+        ' its location is stored for hit-testing; rows under the key strip are not. The bitmap
+        ' clips the drawing. Locations of cells scrolled out of view are dropped first, so a
+        ' click only finds cells shown now.
         m_arrCellLocations.Clear()
         For iRow = m_iyArrayPos To m_iRows
+            If iyPos >= objMainGridRect.Height Then Exit For
 
             If m_arrRows.ContainsKey(iRow) Then
                 objRowProp = CType(m_arrRows(iRow), cGridRow)

@@ -1155,8 +1155,8 @@ EndFunct:
 
             For lCntr = 1 To iLastCol
                 Dim objColData As ReportViewColData = Me.m_Lines(lRow).ColData(lCntr)
-                objCol = objColData.CollInfo
-                If objCol.Width > 0 Then
+                objCol = If(objColData Is Nothing, Nothing, objColData.CollInfo)
+                If objCol IsNot Nothing AndAlso objCol.Width > 0 Then
                     If objData Is Nothing Then
                         ReDim objData(lCntr - 1)
                     End If
@@ -1630,8 +1630,7 @@ EndFunct:
             End If
             ' Each move event scrolls exactly one row, whatever the pixel distance. A positive
             ' iDif means the pointer moved up, which advances the start row. A move with no
-            ' vertical change, including the first move after a press, takes the Else branch and
-            ' steps back one row.
+            ' vertical change, including the first move after a press, moves nothing.
             If iDif > 0 Then
                 m_objMouseScroll.m_eDirection = eDirection.eUP
                 m_lStartRow += 1
@@ -1641,7 +1640,7 @@ EndFunct:
                     ' slots (rows 1 to 49) the top row can be 48.
                     If m_lStartRow > m_Lines.Length - 2 Then m_lStartRow = m_Lines.Length - 2
                 End If
-            Else
+            ElseIf iDif < 0 Then
                 m_objMouseScroll.m_eDirection = eDirection.eDown
                 m_lStartRow -= 1
                 If m_lStartRow < 1 Then m_lStartRow = 1
