@@ -147,6 +147,33 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub AutoSetHeaderFontSizesEachColumnFromItsOwnSample()
+            Using l As New RoundedListview With {.Font = New Font(FontFamily.GenericSansSerif, 10), .Size = New Size(100, H)}
+                l.AddCol(1, 1, "XX", StringAlignment.Near, "Code")
+                l.AddCol(2, 1, New String("X"c, 20), StringAlignment.Near, "Description")
+                l.AddCol(3, 1, "XXXXXX", StringAlignment.Near, "Price")
+                l.AutoSetHeaderFont()
+                Assert.True(l.ColSize(1) < l.ColSize(3) AndAlso l.ColSize(3) < l.ColSize(2))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub APictureInACellIsFittedToTheCellKeepingItsShape()
+            Using l = NewList(0), bmpPicture As New Bitmap(120, 20)
+                Using g = Graphics.FromImage(bmpPicture)
+                    g.Clear(Color.Red)
+                End Using
+                l.AddCol(1, 1, 220, StringAlignment.Near, "Picture")
+                l.AddItem(NewItem("", "", 0))
+                l.Items(0).Item(1, 1) = bmpPicture
+                Using bmp = Paint(l)
+                    ' The row height sets the scale: 120x20 fitted to a row h high is 6h wide, not h.
+                    Assert.InRange(Enumerable.Range(0, 430).Count(Function(x) Same(bmp.GetPixel(x, RowY(l, 0)), Color.Red)), RowHeight(l) * 6 - 2, RowHeight(l) * 6 + 2)
+                End Using
+            End Using
+        End Sub
+
         '---------------------------------------------------------------- selecting
 
         <Fact>

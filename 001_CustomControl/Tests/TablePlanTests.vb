@@ -272,6 +272,14 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ResizedAwayAndBackToTheDesignSizeTheTablesReturnToTheirPlaces()
+            m_objPlan.Size = New Size(500, 375)
+            Assert.Equal(New Rectangle(50, 50, 100, 75), m_objFree.getRect)
+            m_objPlan.Size = New Size(400, 300)
+            Assert.Equal(New Rectangle(40, 40, 80, 60), m_objFree.getRect)
+        End Sub
+
+        <Fact>
         Public Sub ALevelPictureIsDrawnBehindItsTables()
             Dim szApp As String = IO.Path.Combine(IO.Path.GetTempPath(), "tableplan" & Guid.NewGuid().ToString("N"))
             IO.Directory.CreateDirectory(IO.Path.Combine(szApp, "Images", "TablePlan"))

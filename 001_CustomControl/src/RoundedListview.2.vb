@@ -544,10 +544,10 @@ Partial Public Class RoundedListview
                         lTotalWidth = 0
                         DefaultFontSize -= 1
                         For i = 0 To m_arrCols(0).arrSize.Length - 1
-                            ' Each column is re-measured from SizeChars(0), falling back to its
+                            ' Each column is re-measured from SizeChars(i), falling back to its
                             ' header text when that is empty. Widths set earlier by AddCol or
                             ' ColSize are overwritten.
-                            szHeader = m_arrCols(0).SizeChars(0)
+                            szHeader = m_arrCols(0).SizeChars(i)
                             If szHeader.Length = 0 Then
                                 szHeader = m_arrCols(0).HeaderText(i)
                             End If

@@ -534,7 +534,7 @@ Partial Public Class RoundedListview
     Private Sub DrawItemImage(g As Drawing.Graphics, objImage As Drawing.Image, objRectangle As Rectangle)
         Dim iImageWidth As Integer = 0
         Dim iImageHeight As Integer = 0
-        Dim iRectWidth As Integer = objRectangle.Height
+        Dim iRectWidth As Integer = objRectangle.Width
         Dim iRectHeight As Integer = objRectangle.Height
         Dim iNewImageWidth As Integer
         Dim iNewImageHeight As Integer
@@ -558,7 +558,7 @@ Partial Public Class RoundedListview
             Dim iVertScale As Double
             iHoriScale = iRectWidth / iImageWidth
             iVertScale = iRectHeight / iImageHeight
-            ' Example: a 64x32 image and a rectangle 16 high give ratios of 0.25 and 0.5. The
+            ' Example: a 64x32 image and a 16x16 rectangle give ratios of 0.25 and 0.5. The
             ' smaller, 0.25, yields 16x8.
             If iHoriScale < iVertScale Then
                 iNewImageWidth = iImageWidth * iHoriScale

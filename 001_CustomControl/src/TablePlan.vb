@@ -777,6 +777,7 @@ Partial Public Class TablePlan
             If Not objHead Is Nothing Then
                 m_PicX = objHead.m_ScreenWidth
                 m_PicY = objHead.m_ScreenHeight
+                m_objCurrentHeader = objHead
             End If
             If m_bProgramMode Then
                 SaveSnapshot()
@@ -3436,7 +3437,7 @@ Partial Public Class TablePlan
     ''' </summary>
     Private Sub ScaleIt()
         Dim objTable As TablePlanDetRec, dXScale As Double, dYScale As Double
-        If m_PicX <> ClientRectangle.Width Or m_PicY <> ClientRectangle.Height Then
+        If m_PicX <> ClientRectangle.Width Or m_PicY <> ClientRectangle.Height Or Not m_objCurrentHeader Is Nothing Then
             ' A design size of 0 is replaced by 1, so the division never divides by zero.
             If m_PicX = 0 Then
                 m_PicX = 1
