@@ -260,29 +260,87 @@ Namespace Tests
         End Sub
 
         <Fact>
-        Public Sub ALowStockKeyFlashes()
-            With Key(1, 1)
-                .KeyType = cButton.enumKeyTypes.Plu
-                .KeyOffset = 12
-                .StockEnabled = True
-                .StockQty = 2
-            End With
-            ' The stock records are kept by the host's stock feed; this adds one the way it does.
-            Dim objRec = CType(GetType(KeyboardControl).GetMethod("GetStockRec", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(m_kb, New Object() {12L, True, eNumCountDownType.ePLU}), cStockQty)
-            objRec.m_bEnabled = True
+        Public Sub AGridSetByTheHostLaysOutItsKeysAndAPressHitsThem()
+            m_kb.KeysAccross = 4
+            m_kb.KeysDown = 2
+            m_kb.InsertPage(String.Empty, False)
+            m_kb.DrawKeyboard(False, 0, 2)
+            Draw().Dispose()
+            Dim szUp As String = Nothing
+            AddHandler m_kb.OnButtonUp, Sub(s, e) szUp = e.Key.Key
+
+            ' Keys of 75 x 150 under the header: key 4,2 spans x 225 to 300, y 190 to 340.
+            m_kb.Down(260, 260)
+            m_kb.Up(260, 260)
+
+            Assert.Equal(8, m_kb.GetKeys(2).Count)
+            Assert.Equal("4,2", szUp)
+        End Sub
+
+        <Fact>
+        Public Sub SidePageKeysPageForwardAndBackWithTheGridBetweenThem()
+            m_kb.Width = 360
+            m_kb.ShowPageScrollKeys = ePageScrollPos.eSides
+            m_kb.InsertPage(String.Empty, False)
+            m_kb.InsertPage(String.Empty, False)
+            RunMode()
+            AddHandler m_kb.OnButtonUp, Sub(s, e)
+                                            If e.Key.KeyOffset = ePageDir.PageDown Then m_kb.AdvancePage() Else m_kb.BackPage()
+                                        End Sub
+
+            ' The 40 px side keys leave 280 px: three keys of 93 from x 40.
+            Assert.Equal(40, Key(1, 2).xPos)
+            Assert.Equal(319, Key(3, 2).Rect.Right)
+            m_kb.Down(340, 190)
+            m_kb.Up(340, 190)
+            Assert.Equal(2, m_kb.CurrentPage)
+            m_kb.Down(20, 190)
+            m_kb.Up(20, 190)
+            Assert.Equal(1, m_kb.CurrentPage)
+        End Sub
+
+        <Fact>
+        Public Sub ALowStockKeyFedByTheHostFlashesAndOthersDoNot()
+            For Each c In {1, 2}
+                With Key(c, 1)
+                    .KeyType = cButton.enumKeyTypes.Plu
+                    .KeyOffset = 12
+                    .StockEnabled = True
+                    .StockQty = If(c = 1, 2, 5)
+                End With
+            Next
+            m_kb.SetStockEnabled(12, eNumCountDownType.ePLU, True)
             m_kb.FlashWhenStockQtyBelow = 3
             RunMode()
 
             Dim bRed As Boolean = False
+            Dim bOtherRed As Boolean = False
             Pump(3000, Function()
                            Using bmp = Draw()
                                Dim px = bmp.GetPixel(50, 90)
+                               Dim pxOther = bmp.GetPixel(150, 90)
                                bRed = px.R > px.G + 60
+                               bOtherRed = bOtherRed OrElse pxOther.R > pxOther.G + 60
                            End Using
                            Return bRed
                        End Function)
 
             Assert.True(bRed)
+            Assert.False(bOtherRed)
+        End Sub
+
+        <Fact>
+        Public Sub AVideoKeyHasItsPlayerPlayItsFileOverTheKey()
+            m_kb.ImageFolder = "/tmp/keys/"
+            Key(2, 2).SetImageFileName(String.Empty, "advert.avi")
+            RunMode()
+
+            ' The media item DrawKey keeps for the key: the file its player was asked to play, and
+            ' where. Under Mono the player cannot play, and the key stays drawn.
+            Dim objItem As Object = CType(GetType(KeyboardControl).GetField("m_collVideoFiles", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(m_kb), Hashtable)("1:2,2")
+            Assert.Equal("/tmp/keys/advert.avi", objItem.m_szFileName)
+            Assert.Equal(Key(2, 2).Rect, objItem.m_objMedia.WindowRect)
+            Assert.True(Key(2, 2).HasDrawn)
         End Sub
     End Class
 End Namespace

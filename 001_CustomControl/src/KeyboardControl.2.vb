@@ -98,7 +98,7 @@ Partial Public Class KeyboardControl
                 If m_objPageKeys(1) Is Nothing Then
                     m_objPageKeys(1) = New KeyboardControl.cButton(DefaultButtonColor, 1004, 1004, 1, 1L, cButton.eKeyBoardType.eNone)
                     m_objPageKeys(1).KeyType = cButton.enumKeyTypes.PageKeys
-                    m_objPageKeys(1).KeyOffset = 2
+                    m_objPageKeys(1).KeyOffset = 1
                     m_objPageKeys(1).ButtonImage = m_objRightBMP
                     m_objPageKeys(1).ImagePosition = Theme.ImagePosition.CentreNoSizing
                 End If
@@ -122,7 +122,7 @@ Partial Public Class KeyboardControl
         dDesiredHeight = ((m_iMaxWidth - iTotalFrameWidth) / m_iKEYS_ACCROSS)
         m_iKeyWidth = CInt(Math.Floor(dDesiredHeight))
 
-        dTotalWidthRemainder = (Me.Width - iTotalFrameWidth) - (m_iKeyWidth * m_iKEYS_ACCROSS)
+        dTotalWidthRemainder = (m_iMaxWidth - iTotalFrameWidth) - (m_iKeyWidth * m_iKEYS_ACCROSS)
 
         'next, find out the ideal height of the keys
         dDesiredHeight = ((m_iMaxHeight - iTotalFrameHeight) / m_iKEYS_DOWN)

@@ -117,10 +117,59 @@ Partial Public Class KeyboardControl
         End Get
     End Property
 
-    Public ReadOnly Property KeysAccross() As Integer
+    Public Property KeysAccross() As Integer
         Get
             Return m_iKEYS_ACCROSS
         End Get
+        Set(ByVal value As Integer)
+            m_iKEYS_ACCROSS = value
+            CalcKeyDimensions()
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property KeysDown() As Integer
+        Get
+            Return m_iKEYS_DOWN
+        End Get
+        Set(ByVal value As Integer)
+            m_iKEYS_DOWN = value
+            CalcKeyDimensions()
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property ShowPageScrollKeys() As ePageScrollPos
+        Get
+            Return m_eShowPageScrollKeys
+        End Get
+        Set(ByVal value As ePageScrollPos)
+            m_eShowPageScrollKeys = value
+            CalcKeyDimensions()
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property PageScrollSize() As Integer
+        Get
+            Return m_iPageScrollSize
+        End Get
+        Set(ByVal value As Integer)
+            m_iPageScrollSize = value
+            CalcKeyDimensions()
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property ShowTitleBar() As Boolean
+        Get
+            Return m_bShowTitleBar
+        End Get
+        Set(ByVal value As Boolean)
+            m_bShowTitleBar = value
+            CalcKeyDimensions()
+            SafeInvalidate()
+        End Set
     End Property
 
     Public Property KeyboardTheme() As fsButton.Themes
@@ -186,6 +235,245 @@ Partial Public Class KeyboardControl
         End Get
         Set(ByVal value As Image)
             m_objHeaderBitMapImage = value
+        End Set
+    End Property
+
+    Public Property HeaderText() As String
+        Get
+            Return m_HeaderText
+        End Get
+        Set(ByVal value As String)
+            m_HeaderText = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property PaneText1() As String
+        Get
+            Return m_szPaneText1
+        End Get
+        Set(ByVal value As String)
+            m_szPaneText1 = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property PaneText2() As String
+        Get
+            Return m_szPaneText2
+        End Get
+        Set(ByVal value As String)
+            m_szPaneText2 = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The header text is drawn with m_objHeaderBrush, so the brush is made again in the new colour.
+    ''' </summary>
+    Public Property HeaderTextColour() As Color
+        Get
+            Return m_HeaderTextColour
+        End Get
+        Set(ByVal value As Color)
+            m_HeaderTextColour = value
+            If m_objHeaderBrush IsNot Nothing Then m_objHeaderBrush.Dispose()
+            m_objHeaderBrush = New SolidBrush(value)
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property HomeButton() As cButton
+        Get
+            Return m_objHomeButton
+        End Get
+        Set(ByVal value As cButton)
+            m_objHomeButton = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property HomeButtonLocation() As StringAlignment
+        Get
+            Return m_eHomeButtonLocation
+        End Get
+        Set(ByVal value As StringAlignment)
+            m_eHomeButtonLocation = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Sub AddHeaderButton(ByVal objKey As cButton)
+        m_arrHeaderButtons.Add(objKey)
+        SafeInvalidate()
+    End Sub
+
+    Public Property ShowTextPane() As Boolean
+        Get
+            Return m_bShowTextPane
+        End Get
+        Set(ByVal value As Boolean)
+            m_bShowTextPane = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property TextPaneText() As String
+        Get
+            Return m_objTextPaneText
+        End Get
+        Set(ByVal value As String)
+            m_objTextPaneText = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property Password() As Boolean
+        Get
+            Return m_bPassword
+        End Get
+        Set(ByVal value As Boolean)
+            m_bPassword = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property DecimalPlaces() As Integer
+        Get
+            Return m_iDecimalPlaces
+        End Get
+        Set(ByVal value As Integer)
+            m_iDecimalPlaces = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property BackImage() As Image
+        Get
+            Return m_objBackImage
+        End Get
+        Set(ByVal value As Image)
+            m_objBackImage = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property ImageScaleMode() As eImageScaleMode
+        Get
+            Return m_eImageScaleMode
+        End Get
+        Set(ByVal value As eImageScaleMode)
+            m_eImageScaleMode = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property BeepDisabled() As Boolean
+        Get
+            Return m_BeepDisabled
+        End Get
+        Set(ByVal value As Boolean)
+            m_BeepDisabled = value
+        End Set
+    End Property
+
+    Public Property MouseEventsDisabled() As Boolean
+        Get
+            Return m_MouseEventsDisabled
+        End Get
+        Set(ByVal value As Boolean)
+            m_MouseEventsDisabled = value
+        End Set
+    End Property
+
+    Public Property HilightEnabled() As Boolean
+        Get
+            Return m_bHilightEnabled
+        End Get
+        Set(ByVal value As Boolean)
+            m_bHilightEnabled = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property DefaultFontName() As String
+        Get
+            Return m_szDefaultFontName
+        End Get
+        Set(ByVal value As String)
+            m_szDefaultFontName = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property DefaultFontSize() As Single
+        Get
+            Return m_iDefaultFontSize
+        End Get
+        Set(ByVal value As Single)
+            m_iDefaultFontSize = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property DefaultFontStyle() As FontStyle
+        Get
+            Return m_eDefaultFontStyle
+        End Get
+        Set(ByVal value As FontStyle)
+            m_eDefaultFontStyle = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The text pane is drawn with m_DefaultFontColorBrush, so the brush is made again in the new
+    ''' colour.
+    ''' </summary>
+    Public Property DefaultFontColor() As Color
+        Get
+            Return m_DefaultFontColor
+        End Get
+        Set(ByVal value As Color)
+            m_DefaultFontColor = value
+            If m_DefaultFontColorBrush IsNot Nothing Then m_DefaultFontColorBrush.Dispose()
+            m_DefaultFontColorBrush = New SolidBrush(value)
+            SafeInvalidate()
+        End Set
+    End Property
+
+    Public Property OutlineStickeyKeys() As Boolean
+        Get
+            Return m_bOutlineStickeyKeys
+        End Get
+        Set(ByVal value As Boolean)
+            m_bOutlineStickeyKeys = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' While True the control does not paint.
+    ''' </summary>
+    Public Property SuspendUpdate() As Boolean
+        Get
+            Return m_bSuspendUpdate
+        End Get
+        Set(ByVal value As Boolean)
+            m_bSuspendUpdate = value
+            SafeInvalidate()
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The folder video keys play their files from; it ends with a path separator.
+    ''' </summary>
+    Public Property ImageFolder() As String
+        Get
+            Return m_szImageFolder
+        End Get
+        Set(ByVal value As String)
+            m_szImageFolder = value
         End Set
     End Property
 
@@ -266,6 +554,25 @@ Partial Public Class KeyboardControl
         End If
         If objMark IsNot Nothing Then g.DrawImage(objMark, r.Right - objMark.Width - 2, r.Top + 2, objMark.Width, objMark.Height)
 
+        ' In run mode a video key plays its file, over and over without sound, in a player over the
+        ' key. The file is played once; once DrawKeyboard has hidden the player it is shown again.
+        ' Where it cannot play, the key stays drawn as it is.
+        If Not m_bProgramMode AndAlso objKey.isVideo Then
+            Dim szVideoKey As String = CStr(objKey.PageNo) & ":" & objKey.Key
+            Dim objItem As cMediaItem = CType(m_collVideoFiles(szVideoKey), cMediaItem)
+            If objItem Is Nothing Then
+                objItem = New cMediaItem
+                objItem.m_objMedia = New cMediaPlayer(Me)
+                m_collVideoFiles.Add(szVideoKey, objItem)
+            End If
+            objItem.m_objMedia.WindowRect = r
+            objItem.m_objMedia.Visible = True
+            If objItem.m_szFileName <> m_szImageFolder & objKey.ImageFileName Then
+                objItem.m_szFileName = m_szImageFolder & objKey.ImageFileName
+                objItem.m_objMedia.Play(objItem.m_szFileName, True, True)
+            End If
+        End If
+
         ' The mouse handlers only hit keys that have been drawn.
         objKey.HasDrawn = True
     End Sub
@@ -286,6 +593,15 @@ Partial Public Class KeyboardControl
 
         Return objRec
     End Function
+
+    ''' <summary>
+    ''' The host's stock feed: enables or disables the count-down record of a PLU or a group, adding
+    ''' it when missing. DrawKeyboard flashes the low stock keys while a shown PLU key has an
+    ''' enabled record.
+    ''' </summary>
+    Public Sub SetStockEnabled(ByVal lKey As Long, ByVal eType As eNumCountDownType, ByVal bEnabled As Boolean)
+        GetStockRec(lKey, True, eType).m_bEnabled = bEnabled
+    End Sub
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         ' Timers are stopped first so no Tick runs against a control being torn down.

@@ -26,6 +26,7 @@ Public Class cMediaPlayer
     Private m_bOpen As Boolean = False
     Private m_bVisible As Boolean = True
     Private m_bAbortWait As Boolean = False
+    Private m_rWindow As Rectangle = Rectangle.Empty
 
     Public Sub New(ByVal objOwner As Control)
         m_objOwner = objOwner
@@ -158,15 +159,28 @@ Public Class cMediaPlayer
         End If
     End Sub
 
-    ''' <summary>Fits the video window to the owner's client area.</summary>
+    ''' <summary>Fits the video window to WindowRect, or to the owner's client area when that is empty.</summary>
     Public Sub SetSize()
         If m_bOpen AndAlso m_objOwner IsNot Nothing Then
+            Dim r As Rectangle = m_rWindow
+            If r.IsEmpty Then r = m_objOwner.ClientRectangle
             Try
-                SendCommand("put " & m_szAlias & " window at 0 0 " & m_objOwner.ClientSize.Width.ToString() & " " & m_objOwner.ClientSize.Height.ToString())
+                SendCommand("put " & m_szAlias & " window at " & r.X.ToString() & " " & r.Y.ToString() & " " & r.Width.ToString() & " " & r.Height.ToString())
             Catch ex As Exception
             End Try
         End If
     End Sub
+
+    ''' <summary>Where in the owner's client area the video window sits; empty fills it all.</summary>
+    Public Property WindowRect() As Rectangle
+        Get
+            Return m_rWindow
+        End Get
+        Set(ByVal Value As Rectangle)
+            m_rWindow = Value
+            SetSize()
+        End Set
+    End Property
 
     ''' <summary>Shows or hides the video window; kept for the next video too.</summary>
     Public Property Visible() As Boolean
