@@ -7,7 +7,7 @@ Namespace Example
     ''' The library's start: hosts the control or dialog of CustomControl named on the command line.
     ''' A dialog is shown as it is over a plain main Form; a control is docked in that Form. With no name it lists what it can host.
     ''' A dialog is made with its fullest constructor and plain arguments: its own parameter names as text, zero, a 12 pt size,
-    ''' the control colours, now, a new TextBox or InputBox, Nothing.
+    ''' the control colours, now, a new TextBox, InputBox or Container, Nothing.
     ''' </summary>
     Public Module Program
         <STAThread>
@@ -56,6 +56,7 @@ Namespace Example
             If p.ParameterType Is GetType(Date) Then Return Date.Now
             If p.ParameterType.IsValueType Then Return Activator.CreateInstance(p.ParameterType)
             If p.ParameterType Is GetType(TextBox) OrElse p.ParameterType Is GetType(CustomControl.InputBox) Then Return Activator.CreateInstance(p.ParameterType)
+            If p.ParameterType Is GetType(System.ComponentModel.IContainer) Then Return New System.ComponentModel.Container()
             Return Nothing
         End Function
     End Module

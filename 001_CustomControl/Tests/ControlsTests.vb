@@ -484,6 +484,24 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub SlideMenuSlidesAClickedSideItemToTheCentreAndLeavesTheCentreOneThere()
+            Using m As New SlideMenu() With {.Size = New Size(300, 40)}
+                m.ItemsInView = 3
+                Dim arrItems = Enumerable.Range(0, 4).Select(Function(i) New SlideMenu.SlideMenuItem() With {.Text = "Item" & i}).ToArray()
+                For i As Integer = 0 To 3
+                    m.AddItem(i, arrItems(i))
+                Next
+                Paint(m).Dispose()
+                Down(m, 250, 20)                   ' Item2, in the right slot
+                Paint(m).Dispose()
+                Assert.Equal(100, arrItems(2).Rect.X)
+                Down(m, 150, 20)
+                Paint(m).Dispose()
+                Assert.Equal(100, arrItems(2).Rect.X)
+            End Using
+        End Sub
+
         '---------------------------------------------------------------- SlidingButtonControl
 
         ''' <summary>300 by 60 with ten 56 px buttons at x 2, 60, 118 ...</summary>

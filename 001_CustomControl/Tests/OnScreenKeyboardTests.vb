@@ -256,27 +256,55 @@ Namespace Tests
             End While
         End Sub
 
+        ''' <summary>Shows the keyboard for objInput and waits until it has slid up (in steps of 4) to the bottom of the host form.</summary>
+        Private Shared Function ShownOver(frmHost As Form, objInput As InputBox) As frmPopupKeyboardV2
+            Dim frm As New frmPopupKeyboardV2(objInput, Color.Navy, Color.Blue, Color.LightGray, Color.White, fsButton.Themes.SoftTouch,
+                                              True, 0, False, "", Color.Black, frmPopupKeyboardV2.enumLookAndFeel.eStandard)
+            frm.AddMessage("Table ready")
+            frm.ShowDialog()
+            PumpUntil(Function() frm.Top <= frmHost.Bottom - frm.Height + 4)
+            Return frm
+        End Function
+
         <Fact>
-        Public Sub KeysGoIntoTheInputBoxAndEnterEndsWithOnDialogClose()
+        Public Sub KeysGoAfterTheInputBoxTextAndEnterEndsWithOnDialogClose()
             Using frmHost As New Form With {.ClientSize = New Size(800, 400)}, objInput As New InputBox
                 frmHost.Controls.Add(objInput)
                 frmHost.Show()
-                Using frm As New frmPopupKeyboardV2(objInput, Color.Navy, Color.Blue, Color.LightGray, Color.White, fsButton.Themes.SoftTouch,
-                                                    True, 0, False, "", Color.Black, frmPopupKeyboardV2.enumLookAndFeel.eStandard)
+                objInput.TextControl.Text = "Tbl "
+                Using frm = ShownOver(frmHost, objInput)
                     Dim bClosed As Boolean = False
                     AddHandler frm.OnDialogClose, Sub() bClosed = True
-                    frm.ShowDialog()
-                    ' Wait until it has slid up (in steps of 4) to the bottom of the host form.
-                    PumpUntil(Function() frm.Top <= frmHost.Bottom - frm.Height + 4)
                     Dim objKeyboard = CType(frm.Controls("InputKeyboard1"), OnScreenKeyboard)
                     For Each szKey In {"c", "Back", "d", "e"}
                         OnScreenKeyboardTests.Press(objKeyboard, szKey)
                     Next
-                    Assert.Equal("de", objInput.TextControl.Text)
+                    Assert.Equal("Tbl de", objInput.TextControl.Text)
                     OnScreenKeyboardTests.Press(objKeyboard, "Enter")
                     PumpUntil(Function() bClosed)
                     Assert.True(bClosed)
                     Assert.Equal(DialogResult.OK, frm.DialogResult)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub APickedMessageGoesIntoTheInputBox()
+            Using frmHost As New Form With {.ClientSize = New Size(800, 400)}, objInput As New InputBox, tmrPick As New Timer With {.Interval = 200}
+                frmHost.Controls.Add(objInput)
+                frmHost.Show()
+                Using frm = ShownOver(frmHost, objInput)
+                    ' The message list is a modal frmSelectItem: pick its row and press its OK.
+                    AddHandler tmrPick.Tick, Sub()
+                                                 Dim frmSelect = Application.OpenForms.OfType(Of frmSelectItem)().FirstOrDefault()
+                                                 If frmSelect Is Nothing Then Return
+                                                 tmrPick.Stop()
+                                                 CType(frmSelect.Controls("RoundedListview1"), RoundedListview).SelectedIndex = 0
+                                                 frmSelect.CloseForm(DialogResult.OK)
+                                             End Sub
+                    tmrPick.Start()
+                    OnScreenKeyboardTests.Press(CType(frm.Controls("InputKeyboard1"), OnScreenKeyboard), "Messages")
+                    Assert.Equal("Table ready", objInput.TextControl.Text)
                 End Using
             End Using
         End Sub

@@ -40,7 +40,7 @@ Partial Public Class SlideMenu
     'The collection of menu items stored by the control
     Private m_arrMenuItems As New ArrayList()
 
-    'The index of the leftmost visible item (normaly 0, 1 when in move mode)
+    'The index of the leftmost visible item (a click on a side item moves it to the centre)
     Private m_iLeftItemIndex As Integer
 
     'Internal tracking variables
@@ -236,8 +236,9 @@ Partial Public Class SlideMenu
                 ' The comparisons are strict, so a click exactly on a slot's outline hits no item.
                 If e.X > lFoundItem.Rect.X And e.X < lFoundItem.Rect.X + lFoundItem.Rect.Width And e.Y > lFoundItem.Rect.Y And e.Y < lFoundItem.Rect.Y + lFoundItem.Rect.Height Then
                     'If not the centre item
-                    If lMenuIndex <> m_iItemsInView Then
-
+                    If lThisItem <> m_iItemsInView \ 2 + 1 Then
+                        'Slide the clicked item into the centre slot
+                        m_iLeftItemIndex = Math.Max(0, lMenuIndex - m_iItemsInView \ 2)
                         m_bMoveMode = True
                         Me.SafeInvalidate()
                         m_bMoveMode = False

@@ -428,10 +428,11 @@ Public Class frmPopupKeyboardV2
                     m_bSettingControl = True
                     TextBox1.Text = m_objTextControl.Text
                     ' TextBox1 must have focus for SendKeys to move its caret to the end of the
-                    ' copied text.
+                    ' copied text; Select does the same where SendKeys does nothing (Mono).
                     TextBox1.Focus()
                     TextBox1.DeselectAll()
                     SendKeys.SendWait("{END}")
+                    TextBox1.Select(TextBox1.TextLength, 0)
                     m_bSettingControl = False
                 End SyncLock
             Else
@@ -527,13 +528,13 @@ Public Class frmPopupKeyboardV2
     ''' <param name="objMsg">Message Text</param>
     ''' --------------------------------------------------------------------------------    
     Private Sub ProcessUserMessage(ByVal objMsg As RoundedListview.RoundedListViewItem)
-
+        TextBox1.Text = objMsg.Item(1, 1)
     End Sub
 
     Private Sub InputKeyboard1_OnButton(ByVal sender As Object, ByVal e As OnScreenKeyboard.OnButtonEventArgs) Handles InputKeyboard1.OnButton
 
-        ' The user key opens the picker only when messages exist. Picking one closes the keyboard;
-        ' cancelling leaves it open.
+        ' The user key opens the picker only when messages exist. Picking one puts it in the box
+        ' and closes the keyboard; cancelling leaves it open.
         If m_arrMessages.Count > 0 Then
             If e.ButtonKey IsNot Nothing AndAlso e.ButtonKey.IsUserKey = True Then
                 Dim objSelectItem As New frmSelectItem(InputKeyboard1.BeepDisabled, m_Colour1, m_Colour2, String.Empty, String.Empty)
@@ -552,7 +553,7 @@ Public Class frmPopupKeyboardV2
                 objSelectItem.Dispose()
                 objSelectItem = Nothing
                 If objSelectedItem IsNot Nothing Then
-
+                    ProcessUserMessage(objSelectedItem)
                     Me.CloseIt()
                 End If
             End If
