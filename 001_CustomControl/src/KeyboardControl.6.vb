@@ -567,8 +567,9 @@ Partial Public Class KeyboardControl
             End If
             objItem.m_objMedia.WindowRect = r
             objItem.m_objMedia.Visible = True
-            If objItem.m_szFileName <> m_szImageFolder & objKey.ImageFileName Then
-                objItem.m_szFileName = m_szImageFolder & objKey.ImageFileName
+            Dim szFile As String = m_szImageFolder & objKey.ImageFileName
+            If objItem.m_szFileName <> szFile Then
+                objItem.m_szFileName = szFile
                 objItem.m_objMedia.Play(objItem.m_szFileName, True, True)
             End If
         End If
