@@ -206,6 +206,7 @@ Namespace Tests
         <Fact>
         Public Sub TheHeaderShowsTheSeatBillCoversAndMessageTheHostSets()
             Using j As New TestJournal(), f = Host(j)
+                j.HeaderFontSize = 9
                 Using blank = Shot(j)
                     j.SeatNo = 2
                     j.BillNo = 3
@@ -367,6 +368,23 @@ Namespace Tests
                 ' The up key scrolls back.
                 j.Tap(20, y)
                 Assert.Equal(held - 1, j.TopIndex)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TheButtonColourAndThemeReachTheKeysShown()
+            Using j As New TestJournal(), f = Host(j)
+                Dim keys As New Rectangle(0, 360, 300, 40)
+                Using before = Shot(j)
+                    j.ButtonColour = Color.Red
+                    Using red = Shot(j)
+                        Assert.False(SameArea(before, red, keys), "colour")
+                        j.ButtonTheme = fsButton.Themes.FlatRoundTheme
+                        Using flat = Shot(j)
+                            Assert.False(SameArea(red, flat, keys), "theme")
+                        End Using
+                    End Using
+                End Using
             End Using
         End Sub
 

@@ -330,11 +330,17 @@ Namespace Tests
         End Sub
 
         <Fact>
-        Public Sub GridTapOnTheKeyStripUnderTheRowsSelectsNoCell()
+        Public Sub GridTapOnAKeyStripSelectsNoCell()
             Using host As New Form(), gv = NewGrid(host)
                 Dim clicked As New List(Of String)
                 AddHandler gv.OnCellClick, Sub(o, e) clicked.Add(CStr(e.Cell.Item))
                 Click(gv, New Point(150, 215))               ' between the left and right keys
+                Assert.Empty(clicked)
+                Assert.Null(gv.SeletedCell)
+                gv.DefaultColWidth = 90                      ' column 4 starts at x 270, under the right strip
+                gv.Cols = 4
+                H.Snap(gv).Dispose()
+                Click(gv, New Point(285, 100))               ' between the up and down keys
                 Assert.Empty(clicked)
                 Assert.Null(gv.SeletedCell)
             End Using

@@ -341,6 +341,11 @@ Namespace Tests
             Assert.Equal("/tmp/keys/advert.avi", objItem.m_szFileName)
             Assert.Equal(Key(2, 2).Rect, objItem.m_objMedia.WindowRect)
             Assert.True(Key(2, 2).HasDrawn)
+            ' Play clears an AbortWait left pending, so a cleared one shows that a new file was played.
+            objItem.m_objMedia.AbortWait()
+            Key(2, 2).SetImageFileName(String.Empty, "menu.avi")
+            RunMode()
+            Assert.False(CBool(GetType(cMediaPlayer).GetField("m_bAbortWait", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(objItem.m_objMedia)))
         End Sub
     End Class
 End Namespace

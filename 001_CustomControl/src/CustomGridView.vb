@@ -623,9 +623,9 @@ Public Class CustomGridView
             iyPos += objRowProp.Height
         End If
 
-        ' Each row from the first visible one that starts inside the grid area is laid out and
-        ' its location is stored for hit-testing; rows under the key strip are not. The bitmap
-        ' clips the drawing. Locations of cells scrolled out of view are dropped first, so a
+        ' Each cell from the first visible one that starts inside the grid area is laid out and
+        ' its location is stored for hit-testing; rows and columns under the key strips are not.
+        ' The bitmap clips the drawing. Locations of cells scrolled out of view are dropped first, so a
         ' click only finds cells shown now.
         m_arrCellLocations.Clear()
         For iRow = m_iyArrayPos To m_iRows
@@ -640,6 +640,7 @@ Public Class CustomGridView
             ixPos = 0
 
             For iColumn = m_ixArrayPos To m_iCols
+                If ixPos >= objMainGridRect.Width Then Exit For
 
                 If m_arrCols.ContainsKey(iColumn) Then
                     objColProp = CType(m_arrCols(iColumn), cGridCol)

@@ -204,6 +204,10 @@ Partial Public Class CustomJournal
         End Get
         Set(ByVal Value As Color)
             m_objButtonColour = Value
+            ' The keys already made take the new colour.
+            For Each objKey As CustomJournalKey In m_CollKeys.Values
+                objKey.fsThemeColour = Value
+            Next
             SafeInvalidate(False)
         End Set
     End Property
@@ -214,6 +218,9 @@ Partial Public Class CustomJournal
         End Get
         Set(ByVal Value As fsButton.Themes)
             m_Theme = Value
+            For Each objKey As CustomJournalKey In m_CollKeys.Values
+                objKey.fsTheme = Value
+            Next
             SafeInvalidate(False)
         End Set
     End Property

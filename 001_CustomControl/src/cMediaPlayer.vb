@@ -4,8 +4,8 @@ Imports System.Threading
 Namespace CustomControl
 ''' <summary>
 ''' Plays one video file at a time through the Windows media control interface (MCI), in a child
-''' window of the owner control that fills its client area. Where MCI cannot be reached the calls
-''' fail quietly and Play returns False.
+''' window of the owner control that fills its client area or WindowRect. Where MCI cannot be
+''' reached the calls fail quietly and Play returns False.
 ''' </summary>
 Public Class cMediaPlayer
 
