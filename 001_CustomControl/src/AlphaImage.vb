@@ -83,11 +83,14 @@ Public Class AlphaImage
             iimage = NativeMethodsCE.LoadFromResource(ByteArray)
         Else
             Dim ms As New MemoryStream(ByteArray)
-            ' A decode failure is swallowed and leaves image as Nothing, so LoadImageInfos then
-            ' throws when it reads the size.
+            ' A decode failure is passed on to the caller. The decoded picture is copied so it
+            ' does not depend on the stream closed below.
             Try
-                image = New Bitmap(ms)
+                Using tmp As New Bitmap(ms)
+                    image = New Bitmap(tmp)
+                End Using
             Catch ex As System.Exception
+                Throw
             End Try
             Try
                 ms.Close()
