@@ -1719,7 +1719,7 @@ Public Partial Class ButtonOptionsList
     End Sub
 
     ''' <summary>
-    ''' Finds the last button under the pointer among the draw items from m_iTopIndex on, clearing
+    ''' Finds the first button under the pointer among the draw items from m_iTopIndex on, clearing
     ''' m_bProgramMouseDown on every row button it passes. m_iDrawIndex names the row, so it can be
     ''' compared with the pressed one.
     ''' </summary>
@@ -1744,7 +1744,7 @@ Public Partial Class ButtonOptionsList
                     Case eSectionType.eRow
                         For Each objButton As cButtonOptionsListSection.cButtonOptionsRow.cButtonOptionsItem In objItem.m_objRow.m_arrCols
                             objButton.m_bProgramMouseDown = False
-                            If objButton.m_objRect.Width > 0 AndAlso e.X > objButton.m_objRect.X And e.X < objButton.m_objRect.X + objButton.m_objRect.Width And _
+                            If objResult.m_objButton Is Nothing AndAlso objButton.m_objRect.Width > 0 AndAlso e.X > objButton.m_objRect.X And e.X < objButton.m_objRect.X + objButton.m_objRect.Width And _
                                                                             e.Y > objButton.m_objRect.Y And e.Y < objButton.m_objRect.Y + objButton.m_objRect.Height Then
                                 objResult.m_iDrawIndex = lCount
                                 objResult.m_objButton = objButton
@@ -1875,10 +1875,10 @@ Public Partial Class ButtonOptionsList
     Public Function roundUp(ByVal dblValue As Double) As Double
         On Error GoTo L0
         Dim iPos As Long
-        Dim temp As String = Val(Format(dblValue, "#0.00000000"))
+        Dim temp As String = Val(dblValue.ToString("#0.00000000", System.Globalization.CultureInfo.InvariantCulture)).ToString(System.Globalization.CultureInfo.InvariantCulture)
         iPos = InStr(1, temp, ".", CompareMethod.Text)
         If iPos > 0 Then
-            Return (CType(Mid(temp, 1, iPos), Double) + 1)
+            Return (Val(Mid(temp, 1, iPos)) + 1)
         Else
             Return Val(Format(dblValue, "#0.00000000"))
         End If
