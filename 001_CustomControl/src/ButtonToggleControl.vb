@@ -127,6 +127,7 @@ Public Class ButtonToggleControl
                 If objItem Is value Then
                     unSelectAll()
                     objItem.m_bSelected = True
+                    Invalidate()
                     Exit Property
                 End If
             Next
@@ -168,6 +169,8 @@ Public Class ButtonToggleControl
                 ' add
                 m_arrButtons.Add(value)
             End If
+            CalcButtons()
+            Invalidate()
         End Set
     End Property
     Private Sub CalcButtons()
@@ -229,9 +232,9 @@ Public Class ButtonToggleControl
 
         If m_arrButtons.Count > 0 Then
             For Each objButton As cButtonToggleItem In m_arrButtons
-                ' Comparisons are strict, so a click exactly on a button's left or top edge does
-                ' not select it.
-                If e.X > objButton.m_objRect.X And e.X < objButton.m_objRect.X + objButton.m_objRect.Width And e.Y > objButton.m_objRect.Y And e.Y < objButton.m_objRect.Y + objButton.m_objRect.Height Then
+                ' Left and top edges are inclusive and right and bottom edges exclusive, so each
+                ' pixel belongs to exactly one button.
+                If e.X >= objButton.m_objRect.X And e.X < objButton.m_objRect.X + objButton.m_objRect.Width And e.Y >= objButton.m_objRect.Y And e.Y < objButton.m_objRect.Y + objButton.m_objRect.Height Then
                     ' got button
                     unSelectAll()
 
@@ -302,6 +305,7 @@ Public Class ButtonToggleControl
     ''' </summary>
     Private Sub ButtonToggleControl_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Resize
         CalcButtons()
+        Invalidate()
     End Sub
 End Class
 End Namespace
