@@ -28,9 +28,9 @@ Public Class cDetectCFVersion
         szRegPathFramework = ".NETFramework"
 
         Try
-            ' The key is opened for writing. If access is refused the exception is swallowed and
+            ' The key is opened read-only. If access is refused the exception is swallowed and
             ' the key is treated as missing.
-            rkValue = Registry.LocalMachine.OpenSubKey("Software\Microsoft\" & szRegPathFramework, True)
+            rkValue = Registry.LocalMachine.OpenSubKey("Software\Microsoft\" & szRegPathFramework, False)
         Catch ex As Exception
             rkValue = Nothing
         End Try
