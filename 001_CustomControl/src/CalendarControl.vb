@@ -752,7 +752,7 @@ Public Class CalendarControl
                             ' Up stops at row 1 and down stops at the appointment count, so the
                             ' last appointment can still scroll to the top visible row.
                             If (m_iStartRow > m_arrApointMents.Count) Then
-                                m_iStartRow = m_arrApointMents.Count
+                                m_iStartRow = Math.Max(1, m_arrApointMents.Count)
                             End If
 
                     End Select
@@ -760,16 +760,21 @@ Public Class CalendarControl
                     m_RepeatTimer.Interval = 500
                     m_RepeatTimer.Enabled = True
                     'This is our key
+                    szKey = CStr(objKeyEntry.Key)
                     Exit While
                 End If
             End While
+
+            If szKey <> String.Empty Then
+                Return
+            End If
 
             'Calculate Borders
             Dim iToolbarWidth As Integer
             Dim objLeftRec As Rectangle
             Dim objRightRec As Rectangle
 
-            ' Leaving the key loop does not leave the handler; the same click is still tested
+            ' A key hit leaves the handler above; any other click is tested
             ' against the arrows, days and rows. m_iHeadHeight is set by DrawControl, so before
             ' the first paint the arrow rectangles have zero size.
             iToolbarWidth = (CalItemWidth * 7)
@@ -926,7 +931,7 @@ Public Class CalendarControl
                         Case Is = CustomJournalKey.enumButtonType.eScrollDown
                             m_iStartRow = m_iStartRow + 1
                             If (m_iStartRow > m_arrApointMents.Count) Then
-                                m_iStartRow = m_arrApointMents.Count
+                                m_iStartRow = Math.Max(1, m_arrApointMents.Count)
                             End If
 
                     End Select
@@ -950,12 +955,12 @@ Public Class CalendarControl
             If e.X >= objLeftRec.X And e.X <= (objLeftRec.X + objLeftRec.Width) And _
                e.Y >= objLeftRec.Y And e.Y <= (objLeftRec.Y + objLeftRec.Height) Then
                 'Click on left arrow
-                Me.SelectedDate = Me.SelectedDate.AddMonths(-1)
+                'Both mouse-downs have already moved the month
                 Return
             ElseIf e.X >= objRightRec.X And e.X <= (objRightRec.X + objRightRec.Width) And _
                e.Y >= objRightRec.Y And e.Y <= (objRightRec.Y + objRightRec.Height) Then
                 'Click on Right Arrow
-                Me.SelectedDate = Me.SelectedDate.AddMonths(1)
+                'Both mouse-downs have already moved the month
                 Return
             End If
 
@@ -1038,7 +1043,7 @@ Public Class CalendarControl
                 Case Is = CustomJournalKey.enumButtonType.eScrollDown
                     m_iStartRow = m_iStartRow + 1
                     If (m_iStartRow > m_arrApointMents.Count) Then
-                        m_iStartRow = m_arrApointMents.Count
+                        m_iStartRow = Math.Max(1, m_arrApointMents.Count)
                     End If
 
             End Select
