@@ -182,7 +182,7 @@ Public Class CustomGridView
                 Return m_objItemData
             End Get
             Set(ByVal Value As Object)
-                If m_objItemData <> Value Then
+                If Not Object.Equals(m_objItemData, Value) Then
                     m_objItemData = Value
                     m_bDataHasChanged = True
                 End If
@@ -892,9 +892,9 @@ Public Class CustomGridView
                     Case CustomJournalKey.enumButtonType.eScrollRight
                     Case CustomJournalKey.enumButtonType.eScrollUp
                 End Select
-                m_objRepeatKey.fsState = States.Normal
-                Me.Invalidate()
             End If
+            m_objRepeatKey.fsState = States.Normal
+            Me.Invalidate()
             m_objRepeatKey = Nothing
             ' Resetting to 500 ms makes the next press start at the slow repeat rate. Clearing the
             ' repeat key makes any tick still pending do nothing.
@@ -996,8 +996,10 @@ Public Class CustomGridView
             'update the current row
             objSelectedCell = Me.SeletedCell
             If (Not (objSelectedCell Is Nothing)) Then
-                If (objSelectedCell.Row > 1) Then
-                    m_szCurrentCellKey = (objSelectedCell.Row - 1) & ":" & objSelectedCell.Col
+                If (objSelectedCell.Row = iRowNo) Then
+                    m_szCurrentCellKey = iTempRow & ":" & objSelectedCell.Col
+                ElseIf (objSelectedCell.Row = iTempRow) Then
+                    m_szCurrentCellKey = iRowNo & ":" & objSelectedCell.Col
                 End If
             End If
             Me.Invalidate()
@@ -1055,7 +1057,11 @@ Public Class CustomGridView
             'update the current row
             objSelectedCell = Me.SeletedCell
             If (Not (objSelectedCell Is Nothing)) Then
-                m_szCurrentCellKey = (objSelectedCell.Row + 1) & ":" & objSelectedCell.Col
+                If (objSelectedCell.Row = iRowNo) Then
+                    m_szCurrentCellKey = iTempRow & ":" & objSelectedCell.Col
+                ElseIf (objSelectedCell.Row = iTempRow) Then
+                    m_szCurrentCellKey = iRowNo & ":" & objSelectedCell.Col
+                End If
             End If
             Me.Invalidate()
 
@@ -1181,6 +1187,7 @@ Public Class CustomGridView
                             ' The first visible row is clamped to Rows, so scrolling down stops
                             ' with the last row at the top.
                             If m_iyArrayPos > m_iRows Then m_iyArrayPos = m_iRows
+                            If m_iyArrayPos < 1 Then m_iyArrayPos = 1
                         Case CustomJournalKey.enumButtonType.eScrollLeft
                             m_ixArrayPos -= 1
                             If m_ixArrayPos < 1 Then m_ixArrayPos = 1
@@ -1188,6 +1195,7 @@ Public Class CustomGridView
                             m_ixArrayPos += 1
                             ' The first visible column is clamped to Cols.
                             If m_ixArrayPos > m_iCols Then m_ixArrayPos = m_iCols
+                            If m_ixArrayPos < 1 Then m_ixArrayPos = 1
                         Case CustomJournalKey.enumButtonType.eScrollUp
 
                             m_iyArrayPos -= 1
@@ -1269,12 +1277,14 @@ Public Class CustomGridView
                 Case CustomJournalKey.enumButtonType.eScrollDown
                     m_iyArrayPos += 1
                     If m_iyArrayPos > m_iRows Then m_iyArrayPos = m_iRows
+                    If m_iyArrayPos < 1 Then m_iyArrayPos = 1
                 Case CustomJournalKey.enumButtonType.eScrollLeft
                     m_ixArrayPos -= 1
                     If m_ixArrayPos < 1 Then m_ixArrayPos = 1
                 Case CustomJournalKey.enumButtonType.eScrollRight
                     m_ixArrayPos += 1
                     If m_ixArrayPos > m_iCols Then m_ixArrayPos = m_iCols
+                    If m_ixArrayPos < 1 Then m_ixArrayPos = 1
                 Case CustomJournalKey.enumButtonType.eScrollUp
                     m_iyArrayPos -= 1
                     If m_iyArrayPos < 1 Then m_iyArrayPos = 1
