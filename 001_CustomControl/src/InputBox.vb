@@ -958,7 +958,7 @@ Public Class InputBox
                 Case vbCr
                     bOK = False
             End Select
-            e.Handled = Not bOK
+            e.Handled = e.Handled OrElse Not bOK
         End If
 
         'it we get to this point ok
