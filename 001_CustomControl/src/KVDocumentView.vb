@@ -1670,6 +1670,8 @@ Public Class KVDocumentView
             gxOff = Nothing
         End Try
 
+        If gxOff Is Nothing Then Return
+
         If Not gxOff Is Nothing Then
             gxOff.Clear(Me.BackColor)
         End If
@@ -1741,7 +1743,7 @@ Public Class KVDocumentView
         For Each objItem As DictionaryEntry In m_arrComponents
             If TypeOf objItem.Value Is cScrollBlock Then
                 block = objItem.Value
-                If objClipRect.IntersectsWith(block.Rect) Then
+                If block.Visible AndAlso objClipRect.IntersectsWith(block.Rect) Then
                     block.DrawItem(gxOff, objClipRect, Me.ForeColor)
                 End If
             End If
@@ -2023,7 +2025,7 @@ Public Class KVDocumentView
             For Each objItem As DictionaryEntry In m_arrComponents
                 If TypeOf objItem.Value Is cScrollBlock Then
                     Dim block As cScrollBlock = objItem.Value
-                    If e.X > block.Left And e.X < (block.Left + block.Width) And e.Y > block.Top And e.Y < (block.Top + block.Height) Then
+                    If block.Visible AndAlso e.X > block.Left And e.X < (block.Left + block.Width) And e.Y > block.Top And e.Y < (block.Top + block.Height) Then
                         iBlockCount += 1
                         Me.m_objMouseDownItem = block
                         If block.State <> States.MouseDown Then
