@@ -116,7 +116,7 @@ Partial Public Class KeyboardControl
 
                 For i = 0 To szKeyPos.Length - 1
 
-                    If objInsertITem Is Nothing Then Exit Sub
+                    If objInsertITem Is Nothing Then Exit For
 
                     szOffset = szKeyPos(i)
 
@@ -176,7 +176,7 @@ Partial Public Class KeyboardControl
                                 objInsertITem = CType(Me.m_objCurrentPage.m_CollKeys.Item(szKeyOffset), cButton)
                             Else
                                 ' A cell with no key ends the fill: the next record leaves the
-                                ' method at the check at the top of the loop.
+                                ' loop at the check at the top of the loop.
                                 objInsertITem = Nothing
                             End If
 
