@@ -106,11 +106,11 @@ Public Class ListBoxEx
         Dim iCol As Integer
         Dim lRow As Long
         iCol = iColNo - 1
-        If m_arrCols(0).bToggleCol Is Nothing Then
+        If m_arrCols(0).bToggleCol Is Nothing OrElse m_arrCols(0).bToggleCol.Length <= iCol Then
             ReDim Preserve m_arrCols(0).bToggleCol(iCol)
         End If
         ' lRow is never assigned and stays 0, so toggle flags are only ever set on the first
-        ' layout row. The flag array is sized only on the first call, by the column given then.
+        ' layout row. The flag array grows to fit the highest column given.
         m_arrCols(lRow).bToggleCol(iCol) = True
         ' One pair of toggle texts serves every toggle column, and a later call replaces it.
         m_szToggleOn = szToggleOn
@@ -318,11 +318,17 @@ Public Class ListBoxEx
                                 Dim a2Y As Integer = CInt(sizMeasureText.Height / 2)
                                 Dim iCenY As Integer = a1Y - a2Y
                                 Dim stringformat As New StringFormat()
-                                ' With a point origin, alignment is relative to iCurrentX: Center
-                                ' centres the text on it and Far ends the text there. Text is not
+                                ' The point origin is moved within the column: Center centres the
+                                ' text in it and Far ends the text at its right edge. Text is not
                                 ' clipped to the column width.
                                 stringformat.Alignment = m_arrCols(iRow).eJustify(iCol)
-                                e.Graphics.DrawString(item.Item(iCol + 1, iRow + 1), fontThis, brush, iCurrentX, iCurrentY + iCenY, stringformat)
+                                Dim fTextX As Single = iCurrentX
+                                If stringformat.Alignment = StringAlignment.Center Then
+                                    fTextX += m_arrCols(iRow).lSize(iCol) / 2.0F
+                                ElseIf stringformat.Alignment = StringAlignment.Far Then
+                                    fTextX += m_arrCols(iRow).lSize(iCol)
+                                End If
+                                e.Graphics.DrawString(item.Item(iCol + 1, iRow + 1), fontThis, brush, fTextX, iCurrentY + iCenY, stringformat)
                                 stringformat.Dispose()
                                 stringformat = Nothing
                             End If
@@ -531,6 +537,7 @@ Public Class ListBoxEx
                     Return 0
                 Else
                     If m_ArrData.Length < iRow Then Return 0
+                    If m_ArrData(iRow - 1).szData Is Nothing Then Return 0
                     Return m_ArrData(iRow - 1).szData.Length
                 End If
             End Get
@@ -565,7 +572,7 @@ Public Class ListBoxEx
                     If m_ArrData.Length < lItemRow Then
                         Return ""
                     End If
-                    If m_ArrData(lItemRow - 1).szData.Length < lCol Then
+                    If m_ArrData(lItemRow - 1).szData Is Nothing OrElse m_ArrData(lItemRow - 1).szData.Length < lCol Then
                         Return ""
                     End If
                     'we have a good index to return
