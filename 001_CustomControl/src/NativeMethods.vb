@@ -280,6 +280,7 @@ Namespace CustomControl
                 If battPowerOff > 0 Then retVal = Math.Min(retVal, battPowerOff)
                 If extPowerOff > 0 Then retVal = Math.Min(retVal, extPowerOff)
                 If screenPowerOff > 0 Then retVal = Math.Min(retVal, screenPowerOff)
+                key.Close()
             End If
             If retVal < 1 Then retVal = 30
             ' Integer division truncates, so a smallest timeout of 1 returns 0.
@@ -499,7 +500,7 @@ Namespace CustomControl
         Private Shared Function SetThreadExecutionState(ByVal esFlags As Integer) As Integer
         End Function
 
-        <DllImport("user32.dll", EntryPoint:="CreateWindowExA", CharSet:=CharSet.Unicode)> _
+        <DllImport("user32.dll", EntryPoint:="CreateWindowExA", CharSet:=CharSet.Ansi)> _
         Friend Shared Function CreateWindowEx(ByVal dwExStyle As Integer, ByVal lpClassName As String, ByVal lpWindowName As String, ByVal dwStyle As Integer, ByVal X As Integer, ByVal Y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hWndParent As Integer, ByVal hMenu As Integer, ByVal hInstance As Integer, ByRef lpParam As Integer) As IntPtr
         End Function
 
@@ -517,7 +518,7 @@ Namespace CustomControl
         Friend Shared Function SendMessageTVHITTEST(ByVal hwnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByRef lParam As TVHITTESTINFO) As Integer
         End Function
 
-        <DllImport("user32.dll", EntryPoint:="SendMessageA", CharSet:=CharSet.Unicode)> _
+        <DllImport("user32.dll", EntryPoint:="SendMessageA", CharSet:=CharSet.Ansi)> _
         Friend Shared Function SendMessageStr(ByVal hwnd As Integer, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As String) As Integer
         End Function
         <DllImport("user32.dll", EntryPoint:="SendMessageA", CharSet:=CharSet.Auto)> _
