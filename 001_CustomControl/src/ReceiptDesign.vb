@@ -684,6 +684,8 @@ Public Partial Class ReceiptDesign
                 gTemp.Dispose()
                 gTemp = Nothing
             End If
+            objTextHolder.Dispose()
+            objTextHolder = Nothing
         End If
 
     End Sub
@@ -901,6 +903,9 @@ Public Partial Class ReceiptDesign
                 End If
             Next
 
+            If Me.m_BufferBitmap IsNot Nothing Then
+                Me.m_BufferBitmap.Dispose()
+            End If
             Me.m_BufferBitmap = objTempBuffer
         End If
 
@@ -1350,9 +1355,14 @@ Public Partial Class ReceiptDesign
                     End If
                 End If
             Next
+            For Each objBar As SepBars In Me.m_arrSepBars
+                If objBar.Row + objBar.Height + 1 > lMaxRow Then
+                    lMaxRow = objBar.Row + objBar.Height + 1
+                End If
+            Next
 
-            ' The preview line is drawn only at or below the lowest object's bottom row, which
-            ' matches the clamp in MouseUp. Both values here still include the header rows.
+            ' The preview line is drawn only at or below the lowest object's or zone's bottom row,
+            ' which matches the clamp in MouseUp. Both values here still include the header rows.
             If lMaxRow <= iCurrent Then
                 ' Converts back to client coordinates for drawing. AutoScrollPosition is negative
                 ' when the view is scrolled.
@@ -1461,9 +1471,9 @@ Public Partial Class ReceiptDesign
             Dim iCurrent As Integer
             Dim iTempCurrent As Integer
 
-            ' X and Y are the pointer in content coordinates. A pointer left of or above the
-            ' content origin marks the move as invalid.
-            If X >= 0 And Y >= 0 Then
+            ' X and Y are the pointer in content coordinates. An object corner that snaps left of
+            ' or above the content origin marks the move as invalid.
+            If CInt((X - m_objCurrentObject.ClickX) / m_iGridSpacing) >= 0 And CInt((Y - m_objCurrentObject.ClickY) / m_iGridSpacing) >= 0 Then
                 ' MoveError is decided again on every move. MouseUp acts on the verdict from the
                 ' last move only.
                 m_objCurrentObject.MoveError = False
@@ -1636,9 +1646,9 @@ Public Partial Class ReceiptDesign
                         objCurrent.Width = m_iCols * Me.m_iGridSpacing
                         objCurrent.Height = ((m_objCurrentBar.Height + mngRowAdj) * Me.m_iGridSpacing)
 
-                        ' Height + adj is the pointer row minus Row. A negative value means the
-                        ' pointer is above the zone's top, and that is refused.
-                        If m_objCurrentBar.Height + mngRowAdj >= 0 Then
+                        ' Height + adj is the pointer row minus Row. A value below 1 means the
+                        ' pointer is on or above the zone's top row, and that is refused.
+                        If m_objCurrentBar.Height + mngRowAdj >= 1 Then
                             Dim bError As Boolean
                             Dim objCurrentBar As SepBars
                             Dim objRect As Rectangle
@@ -1706,8 +1716,13 @@ Public Partial Class ReceiptDesign
                     End If
                 End If
             Next
-            ' The lowest object's bottom gets the same conversion, so Rows never cuts off an
-            ' object.
+            ' The lowest object's or zone's bottom gets the same conversion, so Rows never cuts
+            ' off an object or a zone.
+            For Each objBar As SepBars In Me.m_arrSepBars
+                If objBar.Row + objBar.Height + 1 > lMaxRow Then
+                    lMaxRow = objBar.Row + objBar.Height + 1
+                End If
+            Next
             lMaxRow = lMaxRow - Me.m_arrSepBars.Count
             If lMaxRow <= iCurrent Then
                 Me.Rows = iCurrent
