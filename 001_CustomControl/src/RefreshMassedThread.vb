@@ -45,7 +45,7 @@ Namespace CustomControl
 
         ''' <summary>
         '''  Something from outside modified my state and would like me to update
-        '''  This method first tells me to stop and waits until I do
+        '''  This method first tells me to stop; the old worker ends after its current Refresh
         ''' </summary>
         Public Sub UpdateThread()
             StopRightNow()
@@ -86,7 +86,7 @@ Namespace CustomControl
         ''' handlers only after a restart.
         ''' </summary>
         Private Sub Run(ByVal state As Object)
-            While _Running AndAlso Not _StopRightNow
+            While _Running AndAlso Not _StopRightNow AndAlso Threader Is Thread.CurrentThread
                 _ExecutingEvent = True
                 OnRefresh(state)
                 _ExecutingEvent = False
