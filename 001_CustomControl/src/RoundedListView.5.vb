@@ -267,8 +267,11 @@ Partial Public Class RoundedListview
                 If (m_ArrData Is Nothing) Then
                     Return 0
                 End If
-                ' Only the upper bound is checked, and iRow is 1-based.
-                If (m_ArrData.Length < iRow) Then
+                ' iRow is 1-based.
+                If (iRow < 1 OrElse m_ArrData.Length < iRow) Then
+                    Return 0
+                End If
+                If (m_ArrData(iRow - 1).szData Is Nothing) Then
                     Return 0
                 End If
 
@@ -291,7 +294,7 @@ Partial Public Class RoundedListview
                     Return String.Empty
                 End If
 
-                If (m_ArrData(lItemRow - 1).szData.Length < lCol) Then
+                If (m_ArrData(lItemRow - 1).szData IsNot Nothing AndAlso m_ArrData(lItemRow - 1).szData.Length < lCol) Then
                     Return String.Empty
                 End If
 
@@ -608,7 +611,7 @@ Partial Public Class RoundedListview
 
                 ' This setter never grows the row array, so a colour for a row that does not exist
                 ' yet is dropped. Create the row through Item or another growing setter first.
-                If (m_ArrData.Length >= lItemRow) Then
+                If (m_ArrData IsNot Nothing AndAlso m_ArrData.Length >= lItemRow) Then
                     m_ArrData(lItemRow - 1).objColour = value
                 End If
 
@@ -700,18 +703,22 @@ Partial Public Class RoundedListview
                 objX = x
                 objY = y
 
+                Dim iSortCol As Integer = m_iSortCol
                 'Foull checking
-                If (objX.m_ArrData(0).szData.Length < m_iSortCol) Then
+                If (objX.m_ArrData(0).szData.Length < iSortCol) Then
                     'as this is a live value make sure that if the column does not exist then sort by the last column
-                    m_iSortCol = objX.m_ArrData(0).szData.Length
+                    iSortCol = objX.m_ArrData(0).szData.Length
+                End If
+                If (objY.m_ArrData(0).szData.Length < iSortCol) Then
+                    iSortCol = objY.m_ArrData(0).szData.Length
                 End If
 
 
                 Dim objSortDataX As Object
                 Dim objSortDataY As Object
 
-                objSortDataX = objX.m_ArrData(0).szData(m_iSortCol - 1)
-                objSortDataY = objY.m_ArrData(0).szData(m_iSortCol - 1)
+                objSortDataX = objX.m_ArrData(0).szData(iSortCol - 1)
+                objSortDataY = objY.m_ArrData(0).szData(iSortCol - 1)
 
                 Dim bCompared As Boolean
                 bCompared = False
@@ -773,9 +780,9 @@ Partial Public Class RoundedListview
 
                         Select Case m_eSortOrder
                             Case eSortOrder.eSortAssending
-                                Return szY.CompareTo(szX)
+                                Return String.Compare(szY, szX)
                             Case eSortOrder.eSortDecending
-                                Return szX.CompareTo(szY)
+                                Return String.Compare(szX, szY)
                         End Select
 
                     Case Else 'Existing Code
