@@ -373,7 +373,7 @@ Partial Public Class RoundedListview
                     objSize = oG.MeasureString(m_arrCols(0).szHeaderText(lCount2), oFont)
                     ' Adds 8 px of margin to the measured text, e.g. a header measuring 52.3 px
                     ' gives a width of 60.3.
-                    If m_arrCols(0).arrSize(lCount2) < objSize.Width Then m_arrCols(0).arrSize(lCount2) = objSize.Width + 8
+                    If m_arrFixedColWidth.ContainsKey(lCount2) = False AndAlso m_arrCols(0).arrSize(lCount2) < objSize.Width Then m_arrCols(0).arrSize(lCount2) = objSize.Width + 8
                 Next lCount2
                 oFont.Dispose()
                 oFont = Nothing
@@ -391,7 +391,7 @@ Partial Public Class RoundedListview
                         oFont = cFonts.GetFont(DefaultFontName, DefaultFontSize, Font.Style)
                     End If
                     For lCount2 = 1 To objItem(lCount)
-                        If m_arrFixedColWidth.Contains(lCount2 + 1) = False Then
+                        If m_arrFixedColWidth.ContainsKey(lCount2 - 1) = False Then
                             Dim szData As String = Nothing
                             ' Bitmap cells are never measured, and a cell whose value cannot be
                             ' read as a string is skipped, so neither widens its column.
