@@ -217,6 +217,7 @@ Partial Public Class ScreenSaver
             ' New text restarts from the control centre. Empty text stops the draw loop whatever
             ' the mode.
             m_szScrollText = value
+            m_objStringSize.Width = 0
             m_iCurrentxPos = CInt(Me.Width / 2)
             m_iCurrentyPos = CInt(Me.Height / 2)
             If value <> String.Empty Then
@@ -444,7 +445,7 @@ Partial Public Class ScreenSaver
 
     ''' <summary>
     ''' Power save only switches the display off and starts no drawing. For the other modes the
-    ''' first frame is drawn at once, then the loop is enabled.
+    ''' loop is enabled, then the first frame is drawn at once.
     ''' </summary>
     Public Sub StartScreenSaver()
         Select Case m_eMode
@@ -455,8 +456,8 @@ Partial Public Class ScreenSaver
             Case enumMode.ePowerSave : NativeMethods.TurnoffScreen()
         End Select
         If m_eMode <> enumMode.ePowerSave Then
-            DoDraw()
             m_bThreadEnabled = True
+            DoDraw()
         End If
     End Sub
 
