@@ -240,7 +240,10 @@ Public Class SearchListView
         Dim ifont As Font = cFonts.GetFont(FontName, FontSize, FontStyle)
 
         ' The height of one line of "A" sets the status bar height.
-        Dim MS As MeasureStringExtend_Struct = MeasureStringExtend(CreateGraphics, "A", ifont, 200, False)
+        Dim MS As MeasureStringExtend_Struct
+        Using g As Graphics = CreateGraphics()
+            MS = MeasureStringExtend(g, "A", ifont, 200, False)
+        End Using
 
         Dim padding As Integer = 2, totalHeight As Integer
 
