@@ -126,7 +126,7 @@ Partial Public Class SlidingButtonControl
         'Return the pixels since the down event was fired.
         Public ReadOnly Property Diff() As Integer
             Get
-                Return m_iOriginalX - m_iOffsetX
+                Return Math.Abs(m_iOffsetX)
             End Get
         End Property
 
@@ -519,8 +519,8 @@ Partial Public Class SlidingButtonControl
         'This is the end of recording the mouse down data
         Me.m_objMouseCords.m_bMouseDown = False
         ' m_iOriginalX now holds the release point while m_iOffsetX keeps the offset from the last
-        ' move, so Diff becomes release X minus that offset. For example, a press at 100 with drag
-        ' and release at 160 gives 160 - 60 = 100.
+        ' move, which Diff reports as a distance. For example, a press at 100 with drag and
+        ' release at 160 gives 60.
         Me.m_objMouseCords.m_iOriginalX = e.X
         Me.m_objMouseCords.m_iOriginalY = e.Y
 
@@ -941,7 +941,7 @@ L0:
             blnContinue = True
         End If
 
-        If Me.RemainVisible < 0 Then
+        If Me.RemainVisible < 0 AndAlso m_xSlidingPos < 0 Then
             m_xSlidingPos += lPullSpeed
             blnContinue = True
         End If
