@@ -779,7 +779,7 @@ Public Class StatusBar
             If Not m_bmpOffscreen Is Nothing Then
                 modColorFunctions.DrawImage(pe.Graphics, m_bmpOffscreen)
             End If
-            If Not g Is Nothing Then
+            If Not g Is Nothing AndAlso g IsNot pe.Graphics Then
                 g.Dispose()
                 g = Nothing
             End If
