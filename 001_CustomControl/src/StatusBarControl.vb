@@ -262,7 +262,9 @@ Namespace CustomControl
                     If Now >= m_StartDownTime Then
                         m_StartDownTime = Nothing
                         If m_objInItem IsNot Nothing Then
-                            RaiseEvent LongPaneClick(Me, New StatusBarControlEventArgs(m_objInItem))
+                            Dim objLongItem As StatusBarControlItem = m_objInItem
+                            m_objInItem = Nothing
+                            RaiseEvent LongPaneClick(Me, New StatusBarControlEventArgs(objLongItem))
                         End If
                     End If
                 End If
@@ -426,6 +428,7 @@ Namespace CustomControl
                         objExistItem.FontName = objItem.FontName
                         objExistItem.FontSize = objItem.FontSize
                         objExistItem.FontBold = objItem.FontBold
+                        objItem = objExistItem
                     End If
 
                 Catch ex As Exception
@@ -568,17 +571,22 @@ Namespace CustomControl
                 Return lRet
             End Get
             Set(ByVal value As Integer)
+                Dim bPaint As Boolean = False
                 SyncLock (m_objCollItemsLock)
                     Try
                         If m_collItems.Contains(iPane.ToString) Then
                             Dim objItem As StatusBarControlItem = CType(m_collItems.Item(iPane.ToString), StatusBarControlItem)
                             If objItem.Width <> value Then
                                 objItem.Width = value
+                                bPaint = True
                             End If
                         End If
                     Catch ex As Exception
                     End Try
                 End SyncLock
+                If bPaint Then
+                    SafeInvalidate()
+                End If
             End Set
         End Property
 
@@ -1053,7 +1061,7 @@ Namespace CustomControl
             If (Not m_bmpOffscreen Is Nothing) Then
                 DrawImage(pe.Graphics, m_bmpOffscreen)
             End If
-            If g IsNot Nothing Then
+            If g IsNot Nothing AndAlso g IsNot pe.Graphics Then
                 g.Dispose()
                 g = Nothing
             End If
