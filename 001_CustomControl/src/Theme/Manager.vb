@@ -240,9 +240,9 @@ Public Class LiquidChromeXP
             m_Image = objImage
             m_ImageLayout = imgLayout
             m_bOutLineIfDown = bOutLineIfDown
-            DrawBase(e, state)
             TextEffects = textfx
             ThemeColor = tcolor
+            DrawBase(e, state)
 
             Select Case state
                 Case States.Normal
