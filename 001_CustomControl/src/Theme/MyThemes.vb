@@ -28,7 +28,7 @@ Namespace CustomControl.Theme
                 '             100
 
                 'percent of total
-                If m_bOpacity <> value Then
+                If m_bOpacity <> CInt(value * 2.55) Then
                     ' The value is taken as a percent of full opacity and scaled to 0-255, e.g. 40
                     ' gives CInt(102.0) = 102. CInt rounds halves to even, so 50 gives 127.5,
                     ' which rounds to 128.
@@ -448,9 +448,6 @@ Namespace CustomControl.Theme
                 End Using
                 SetClip(g)
                 g.ResetClip()
-                Using sb As New SolidBrush(m_tc)
-                    g.FillPath(sb, GP)
-                End Using
             End Using
         End Sub
         Private Sub DrawHighlight(ByVal g As Graphics)
@@ -530,6 +527,7 @@ Namespace CustomControl.Theme
                 m_ImageLayout = imgLayout
                 m_State = state
                 m_TextEffects = textfx
+                TextEffects = textfx
                 ' This is set to True on every call, whatever the control's actual focus.
                 m_isFocused = True
                 m_tc = themecolor
