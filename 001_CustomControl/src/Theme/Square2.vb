@@ -68,7 +68,9 @@ Public Class Square2
         objLGBrush.InterpolationColors = objColorBlend
         objLGBrush.GammaCorrection = True
         e.FillRectangle(objLGBrush, Me.My.Left + 1, Me.My.Top + 1, Me.My.Width - 2, Me.My.Height - 2)
-        e.DrawLine(New Pen(Color.FromArgb(186, 201, 245)), Me.My.Left + Me.My.Width, Me.My.Top, Me.My.Left + Me.My.Width, Me.My.Top + Me.My.Height)
+        Dim objEdgePen As New Pen(Color.FromArgb(186, 201, 245))
+        e.DrawLine(objEdgePen, Me.My.Left + Me.My.Width, Me.My.Top, Me.My.Left + Me.My.Width, Me.My.Top + Me.My.Height)
+        objEdgePen.Dispose()
         objLGBrush.Dispose()
 
         Dim pen1, pen2 As Pen
