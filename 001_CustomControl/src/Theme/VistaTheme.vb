@@ -241,6 +241,7 @@ Public Class VistaTheme
             m_ImageLayout = imgLayout
             m_State = state
             m_TextEffects = textfx
+            TextEffects = textfx
             m_isFocused = True
             m_tc = themecolor
             m_bOutLineIfDown = bOutLineIfDown
