@@ -379,6 +379,7 @@ Public Class cUtils
         Dim iTextAreaMaxWidth As Integer = My.Width - iTextLeftOffset
         Dim iTextAreaMaxHeight As Integer = 0
         Dim objCalcFont As Font = Nothing
+        Dim objOrigFont As Font = objFont
         Dim iMaxHeight As Integer = My.Height
         Dim MeasureBL As MeasureStringExtend_Struct
 
@@ -404,6 +405,7 @@ Public Class cUtils
                 If szBottomLeft.Length > 0 Then
 
                     objCalcFont = cFonts.GetFont(objFont.Name, 8, objFont.Style)
+                    iFontSize = 8
 
                     MeasureBL = MeasureStringExtend(e, szBottomLeft, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
 
@@ -411,6 +413,7 @@ Public Class cUtils
                         Do While MeasureBL.szSize.Width > iTextAreaMaxWidth Or MeasureBL.szSize.Height > My.Height
                             iFontSize -= 1
                             If iFontSize < 6 Then Exit Do
+                            objCalcFont.Dispose()
                             objCalcFont = cFonts.GetFont(objFont.Name, iFontSize, objFont.Style)
                             MeasureBL = MeasureStringExtend(e, szBottomLeft, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
                         Loop
@@ -444,6 +447,7 @@ Public Class cUtils
                     Do While MeasureMain.szSize.Width > iTextAreaMaxWidth Or MeasureMain.szSize.Height > iMaxHeight
                         iFontSize -= 1
                         If iFontSize < 6 Then Exit Do
+                        If objFont IsNot objOrigFont Then objFont.Dispose()
                         objFont = cFonts.GetFont(sFontFamily, iFontSize, eFontStyle)
                         MeasureMain = MeasureStringExtend(e, szText, objFont, iTextAreaMaxWidth, Not (bSizeToFit))
                     Loop
@@ -688,6 +692,7 @@ Public Class cUtils
                 e.DrawString(szText, objFont, b, g, objSF)
             Catch ex As Exception
             End Try
+            If objFont IsNot objOrigFont Then objFont.Dispose()
         End If
 
         ' Every branch of the Select above assigns b, so it is never Nothing here.
@@ -723,6 +728,7 @@ Public Class cUtils
         Dim iTextAreaMaxHeight As Integer = 0
         Dim iTextAreaMaxHeightTop As Integer = 0
         Dim objCalcFont As Font = Nothing
+        Dim objOrigFont As Font = objFont
         Dim iMaxHeight As Integer = My.Height
         Dim MeasureBL As MeasureStringExtend_Struct
         Dim MeasureTopLeft As MeasureStringExtend_Struct
@@ -748,6 +754,7 @@ Public Class cUtils
                 If szBottomLeft.Length > 0 Then
 
                     objCalcFont = cFonts.GetFont(objFont.Name, 8, objFont.Style)
+                    iFontSize = 8
 
                     MeasureBL = MeasureStringExtend(e, szBottomLeft, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
 
@@ -755,6 +762,7 @@ Public Class cUtils
                         Do While MeasureBL.szSize.Width > iTextAreaMaxWidth Or MeasureBL.szSize.Height > My.Height
                             iFontSize -= 1
                             If iFontSize < 6 Then Exit Do
+                            objCalcFont.Dispose()
                             objCalcFont = cFonts.GetFont(objFont.Name, iFontSize, objFont.Style)
                             MeasureBL = MeasureStringExtend(e, szBottomLeft, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
                         Loop
@@ -773,18 +781,22 @@ Public Class cUtils
             If szTopLeftText Is Nothing = False Then
                 If szTopLeftText.Length > 0 Then
 
-                    objCalcFont = cFonts.GetFont(objFont.Name, 8, objFont.Style)
+                    Dim objTopLeftFont As Font = cFonts.GetFont(objFont.Name, 8, objFont.Style)
+                    iFontSize = 8
 
-                    MeasureTopLeft = MeasureStringExtend(e, szTopLeftText, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
+                    MeasureTopLeft = MeasureStringExtend(e, szTopLeftText, objTopLeftFont, iTextAreaMaxWidth, Not (bSizeToFit))
 
                     If szTopLeftText.Length > 0 Then
                         Do While MeasureTopLeft.szSize.Width > iTextAreaMaxWidth Or MeasureTopLeft.szSize.Height > My.Height
                             iFontSize -= 1
                             If iFontSize < 6 Then Exit Do
-                            objCalcFont = cFonts.GetFont(objFont.Name, iFontSize, objFont.Style)
-                            MeasureTopLeft = MeasureStringExtend(e, szTopLeftText, objCalcFont, iTextAreaMaxWidth, Not (bSizeToFit))
+                            objTopLeftFont.Dispose()
+                            objTopLeftFont = cFonts.GetFont(objFont.Name, iFontSize, objFont.Style)
+                            MeasureTopLeft = MeasureStringExtend(e, szTopLeftText, objTopLeftFont, iTextAreaMaxWidth, Not (bSizeToFit))
                         Loop
                     End If
+
+                    objTopLeftFont.Dispose()
 
                     iTextAreaMaxHeightTop = MeasureTopLeft.sLineHeight
 
@@ -810,6 +822,7 @@ Public Class cUtils
                     Do While MeasureMain.szSize.Width > iTextAreaMaxWidth Or MeasureMain.szSize.Height > iMaxHeight
                         iFontSize -= 1
                         If iFontSize < 6 Then Exit Do
+                        If objFont IsNot objOrigFont Then objFont.Dispose()
                         objFont = cFonts.GetFont(sFontFamily, iFontSize, eFontStyle)
                         MeasureMain = MeasureStringExtend(e, szText, objFont, iTextAreaMaxWidth, Not (bSizeToFit))
                     Loop
@@ -1042,6 +1055,7 @@ Public Class cUtils
                 e.DrawString(szText, objFont, b, g, objSF)
             Catch ex As Exception
             End Try
+            If objFont IsNot objOrigFont Then objFont.Dispose()
         End If
 
         b.Dispose()
