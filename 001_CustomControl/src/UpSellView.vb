@@ -136,6 +136,8 @@ Public Class UpSellView
 
     Public Sub ClearUpSellRecs()
 
+        SyncLock m_objPaintLock
+
         If m_objUpSellPlus IsNot Nothing Then
 
             Dim enumDictionary As IDictionaryEnumerator
@@ -172,6 +174,8 @@ Public Class UpSellView
             m_SortedValues.Clear()
 
         End If
+
+        End SyncLock
 
     End Sub
 
@@ -356,6 +360,8 @@ Public Class UpSellView
 
     Public Sub AddUpSellPlu(szImageFolder As String, lPluNo As Long, szImageFile As String, szPluDesc As String, dPluPrice As Double, szPluNotes As String)
 
+        SyncLock m_objPaintLock
+
         If Not m_objUpSellPlus.ContainsKey(lPluNo) Then
 
             Dim objUpSellPluRec As New cUpSellPluRec
@@ -379,6 +385,8 @@ Public Class UpSellView
             m_objUpSellPlus.Add(lPluNo, objUpSellPluRec)
 
         End If
+
+        End SyncLock
 
     End Sub
 
@@ -491,10 +499,12 @@ Public Class UpSellView
                             If objFileItem.TerminalOK(TerminalNo) Then
                                 If objFileItem.TimeOK(dtNow) Then
                                     If objFileItem.DatesOK(dtNow) Then
-                                        If m_objCurrentImage IsNot Nothing Then
-                                            m_objCurrentImage.Dispose()
-                                            m_objCurrentImage = Nothing
-                                        End If
+                                        SyncLock m_objPaintLock
+                                            If m_objCurrentImage IsNot Nothing Then
+                                                m_objCurrentImage.Dispose()
+                                                m_objCurrentImage = Nothing
+                                            End If
+                                        End SyncLock
                                         Select Case objFileItem.FileType
                                             Case cFileItem.eFileType.eImage
                                                 m_objCurrentImage = cImageCache.ImageFromFile(objFileItem.FileName, True)
@@ -643,7 +653,12 @@ Public Class UpSellView
             m_ePreviousModeFromTemp = m_eDisplayMode
         End If
 
-        m_objTempImage = objImage
+        SyncLock m_objPaintLock
+            If m_objTempImage IsNot Nothing AndAlso m_objTempImage IsNot objImage Then
+                m_objTempImage.Dispose()
+            End If
+            m_objTempImage = objImage
+        End SyncLock
         m_eDisplayMode = eDisplayMode.eTempShowImage
         m_bAbortPicWait = True
 
@@ -687,6 +702,8 @@ Public Class UpSellView
         m_iTitleFontSize = iTitleSize
         m_iItemFontSize = iItemsSize
         m_lMaxItems = iMaxToShow
+
+        SyncLock m_objPaintLock
 
         If m_objUpSellPlus IsNot Nothing Then
 
@@ -735,6 +752,8 @@ Public Class UpSellView
             End If
 
         End If
+
+        End SyncLock
 
         If bItemsTriggered = False Then
             If m_eDisplayMode <> eDisplayMode.eScreenImages Then
