@@ -452,6 +452,7 @@ Namespace CustomControl
         Public Sub CheckTimes(ByVal ibillInactivityMins As Integer, ByVal iInactivityMainTimeout As Integer)
             Dim InfoRec As cTablePlanStatusInfo
             Dim tSpan As TimeSpan
+            Dim bAnyInactive As Boolean = False
 
             'Check that the table status is still valid (i.e. not already paid). Change status to available if not.
 
@@ -485,8 +486,8 @@ Namespace CustomControl
                                         tSpan = Now - InfoRec.m_dtTimeLastStored
                                         If tSpan.TotalMinutes > iInactivityMainTimeout Then
                                             ' The table-level flag is reassigned for each record,
-                                            ' so its final value follows the last record in
-                                            ' collection order that reaches this Select.
+                                            ' and is set again below while any record checked so
+                                            ' far is inactive.
                                             If Inactive = False Then
                                                 Inactive = True
                                                 m_bStatusUpdated = True
@@ -577,6 +578,8 @@ Namespace CustomControl
 
                         ' While the table is inactive, every record checked marks it updated
                         ' again.
+                        If InfoRec.m_bInactive Then bAnyInactive = True
+                        If bAnyInactive Then Inactive = True
                         If Inactive = True Then m_bStatusUpdated = True
 
                     End If
