@@ -62,6 +62,8 @@ Public Class cFileItem
         ''' <remarks>Determine the valid time and date.</remarks>
         Default Public ReadOnly Property TimeAndDateValid(ByVal dtTestDate As DateTime) As Boolean
             Get
+                ' A disabled time record accepts every date and time.
+                If Not m_Enabled Then Return True
                 Dim iHH_From As Integer
                 Dim iMM_From As Integer
                 Dim iHH_To As Integer
