@@ -84,7 +84,9 @@ Public Class cImageCache
         End If
 
         Try
-            objBMP = New Bitmap(myImage)
+            Using objStreamBMP As New Bitmap(myImage)
+                objBMP = New Bitmap(objStreamBMP)
+            End Using
         Catch ex As Exception
             objBMP = Nothing
         End Try
