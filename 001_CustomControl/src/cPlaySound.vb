@@ -20,12 +20,16 @@ Public Class cPlaySound
     Public Sub StartSound(ByVal szFile As String, ByVal bRepeat As Boolean, ByVal iRepeatTimes As Integer)
         'Read all bytes
         Dim objStream As System.IO.FileStream
+        If m_objThread IsNot Nothing Then
+            Volatile.Write(m_bRunning, False)
+            m_objThread.Join()
+        End If
         m_bRepeat = bRepeat
         m_iRepeatTimes = iRepeatTimes
         m_iCurrentCount = 0
         m_objSoundStream = Nothing
         Try
-            objStream = New System.IO.FileStream(szFile, IO.FileMode.Open)
+            objStream = New System.IO.FileStream(szFile, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
         Catch ex As Exception
             objStream = Nothing
         End Try
@@ -42,6 +46,7 @@ Public Class cPlaySound
         If m_objSoundStream Is Nothing = False Then
             'Start thread
             m_objThread = New Thread(AddressOf SoundProc)
+            Volatile.Write(m_bRunning, True)
             m_objThread.Start()
         End If
     End Sub
@@ -57,9 +62,8 @@ Public Class cPlaySound
 
     Private Sub SoundProc()
         'Run and repeat if necessary
-        m_bRunning = True
         ' StopSound is only seen between plays, so the sound already playing finishes first.
-        Do While m_bRunning
+        Do While Volatile.Read(m_bRunning)
             'Play the sound
             PlayIt()
 
@@ -87,7 +91,7 @@ Public Class cPlaySound
     End Sub
 
     Public Sub StopSound()
-        m_bRunning = False
+        Volatile.Write(m_bRunning, False)
     End Sub
 
     <Flags()>
