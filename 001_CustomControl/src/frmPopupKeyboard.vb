@@ -195,6 +195,7 @@ Public Class frmPopupKeyboard
         Catch ex As Exception
             g = Nothing
         End Try
+        If g Is Nothing Then Exit Sub
         ClearControlBackground(g, Me.BackColor, Me.Parent, Me.Bounds)
         ' The base is drawn over the whole client area on every paint; the clip rectangle only
         ' decides whether the title is redrawn.
@@ -426,6 +427,20 @@ Public Class frmPopupKeyboard
                         SafeSetOpacity(0)
                         Dim thrFade As New Threading.Thread(AddressOf FadeIntoView)
                         thrFade.Start()
+                        MyBase.ShowDialog(owner)
+                        Application.DoEvents()
+                    Case eSlideMode.eOpenFromBottom
+                        StartPosition = FormStartPosition.Manual
+                        Dim iHeight As Integer = Screen.PrimaryScreen.Bounds.Height
+                        Dim iWidth As Integer = Screen.PrimaryScreen.Bounds.Width
+                        Left = iWidth / 2 - Me.Width / 2
+                        Top = iHeight
+                        m_iTop = iHeight
+                        If OffScreenBitMap Is Nothing Then
+                            Refresh()
+                        End If
+                        Dim thrSlide As New Threading.Thread(AddressOf SlideIntoView)
+                        thrSlide.Start()
                         MyBase.ShowDialog(owner)
                         Application.DoEvents()
                     Case eSlideMode.eSlideLeftToMiddle
