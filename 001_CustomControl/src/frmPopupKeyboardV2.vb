@@ -34,6 +34,8 @@ Public Class frmPopupKeyboardV2
     Private m_iPromptFontSize As Integer = 14
     Private m_arrMessages As New ArrayList
     Private m_iTop As Integer
+    Private m_bClosing As Boolean = False
+    Private m_tSlideIn As Threading.Thread = Nothing
     Private m_szMessagesText As String = "Message"
     Private WithEvents m_objHostingForm As Form
 
@@ -251,6 +253,7 @@ Public Class frmPopupKeyboardV2
     Private Sub SlideOutOfView()
         ' This loop has no sleep, so sliding out runs as fast as the Invoke round trips allow. It
         ' ends once the top reaches the parent's bottom edge.
+        If m_tSlideIn IsNot Nothing Then m_tSlideIn.Join()
         Do While m_iTop < m_objParent.Top + m_objParent.Height
             SafeSlide()
             m_iTop += 4
@@ -273,7 +276,7 @@ Public Class frmPopupKeyboardV2
 
         End If
         ' The form moves 4 pixels every 10 ms. A 350-pixel form takes 88 steps, roughly 0.9 s.
-        Do While m_iTop > (m_objParent.Top + m_objParent.Height) - Height
+        Do While Not m_bClosing AndAlso m_iTop > (m_objParent.Top + m_objParent.Height) - Height
             SafeSlide()
             System.Threading.Thread.Sleep(10)
             m_iTop -= 4
@@ -316,7 +319,7 @@ Public Class frmPopupKeyboardV2
 
         Height = 350
         Width = m_objParent.Width
-        Left = (m_objParent.Width / 2) - (Width / 2)
+        Left = m_objParent.Left + (m_objParent.Width / 2) - (Width / 2)
         ' The form starts with its top at the parent's bottom edge, just out of view. m_iTop is
         ' the copy the slide threads step and apply through SafeSlide.
         Top = m_objParent.Top + m_objParent.Height
@@ -337,7 +340,9 @@ Public Class frmPopupKeyboardV2
         If OffScreenBitMap Is Nothing Then Refresh()
         ' Sliding runs on a worker thread so the UI thread stays free to process the Invoke calls
         ' each step makes.
+        m_bClosing = False
         Dim t As New Threading.Thread(AddressOf SlideIntoView)
+        m_tSlideIn = t
         t.Start()
     End Sub
 
@@ -436,7 +441,7 @@ Public Class frmPopupKeyboardV2
                     m_bSettingControl = False
                 End SyncLock
             Else
-                Text = String.Empty
+                TextBox1.Text = String.Empty
             End If
             m_szLastID = exControl.Name
         End If
@@ -561,6 +566,8 @@ Public Class frmPopupKeyboardV2
     End Sub
 
     Public Sub CloseIt()
+        If m_bClosing Then Return
+        m_bClosing = True
         ' The OnFocus handlers are unhooked before sliding out, so focus changes during the slide
         ' cannot retarget the keyboard.
         For Each objInputBox As InputBox In m_arrControlHandles
@@ -645,7 +652,7 @@ Public Class frmPopupKeyboardV2
     End Sub
 
     Private Sub TextBox1_TextChanged(sender As Object, e As EventArgs) Handles TextBox1.TextChanged
-        If Not m_bSettingControl Then
+        If Not m_bSettingControl AndAlso m_objTextControl IsNot Nothing Then
             ' Every change in the proxy textbox is copied to the target control, except while
             ' SetControl is loading it.
             m_objTextControl.Text = TextBox1.Text
