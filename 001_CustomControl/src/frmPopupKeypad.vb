@@ -173,6 +173,7 @@ Public Class frmPopupKeypad
         m_Colour1 = objCol1
         m_objButtonThemeColour = ObjButtonCol
         m_bPromptBrush.Color = objTextColour
+        m_bClearIsBackSpace = bClearIsBackSpace
         If bClearIsBackSpace Then
             KeyPadControl1.InitStandardLayoutWithBkSpace(lblDisplay, ObjButtonCol, objButtonTextColour, bDisableBeep, eTheme, szFontName, iFontSize, eFontStype, False)
         Else
