@@ -81,6 +81,7 @@ Public Class frmRearScreen
 
                 Case eScreenSystem.eJournal
                     ' Clear the items
+                    CustomJournal1.ClearItems()
                     CustomJournal1.SuspendLayout()
 
                     Dim objJournalItemList As ArrayList = objTillJournal.Items
