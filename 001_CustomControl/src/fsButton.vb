@@ -176,7 +176,11 @@ Public Class fsButton
         Set(ByVal value As Bitmap)
             If _Image IsNot value Then
                 Try
-                    _Image = DirectCast(cImageCache.LoadResource(value).Clone, Bitmap)
+                    Dim newImage As Bitmap = DirectCast(cImageCache.LoadResource(value).Clone, Bitmap)
+                    If _Image IsNot Nothing Then
+                        _Image.Dispose()
+                    End If
+                    _Image = newImage
                 Catch ex As Exception
 
                 End Try
