@@ -658,14 +658,10 @@ Partial Public Class BookingGrid
         MyBase.OnMouseUp(e)
 
         If Not m_objRepeatKey Is Nothing Then
-            ' The key's normal look comes back only if the button is released inside it. The
-            ' repeat always stops and the interval goes back to 500, even if the release is
-            ' elsewhere.
-            If e.X > m_objRepeatKey.ixPos And e.X < m_objRepeatKey.ixPos + m_objRepeatKey.iWidth _
-            And e.Y > m_objRepeatKey.iyPos And e.Y < m_objRepeatKey.iyPos + m_objRepeatKey.iHeight Then
-                m_objRepeatKey.fsState = Theme.States.Normal
-                Invalidate()
-            End If
+            ' The key's normal look comes back, the repeat stops and the interval goes back to
+            ' 500, wherever the button is released.
+            m_objRepeatKey.fsState = Theme.States.Normal
+            Invalidate()
             m_objRepeatKey = Nothing
             m_RepeatTimer.Interval = 500
             m_RepeatTimer.Enabled = False

@@ -879,18 +879,15 @@ Public Class CalendarControl
 
 
     ''' <summary>
-    ''' Ends a press on a scroll key: the key is drawn normal again if released over it, and the
-    ''' repeat that OnMouseDown started stops wherever the button is released.
+    ''' Ends a press on a scroll key: the key is drawn normal again and the repeat that
+    ''' OnMouseDown started stops, wherever the button is released.
     ''' </summary>
     Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
         MyBase.OnMouseUp(e)
 
         If m_objRepeatKey IsNot Nothing Then
-            If e.X > m_objRepeatKey.ixPos And e.X < m_objRepeatKey.ixPos + m_objRepeatKey.iWidth _
-            And e.Y > m_objRepeatKey.iyPos And e.Y < m_objRepeatKey.iyPos + m_objRepeatKey.iHeight Then
-                m_objRepeatKey.fsState = States.Normal
-                Invalidate()
-            End If
+            m_objRepeatKey.fsState = States.Normal
+            Invalidate()
             m_objRepeatKey = Nothing
             m_RepeatTimer.Interval = 500
             m_RepeatTimer.Enabled = False
