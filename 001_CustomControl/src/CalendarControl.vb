@@ -936,9 +936,14 @@ Public Class CalendarControl
                     m_RepeatTimer.Interval = 500
                     m_RepeatTimer.Enabled = True
                     'This is our key
+                    szKey = CStr(objKeyEntry.Key)
                     Exit While
                 End If
             End While
+
+            If szKey <> String.Empty Then
+                Return
+            End If
 
             'Calculate Borders
             Dim iToolbarWidth As Integer
