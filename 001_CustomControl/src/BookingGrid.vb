@@ -714,7 +714,7 @@ Partial Public Class BookingGrid
                         Case CustomJournalKey.enumButtonType.eScrollRight
                             m_iStartCol = m_iStartCol + 1
                             If m_iStartCol > m_iMaxCol Then
-                                m_iStartCol = m_iMaxCol
+                                m_iStartCol = Math.Max(1, m_iMaxCol)
                             End If
                     End Select
 
@@ -788,7 +788,7 @@ Partial Public Class BookingGrid
                 Case CustomJournalKey.enumButtonType.eScrollRight
                     m_iStartCol = m_iStartCol + 1
                     If m_iStartCol > m_iMaxCol Then
-                        m_iStartCol = m_iMaxCol
+                        m_iStartCol = Math.Max(1, m_iMaxCol)
                     End If
             End Select
 

@@ -233,6 +233,7 @@ Public Class ReportView : Inherits Control
                 If m_lStartRow > m_Lines.Length - m_lLinesInView Then
                     m_lStartRow = m_Lines.Length - m_lLinesInView
                 End If
+                If m_lStartRow < 1 Then m_lStartRow = 1
                 ' OnScroll fires before the repaint, so handlers see the new start row.
                 RaiseEvent OnScroll(Me, EventArgs.Empty)
                 .SafeInvalidate()
@@ -279,6 +280,7 @@ Public Class ReportView : Inherits Control
                 If m_lStartRow > m_Lines.Length - m_lLinesInView Then
                     m_lStartRow = m_Lines.Length - m_lLinesInView
                 End If
+                If m_lStartRow < 1 Then m_lStartRow = 1
                 RaiseEvent OnScroll(Me, EventArgs.Empty)
                 .SafeInvalidate()
             End With
