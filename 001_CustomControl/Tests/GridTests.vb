@@ -133,6 +133,49 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub CalendarScrollKeysKeepTheSelectedAppointment()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                Dim objRec As Rectangle = H.Field(Of ArrayList)(cal, "m_arrApointMents")(1).m_objRec
+                Click(cal, New Point(objRec.X + 50, objRec.Y + objRec.Height \ 2))
+                Click(cal, KeyPoint(cal, "DOWN"))
+                Assert.Equal("Line 2", cal.SelectedApointment?.Text)
+                ' A quick second click on a key is also a double-click.
+                Dim up = KeyPoint(cal, "UP")
+                H.Mouse(cal, "OnMouseDown", up.X, up.Y)
+                H.Mouse(cal, "OnMouseDoubleClick", up.X, up.Y, 2)
+                H.Mouse(cal, "OnMouseUp", up.X, up.Y)
+                Assert.Equal("Line 2", cal.SelectedApointment?.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarScrollKeyOnAnEmptyListLeavesLaterAppointmentsShown()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 12, 15))
+                cal.ClearAppointments()
+                Click(cal, KeyPoint(cal, "DOWN"))
+                cal.AddApointMent("Smith 19:00", 42)
+                H.Snap(cal).Dispose()
+                Dim objRec As Rectangle = H.Field(Of ArrayList)(cal, "m_arrApointMents")(0).m_objRec
+                Dim opened As CalendarControl.cApointmentRec = Nothing
+                AddHandler cal.OnDoubleClickApointMent, Sub(o, e) opened = e.ApointMent
+                H.Mouse(cal, "OnMouseDoubleClick", objRec.X + 50, objRec.Y + objRec.Height \ 2, 2)
+                Assert.Equal(42, opened?.ItemData)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub CalendarArrowDoubleClickedTurnsTheMonthOncePerClick()
+            Using host As New Form(), cal = NewCalendar(host, New Date(2026, 3, 15))
+                Dim p As New Point(700 - 15, 15)               ' right arrow
+                Click(cal, p)
+                H.Mouse(cal, "OnMouseDown", p.X, p.Y, 2)
+                H.Mouse(cal, "OnMouseDoubleClick", p.X, p.Y, 2)
+                H.Mouse(cal, "OnMouseUp", p.X, p.Y)
+                Assert.Equal(New Date(2026, 5, 15), cal.SelectedDate)
+            End Using
+        End Sub
+
         <Theory>
         <InlineData(2021, 2, 4)>      ' 28 days from a Monday
         <InlineData(2026, 12, 5)>
@@ -405,6 +448,42 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub GridMovingOtherRowsLeavesTheSelectionWhereItIs()
+            Using host As New Form(), gv = NewGrid(host)
+                Click(gv, CellPoint(5, 1))
+                gv.MoveRowUp(3)
+                Assert.Equal("5:1", gv.SeletedCell.Item)
+                gv.MoveRowDown(2)
+                Assert.Equal("5:1", gv.SeletedCell.Item)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridScrolledDownWithNoRowsShowsTheFirstRowAdded()
+            Using host As New Form(), gv As New CustomGridView() With {.Bounds = New Rectangle(0, 0, 300, 220), .Cols = 3}
+                host.Controls.Add(gv)
+                host.Show()
+                H.Snap(gv).Dispose()
+                Click(gv, KeyPoint(gv, 2))                   ' down
+                For Each objCell As CustomGridView.cGridCell In gv.AddRow()
+                    objCell.Item = "new"
+                Next
+                H.Snap(gv).Dispose()
+                Click(gv, CellPoint(1, 1))
+                Assert.Equal("new", gv.SeletedCell?.Item)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GridKeepsAnObjectAsTheItemDataOfACell()
+            Using host As New Form(), gv = NewGrid(host)
+                Dim objData As New Object()
+                gv.Cell(1, 1).ItemData = objData
+                Assert.Same(objData, gv.Cell(1, 1).ItemData)
+            End Using
+        End Sub
+
 
         '---------------------------------------------------------------- ReportView
 
@@ -462,6 +541,23 @@ Namespace Tests
                 Assert.Equal(stopped, TopRow(rv))
                 Click(rv, KeyPoint(rv, "1"))
                 Assert.Equal(stopped - 1, TopRow(rv))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportScrollKeyDownKeepsALineThatFitsShown()
+            Using host As New Form(), rv = NewReport(host)
+                rv.ClearReport()
+                Dim szFont = cFonts.DefaultFontName()
+                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
+                rv.AddHeading("Sales", szFont)
+                rv.AddLine({"Total"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+                H.Snap(rv).Dispose()
+                Click(rv, KeyPoint(rv, "2"))
+                Using bmp = H.Snap(rv)
+                    Dim objLine = rv.GetLineType(1)
+                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the line")
+                End Using
             End Using
         End Sub
 
