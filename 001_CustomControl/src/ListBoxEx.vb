@@ -552,7 +552,7 @@ Public Class ListBoxEx
                     If m_ArrData.Length < lItemRow Then
                         Return szResult
                     End If
-                    If m_ArrData(lItemRow - 1).szData.Length < lCol Then
+                    If m_ArrData(lItemRow - 1).szData Is Nothing OrElse m_ArrData(lItemRow - 1).szData.Length < lCol Then
                         Return szResult
                     End If
                     'we have a good index to return
