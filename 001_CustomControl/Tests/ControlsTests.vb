@@ -174,6 +174,26 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub ButtonToggleClickOnAButtonsLeftOrTopEdgeSelectsIt()
+            Using t = ToggleStrip(3) ' 100 px each
+                Tap(t, 100, 0)
+                Assert.Same(t(2), t.SelectedItem)
+                Tap(t, 0, 25)
+                Assert.Same(t(1), t.SelectedItem)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ButtonToggleButtonSetThroughTheIndexerIsClickable()
+            Using t = ToggleStrip(3)
+                Dim objNew As New ButtonToggleControl.cButtonToggleItem() With {.m_szDescription = "New"}
+                t(2) = objNew
+                Tap(t, 150, 25)
+                Assert.Same(objNew, t.SelectedItem)
+            End Using
+        End Sub
+
         '---------------------------------------------------------------- ListBoxEx
 
         Private Shared Function ListItem(szText As String, objData As Object) As ListBoxEx.ListBoxExItem
@@ -221,6 +241,54 @@ Namespace Tests
                 objItem.ToggleState = True
                 Using bmp = DrawEntry(lb, 0)
                     Assert.True(CountDark(bmp, New Rectangle(100, 0, 100, 20)) > 10)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ListBoxExSecondToggleColumnAlsoShowsTheTickText()
+            Using lb As New ListBoxEx()
+                lb.AddCol(1, 1, 100)
+                lb.AddCol(2, 1, 100)
+                lb.SetToggleCol(1, "WWW", "")
+                lb.SetToggleCol(2, "WWW", "")
+                Dim objItem = ListItem("", Nothing)
+                objItem.ToggleState = True
+                lb.Items.Add(objItem)
+                Using bmp = DrawEntry(lb, 0)
+                    Assert.True(CountDark(bmp, New Rectangle(100, 0, 100, 20)) > 10)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ListBoxExFarColumnEndsItsTextAtTheColumnsRightEdge()
+            Using lb As New ListBoxEx()
+                lb.AddCol(1, 1, 100)
+                lb.AddCol(2, 1, 100, StringAlignment.Far)
+                Dim objItem = ListItem("", Nothing)
+                objItem.Item(2, 1) = "WWW"
+                lb.Items.Add(objItem)
+                Using bmp = DrawEntry(lb, 0)
+                    Assert.Equal(0, CountDark(bmp, New Rectangle(0, 0, 150, 20)))
+                    Assert.True(CountDark(bmp, New Rectangle(150, 0, 50, 20)) > 10)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ListBoxExItemWithOnlyItsSecondRowSetIsMeasuredAndDrawn()
+            Using lb As New ListBoxEx(), bmp As New Bitmap(10, 10), g = Graphics.FromImage(bmp)
+                lb.AddCol(1, 1, 100)
+                lb.AddCol(1, 2, 100)
+                Dim objItem As New ListBoxEx.ListBoxExItem()
+                objItem.Item(1, 2) = "WWW"
+                lb.Items.Add(objItem)
+                Dim e As New MeasureItemEventArgs(g, 0)
+                Raise(lb, "OnMeasureItem", e)
+                Assert.True(e.ItemHeight > 0)
+                Using bmpItem = DrawEntry(lb, 0)
+                    Assert.True(CountDark(bmpItem, New Rectangle(0, 0, 100, 20)) > 10)
                 End Using
             End Using
         End Sub
@@ -572,6 +640,21 @@ Namespace Tests
                                     End Function, 3000), "pulled back")
                 Pump(300)
                 Assert.Equal("K2", TappedKey(s, 70))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub SlidingButtonStripNarrowerThanTheControlSpringsBackToTheStart()
+            Using f As New Form() With {.ClientSize = New Size(700, 100)}
+                Dim s = Strip(f)
+                s.Width = 600 ' ten buttons take 582 px
+                f.Show()
+                Drag(s, 100, 140)
+                Assert.True(WaitFor(Function()
+                                        Using bmp = Paint(s)
+                                            Return Not Same(bmp.GetPixel(6, 30), s.BackColor)
+                                        End Using
+                                    End Function, 3000), "first button back at x 2")
             End Using
         End Sub
 
