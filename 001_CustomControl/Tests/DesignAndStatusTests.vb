@@ -700,6 +700,17 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ReceiptDesignKeepsAFieldDraggedPastTheLeftEdgeOnTheGrid()
+            Using host As New Form(), rd = NewReceipt(host)
+                Dim obj = CType(rd.GetObjects(0), ReceiptDesign.ObjectClass)
+                DragMouse(rd, 120, 205, 20, 205)        ' grabbed 70 px right of its left edge
+                Assert.Equal({5, 20}, {obj.Col, obj.Row})
+                DragMouse(rd, 120, 205, 67, 205)        ' its left edge 3 px short of the grid: column 0
+                Assert.Equal({0, 20}, {obj.Col, obj.Row})
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ReceiptDesignWidensAFieldDraggedByItsRightEdge()
             Using host As New Form(), rd = NewReceipt(host)
                 Dim obj = CType(rd.GetObjects(0), ReceiptDesign.ObjectClass)
@@ -737,6 +748,18 @@ Namespace Tests
                 ' A zone may not be moved onto another one.
                 DragMouse(rd, 50, 152, 50, 42)
                 Assert.Equal(15, rd(6))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReceiptDesignShrinksNeitherAZoneNorTheGridPastAZone()
+            Using host As New Form(), rd = ShowDesigner(host, New ReceiptDesign())
+                rd(6) = 30
+                rd.SaveNewSnapshot()
+                DragMouse(rd, 50, 310, 50, 300)         ' zone 6's bottom line onto its own top
+                Assert.Equal(0, rd.SeperatorHeight(6))
+                DragMouse(rd, 100, 531, 100, 100)       ' the grid's bottom edge far above zone 6
+                Assert.Equal(25, rd.Rows)
             End Using
         End Sub
 
