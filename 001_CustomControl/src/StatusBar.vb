@@ -952,9 +952,11 @@ Public Class StatusBar
                 If Now >= m_StartDownTime Then
                     m_StartDownTime = Nothing
                     If Not m_objInItem Is Nothing Then
-                        ' m_objInItem is left set here, so releasing over the same pane after a
-                        ' long press still raises PaneClick as well.
-                        RaiseEvent LongPaneClick(Me, New StatusBarEventArgs(m_objInItem))
+                        ' m_objInItem is cleared here, so releasing over the same pane after a
+                        ' long press raises no PaneClick.
+                        Dim objLongItem As StatusBarItem = m_objInItem
+                        m_objInItem = Nothing
+                        RaiseEvent LongPaneClick(Me, New StatusBarEventArgs(objLongItem))
                     End If
                 End If
             End If
