@@ -162,11 +162,12 @@ Public Class StatusBar
                         .FontSize = objItem.FontSize
                         .FontBold = objItem.FontBold
                     End With
+                    objItem = DirectCast(m_collItems.Item(eType.ToString), StatusBarItem)
                 End If
             Catch ex As Exception
             End Try
         End SyncLock
-        ' Repaints the rectangle of the item passed in, outside the lock. A Nothing item is
+        ' Repaints the rectangle of the stored pane, outside the lock. A Nothing item is
         ' swallowed above but throws here.
         PaintItem(objItem)
     End Sub
