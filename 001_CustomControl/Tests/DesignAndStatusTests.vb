@@ -359,8 +359,10 @@ Namespace Tests
                 SetField(b.Ctl, "m_StartDownTime", Date.Now)
                 Assert.True(WaitFor(Function() b.LongClicks.Count > 0, 2500), "long press")
                 Assert.Same(first, Assert.Single(b.LongClicks))
-                ' A release before the hold is over cancels it.
+                ' The release after it raises no plain click as well.
                 Mouse(b.Ctl, "OnMouseUp", 100, 15)
+                Assert.Empty(b.Clicks)
+                ' A release before the hold is over cancels it.
                 Mouse(b.Ctl, "OnMouseDown", 100, 15)
                 Mouse(b.Ctl, "OnMouseUp", 100, 15)
                 WaitFor(Function() False, 1300)
