@@ -141,7 +141,7 @@ Public Class WindowsXP
         bp = New Pen(cFill3)
         FillRoundedRectangle(gr, 1, New Rectangle(My.Left + 1, My.Top + 1, My.Width - 2, My.Height - 2), e)
         ' Touches the two pixels at the inner bottom-right corner in the gradient's end colour.
-        e.DrawLine(bp, My.Width - 2, My.Height - 2, My.Width - 2, My.Height - 3)
+        e.DrawLine(bp, My.Left + My.Width - 2, My.Top + My.Height - 2, My.Left + My.Width - 2, My.Top + My.Height - 3)
         gr.Dispose()
         bp.Dispose()
     End Sub
