@@ -152,6 +152,14 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub LiquidChromeRimIsMixedFromTheThemeColour()
+            ' Drawn on a fresh theme object, so the colour of this very call must reach the rim.
+            Using bmp = DrawKey(fsButton.Themes.LiquidChromeXP, Theme.States.Normal)
+                Assert.True(Same(bmp.GetPixel(0, 30), OpacityMix(Color.Black, Color.SteelBlue, 45)), bmp.GetPixel(0, 30).ToString())
+            End Using
+        End Sub
+
         '---------------------------------------------------------------- fsButton
 
         Private Class TestButton
@@ -323,6 +331,30 @@ Namespace Tests
                 Dim lStopped As Long = l.TopIndex
                 Pump(700)
                 Assert.Equal(lStopped, l.TopIndex)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ProgramDragAlongARowAfterPagingBackMarksBothButtons()
+            Using f As New Form() With {.ClientSize = New Size(400, 400)}, l As New TestOptionsList() With {.Bounds = New Rectangle(0, 0, 300, 300), .BeepDisabled = True, .ProgramMode = True}
+                f.Controls.Add(l)
+                f.Show()
+                Dim objTop As New ButtonOptionsList.cButtonOptionsListSection.cButtonOptionsRow
+                For i As Integer = 1 To 30
+                    Dim objSection As New ButtonOptionsList.cButtonOptionsListSection
+                    objSection.AddRow(If(i = 1, objTop, New ButtonOptionsList.cButtonOptionsListSection.cButtonOptionsRow))
+                    l.AddSection(objSection)
+                Next
+                ' Paging down and back up leaves the rows of the other page laid out under these.
+                For Each lTop In {0, 10, 0}
+                    l.TopIndex = lTop
+                    l.Refresh()
+                Next
+                Dim p() As Point = objTop.m_arrCols.Cast(Of ButtonOptionsList.cButtonOptionsListSection.cButtonOptionsRow.cButtonOptionsItem).Take(2).Select(Function(b) New Point(b.m_objRect.X + b.m_objRect.Width \ 2, b.m_objRect.Y + b.m_objRect.Height \ 2)).ToArray()
+                l.Mouse(True, p(0))
+                Move(l, p(1).X, p(1).Y)
+                l.Mouse(False, p(1))
+                Assert.Equal(2, l.GetSelected().m_arrSelected.Count)
             End Using
         End Sub
     End Class
