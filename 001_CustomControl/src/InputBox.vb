@@ -939,7 +939,7 @@ Public Class InputBox
                 Thread.Sleep(0) 'do nowt
             End If
 
-            e.Handled = Not bOK 'if not ok then handle it so it isnt shown on screen. 
+            e.Handled = e.Handled OrElse Not bOK 'if not ok then handle it so it isnt shown on screen. 
         End If
 
         'all tests below are seperate
