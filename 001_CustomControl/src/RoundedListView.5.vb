@@ -797,9 +797,9 @@ Partial Public Class RoundedListview
 
                             Select Case m_eSortOrder
                                 Case eSortOrder.eSortAssending
-                                    Return szY.CompareTo(szX)
+                                    Return String.Compare(szY, szX)
                                 Case eSortOrder.eSortDecending
-                                    Return szX.CompareTo(szY)
+                                    Return String.Compare(szX, szY)
                             End Select
                         End If
 
