@@ -91,6 +91,20 @@ Namespace Tests
             End Using
         End Sub
 
+        ''' <summary>A card or key reader filter on a numeric field keeps the field's block of a letter.</summary>
+        <Theory>
+        <InlineData(False, "a"c)>
+        <InlineData(True, "A"c)>
+        Public Sub NumericFieldWithAReaderFilterStillRefusesLetters(ByVal bDallas As Boolean, ByVal cKey As Char)
+            Using box As InputBox = NumericBox(2, "")
+                box.SwipeCardFilterEnabled = Not bDallas
+                box.DallasFilterEnabled = bDallas
+                Dim e As New KeyPressEventArgs(cKey)
+                CallHandler(box, "txtEdit_KeyPress", e)
+                Assert.True(e.Handled)
+            End Using
+        End Sub
+
         <Fact>
         Public Sub IntegerFieldCutsTheTextAtThePoint()
             Using box As InputBox = NumericBox(0, "12.75")
