@@ -118,6 +118,14 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ArrowsAreHiddenWhileAllTicketsFit()
+            Using objView As TouchDocumentView = NewView(2, 3), bmp As Bitmap = objView.Shot()
+                Assert.Equal(objView.BackColor.ToArgb(), bmp.GetPixel(5, objView.Height - 10).ToArgb())
+                Assert.Equal(objView.BackColor.ToArgb(), bmp.GetPixel(objView.Width - 5, objView.Height - 10).ToArgb())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub HoldingTheRightArrowRepeats()
             Using objView As TouchDocumentView = NewView(5, 2)
                 Dim x As Integer = objView.Width - 5
