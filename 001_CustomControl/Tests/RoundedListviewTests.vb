@@ -159,6 +159,17 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub AutoSetColWidthsKeepsAFixedWidthNarrowerThanItsTexts()
+            Using l = NewList(3)
+                l.ShowHeaders = True
+                l.ColSize(1) = 10
+                l.FixedColWidth(1)
+                l.AutoSetColWidths()
+                Assert.Equal(10.0!, l.ColSize(1))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub APictureInACellIsFittedToTheCellKeepingItsShape()
             Using l = NewList(0), bmpPicture As New Bitmap(120, 20)
                 Using g = Graphics.FromImage(bmpPicture)
@@ -468,6 +479,27 @@ Namespace Tests
                 Next
                 l.Sort(1, RoundedListview.RoundedListViewItem.eSortOrder.eSortDecending)
                 Assert.Equal(szOrder, String.Join(",", l.Items.Cast(Of Item).Select(Function(o) CStr(o(1, 1)))))
+            End Using
+        End Sub
+
+        ''' <summary>
+        ''' Item 4 has a code and no name (iLastCell 1), or a third cell past a name left empty
+        ''' (iLastCell 3); a pair with an item short of the name column compares on the codes.
+        ''' </summary>
+        <Theory>
+        <InlineData(RoundedListview.enumDataType.eNotSet, 1, "0,1,3,2,4")>
+        <InlineData(RoundedListview.enumDataType.eString, 3, "4,0,1,3,2")>
+        Public Sub SortTakesAnItemWithoutTheSortedCell(eType As RoundedListview.enumDataType, iLastCell As Integer, szOrder As String)
+            Using l = NewList(2)
+                l.DataType(2) = eType
+                Dim o As New Item() With {.ItemData = 4}
+                o.Item(1, 1) = "04"
+                If iLastCell > 1 Then o.Item(iLastCell, 1) = "Zed"
+                l.AddItem(o)
+                l.AddItem(NewItem("02", "Cherry", 2))
+                l.AddItem(NewItem("03", "Blueberry", 3))
+                l.Sort(2, RoundedListview.RoundedListViewItem.eSortOrder.eSortDecending)
+                Assert.Equal(szOrder, String.Join(",", Order(l)))
             End Using
         End Sub
 
