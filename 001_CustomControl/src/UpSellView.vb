@@ -454,10 +454,12 @@ Public Class UpSellView
 
                 If m_objTempImage IsNot Nothing Then
 
-                    If m_objCurrentImage IsNot Nothing Then
-                        m_objCurrentImage.Dispose()
-                        m_objCurrentImage = Nothing
-                    End If
+                    SyncLock m_objPaintLock
+                        If m_objCurrentImage IsNot Nothing Then
+                            m_objCurrentImage.Dispose()
+                            m_objCurrentImage = Nothing
+                        End If
+                    End SyncLock
 
                     bPainted = True
 
