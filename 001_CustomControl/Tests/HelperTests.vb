@@ -106,6 +106,14 @@ Namespace Tests
             Assert.Equal(bShown, objItem.TimeOK(DateTime.Parse(szWhen, CultureInfo.InvariantCulture)))
         End Sub
 
+        <Fact>
+        Public Sub DisabledTimeRestrictionDoesNotLimitTheFile()
+            Dim objItem As New cFileItem("a.png", 0, cFileItem.eFileType.eImage, cFileItem.enumShowType.eAlways)
+            objItem.AddTimeRestrict(True, False, False, False, False, False, False, False, "0900", "1700")
+
+            Assert.True(objItem.TimeOK(New DateTime(2026, 12, 18, 20, 0, 0)))
+        End Sub
+
         <Theory>
         <InlineData("2026-11-01", "2026-11-30", "2026-11-30 23:00", True)>
         <InlineData("2026-11-01", "2026-11-30", "2026-12-01 00:00", False)>
