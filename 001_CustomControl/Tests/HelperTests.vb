@@ -415,6 +415,17 @@ Namespace Tests
             Assert.Equal(bInactive, objTable.Inactive)
         End Sub
 
+        <Fact>
+        Public Sub CheckTimesKeepsTheTableInactiveWhileAnyBillIsTimedOut()
+            Dim objTable As New TablePlanDetRec()
+            AddBill(objTable, "bill1", 0, 0, Nothing, Now.AddMinutes(-40))
+            AddBill(objTable, "bill2", 0, 0, Nothing, Now)
+
+            objTable.CheckTimes(0, 30)
+
+            Assert.True(objTable.Inactive)
+        End Sub
+
         <Theory>
         <InlineData(TablePlanDetRec.TableStatus.eSeated, TablePlanDetRec.TableStatus.eAvailable)>
         <InlineData(TablePlanDetRec.TableStatus.eOnHold, TablePlanDetRec.TableStatus.eOnHold)>
