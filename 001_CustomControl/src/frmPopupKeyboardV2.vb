@@ -153,6 +153,7 @@ Public Class frmPopupKeyboardV2
         Catch exGraphics As Exception
             g = Nothing
         End Try
+        If g Is Nothing Then Exit Sub
 
         ClearControlBackground(g, BackColor, Parent, Bounds)
         PaintIt(g, e.ClipRectangle)
