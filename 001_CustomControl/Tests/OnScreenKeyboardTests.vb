@@ -182,11 +182,11 @@ Namespace Tests
         End Sub
 
         ''' <summary>ShowDialog, ended with Abort after 10 s should the dialog not close itself.</summary>
-        Private Shared Sub ShowGuarded(frm As frmPopupKeyboard)
+        Private Shared Sub ShowGuarded(frm As frmPopupKeyboard, Optional frmOwner As Form = Nothing)
             Using tmrGuard As New Timer With {.Interval = 10000}
                 AddHandler tmrGuard.Tick, Sub() frm.DialogResult = DialogResult.Abort
                 tmrGuard.Start()
-                frm.ShowDialog()
+                If frmOwner Is Nothing Then frm.ShowDialog() Else frm.ShowDialog(frmOwner)
             End Using
         End Sub
 
@@ -215,6 +215,27 @@ Namespace Tests
                 ShowGuarded(frm)
                 Assert.Equal(DialogResult.Cancel, frm.DialogResult)
                 Assert.Equal("old", txtTarget.Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub OpenFromBottomWithAnOwnerSlidesUpAndTakesTheKeys()
+            Using frmOwner As New Form, txtTarget As New TextBox, frm = NewPopup(txtTarget), tmrKeys As New Timer With {.Interval = 50}
+                frm.SlideMode = frmPopupKeyboard.eSlideMode.eOpenFromBottom
+                ' Enter once the dialog has slid up to the bottom of the screen, or after a second: the
+                ' slide thread starts before the window exists, and its steps can be lost then.
+                Dim iTicks As Integer = 0
+                AddHandler tmrKeys.Tick, Sub()
+                                             iTicks += 1
+                                             If frm.Bottom > Screen.PrimaryScreen.Bounds.Height + 4 AndAlso iTicks < 20 Then Return
+                                             tmrKeys.Stop()
+                                             OnScreenKeyboardTests.Press(Keyboard(frm), "a")
+                                             OnScreenKeyboardTests.Press(Keyboard(frm), "Enter")
+                                         End Sub
+                frmOwner.Show()
+                AddHandler frm.Shown, Sub() tmrKeys.Start()
+                ShowGuarded(frm, frmOwner)
+                Assert.Equal("a", txtTarget.Text)
             End Using
         End Sub
 
@@ -284,6 +305,26 @@ Namespace Tests
                     PumpUntil(Function() bClosed)
                     Assert.True(bClosed)
                     Assert.Equal(DialogResult.OK, frm.DialogResult)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TheKeyboardLinesUpWithAMovedHostAndEnterTwiceClosesItOnce()
+            Using frmHost As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Point(100, 50), .ClientSize = New Size(800, 400)}, objInput As New InputBox
+                frmHost.Controls.Add(objInput)
+                frmHost.Show()
+                Using frm = ShownOver(frmHost, objInput)
+                    Assert.Equal(frmHost.Left, frm.Left)
+                    Dim iClosed As Integer = 0
+                    AddHandler frm.OnDialogClose, Sub() iClosed += 1
+                    Dim objKeyboard = CType(frm.Controls("InputKeyboard1"), OnScreenKeyboard)
+                    OnScreenKeyboardTests.Press(objKeyboard, "Enter")
+                    OnScreenKeyboardTests.Press(objKeyboard, "Enter")
+                    PumpUntil(Function() iClosed > 0)
+                    Dim dtEnd As Date = Now.AddMilliseconds(500)
+                    PumpUntil(Function() Now > dtEnd)
+                    Assert.Equal(1, iClosed)
                 End Using
             End Using
         End Sub
