@@ -471,6 +471,18 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ARefillOfTheRearJournalReplacesItsLines()
+            Using till As New TestJournal(), rear As New frmRearScreen With {.ScreenSystem = frmRearScreen.eScreenSystem.eJournal}
+                till.AddItem(Line("Burger"), "a", 1, 5, False, False, False, False)
+                rear.FillJournal(till)
+                till.AddItem(Line("Chips"), "b", 1, 2.5, False, False, False, False)
+                rear.FillJournal(till)
+                Dim mirror = rear.Controls.OfType(Of CustomJournal)().First()
+                Assert.Equal({"Burger", "Chips"}, mirror.Items.Cast(Of CustomJournal.CJournalItem)().Select(Function(i) i.Description).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub TheRearScreenShowsTheLcdLinesWithTheValueRightJustified()
             Using rear As New frmRearScreen()
                 Dim lcd1 = CType(rear.Controls("LcdPanel1"), LcdPanel)
