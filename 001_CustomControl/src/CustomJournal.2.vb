@@ -1,7 +1,5 @@
 Option Strict On
 
-Imports CustomControl.ItemDescriptors
-Imports CustomControl.CustomPanels
 
 Namespace CustomControl
 Partial Public Class CustomJournal

@@ -1,6 +1,5 @@
 Imports System.Drawing.Text
 Imports System.Drawing.Drawing2D
-Imports CustomControl.Interop
 Namespace CustomControl
 Partial Public Class KeyboardControl
     Inherits Control

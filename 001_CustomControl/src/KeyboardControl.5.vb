@@ -1,7 +1,6 @@
 #Region "Imports"
 
 Imports System.ComponentModel
-Imports WindowsInput
 
 #End Region 'Imports
 

@@ -1,6 +1,5 @@
 Imports CustomControl.Theme
 Imports System.Drawing.Drawing2D
-Imports WindowsInput
 Imports System.ComponentModel
 Imports CustomControl.KeyboardControl
 

@@ -1,5 +1,3 @@
-Imports WindowsInput
-Imports WindowsInput.Native
 Imports System.Math
 Imports System.Drawing.Drawing2D
 

@@ -1,8 +1,6 @@
 Imports System.ComponentModel
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms.VisualStyles.VisualStyleElement.Rebar
-Imports WindowsInput
-Imports static_vb
 Namespace CustomControl
 Partial Public Class RoundedListview
     Inherits Control
