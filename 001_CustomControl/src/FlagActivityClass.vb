@@ -1,2 +1,0 @@
-Namespace CustomControl
-End Namespace
