@@ -760,14 +760,14 @@ Partial Public Class ComboBoxEx2
 
 
             ' Click on drop down
-            Dim im As Integer = 0
+            Dim iHits As Integer = 0
             For Each objButton As cKey In m_arrButtons
                 If objButton.fsState <> Theme.States.Disabled Then
                     ' The comparisons are strict, so a click on a button's outermost pixel row or
                     ' column counts as outside it.
                     If e.X > objButton.XPos And e.X < objButton.X2Pos And e.Y > objButton.YPos And e.Y < objButton.Y2Pos Then
 
-                        im += 1
+                        iHits += 1
 
                         ' Only the change into MouseDown acts. A held button does not fire again
                         ' from here; repeats come from the timer.
@@ -812,7 +812,7 @@ Partial Public Class ComboBoxEx2
                 End If
             Next
 
-            If im = 0 Then
+            If iHits = 0 Then
                 If m_bDroppedDown Then
 
                     Dim iTTopListIndex As Integer = Me.m_iTopListIndex
@@ -834,7 +834,7 @@ Partial Public Class ComboBoxEx2
                                 objRect = New Rectangle(0, iVPos, Me.Width - Me.m_iButtonHeight, Me.m_iOriginalHeight - 4)
                                 If (e.X > (objRect.X) And e.X < (objRect.X + objRect.Width) And e.Y > (objRect.Y) And e.Y < (objRect.Y + objRect.Height)) Then
                                     Me.m_iCurrentArrayPos = i
-                                    im += 1
+                                    iHits += 1
                                     ' With SingleClickSelection off, a click only highlights the
                                     ' row, and OnMouseDoubleClick closes the list. With it on, the
                                     ' same click closes the list at once.
@@ -850,14 +850,14 @@ Partial Public Class ComboBoxEx2
                         End If
 
                     End If
-                    If im > 0 Then Invalidate()
+                    If iHits > 0 Then Invalidate()
                 End If
             End If
 
 
             ' Click on text
 
-            If im = 0 Then
+            If iHits = 0 Then
                 ' Click on drop down
 
                 Dim objRect As Rectangle = New Rectangle(0, 0, Width - m_iButtonHeight - 3, m_iOriginalHeight - 3)
@@ -887,7 +887,7 @@ Partial Public Class ComboBoxEx2
     ''' </summary>
     Private Sub DoDblClick(e As MouseEventArgs)
 
-        Dim im As Integer = 0
+        Dim iRowsHit As Integer = 0
         If m_bDroppedDown Then
 
 
@@ -906,7 +906,7 @@ Partial Public Class ComboBoxEx2
 
                         objRect = New Rectangle(0, iVPos, Me.Width - Me.m_iButtonHeight, Me.m_iOriginalHeight - 4)
                         If (e.X > (objRect.X) And e.X < (objRect.X + objRect.Width) And e.Y > (objRect.Y) And e.Y < (objRect.Y + objRect.Height)) Then
-                            im += 1
+                            iRowsHit += 1
                             Exit For
                         End If
 
@@ -916,7 +916,7 @@ Partial Public Class ComboBoxEx2
 
                 End If
             End If
-            If im > 0 Then
+            If iRowsHit > 0 Then
                 HideDropDown()
                 Invalidate()
             End If
@@ -1355,33 +1355,33 @@ Partial Public Class ComboBoxEx2
                     ' with 10 rows gives 24 + 240 = 264.
                     Dim iNewHeight As Integer = m_iOriginalHeight + (m_iOriginalHeight * MaxDropItems)
 
-                    Dim im3 As Integer = -1
+                    Dim iMaxBottom As Integer = -1
                     If Parent IsNot Nothing Then
                         ' The list must end 20 pixels above the parent's bottom edge. Without a
-                        ' parent, im3 stays -1 and no limit applies.
-                        im3 = Parent.Height - 20
+                        ' parent, iMaxBottom stays -1 and no limit applies.
+                        iMaxBottom = Parent.Height - 20
                     End If
-                    If im3 > -1 Then
-                        If (Top + iNewHeight) > im3 Then
+                    If iMaxBottom > -1 Then
+                        If (Top + iNewHeight) > iMaxBottom Then
                             ' Reduce the number of visible items so the list fits inside the parent
                             System.Threading.Thread.Sleep(0)
-                            Dim im5 As Integer = 0
+                            Dim iRowsThatFit As Integer = 0
                             ' Counts how many rows fit below Top. Example: Top 100, row height 24,
                             ' limit 300. Seven rows fit (100 + 24 + 168 = 292), and an eighth
                             ' would reach 316. MaxDropItems becomes 7 and the height 192.
                             iNewHeight = m_iOriginalHeight
                             For i = 1 To MaxDropItems
                                 iNewHeight += m_iOriginalHeight
-                                If (Top + iNewHeight) > im3 Then Exit For
-                                im5 += 1
+                                If (Top + iNewHeight) > iMaxBottom Then Exit For
+                                iRowsThatFit += 1
                             Next
                             ' As at 1302, the fitted count replaces MaxDropItems for later drops.
-                            MaxDropItems = im5
+                            MaxDropItems = iRowsThatFit
                             iNewHeight = m_iOriginalHeight + (m_iOriginalHeight * MaxDropItems)
                         End If
                     End If
 
-                    Dim im2 As Boolean = False
+                    Dim bSelectionVisible As Boolean = False
                     Dim iVPos As Integer = Me.m_iOriginalHeight + 2
 
                     Dim iitemTTopListIndex As Integer = Me.m_iTopListIndex
@@ -1391,12 +1391,12 @@ Partial Public Class ComboBoxEx2
                     ' the end. The loop exits after its first pass, so only the item at the
                     ' current top index is tested for visibility.
                     For i = iitemTTopListIndex To m_arrItems.Count - 1
-                        If m_iCurrentArrayPos = i Then im2 = True
+                        If m_iCurrentArrayPos = i Then bSelectionVisible = True
                         iVPos += Me.m_iOriginalHeight
                         If iVPos > Height Then Exit For
                     Next
 
-                    If im2 = False Then
+                    If bSelectionVisible = False Then
                         ' Scrolls so the selection is the first visible row, clamped near the end.
                         ' Example: 30 items, 10 rows and selection 25 give a top index of 21.
                         Me.m_iTopListIndex = m_iCurrentArrayPos
