@@ -1375,7 +1375,8 @@ Partial Public Class ComboBoxEx2
                                 If (Top + iNewHeight) > iMaxBottom Then Exit For
                                 iRowsThatFit += 1
                             Next
-                            ' As at 1302, the fitted count replaces MaxDropItems for later drops.
+                            ' As with the short-list cap above, the fitted count replaces MaxDropItems
+                            ' for later drops.
                             MaxDropItems = iRowsThatFit
                             iNewHeight = m_iOriginalHeight + (m_iOriginalHeight * MaxDropItems)
                         End If
