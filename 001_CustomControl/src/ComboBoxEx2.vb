@@ -1385,13 +1385,12 @@ Partial Public Class ComboBoxEx2
                     Dim bSelectionVisible As Boolean = False
                     Dim iVPos As Integer = Me.m_iOriginalHeight + 2
 
-                    Dim iitemTTopListIndex As Integer = Me.m_iTopListIndex
                     m_bAllDropDownsShown = False
 
                     ' Height is still the collapsed height here, because it is assigned only at
                     ' the end. The loop exits after its first pass, so only the item at the
                     ' current top index is tested for visibility.
-                    For i = iitemTTopListIndex To m_arrItems.Count - 1
+                    For i = Me.m_iTopListIndex To m_arrItems.Count - 1
                         If m_iCurrentArrayPos = i Then bSelectionVisible = True
                         iVPos += Me.m_iOriginalHeight
                         If iVPos > Height Then Exit For
