@@ -102,12 +102,12 @@ namespace CustomControl
         protected override void OnInit(EventArgs e)
         {
             base.OnInit(e);
-            object ani = null;
+            object source = null;
             // The container type is matched case-insensitively; any value other than session or
-            // viewstate leaves ani null and leads to the throw below.
+            // viewstate leaves source null and leads to the throw below.
             if (ContainerType.ToLower().Equals("session"))
             {
-                ani = Page.Session[ContainerName];
+                source = Page.Session[ContainerName];
             }            
             if (ContainerType.ToLower().Equals("viewstate"))
             {
@@ -118,29 +118,29 @@ namespace CustomControl
                 StateBag bag = pi.GetValue(HttpContext.Current.CurrentHandler, null) as StateBag;
                 // The entry is turned into a string, so the property lookup below runs against
                 // string, not the stored object's own type.
-                ani = bag[ContainerName].ToString();
+                source = bag[ContainerName].ToString();
             }
-            if (null == ani) 
+            if (null == source) 
                 throw new ArgumentException();
 
-            PropertyInfo pix = ani.GetType().GetProperty(ExpressionSourcePropertyName);
+            PropertyInfo sourceProperty = source.GetType().GetProperty(ExpressionSourcePropertyName);
             object value = null;
             // When the named property is absent, the value's whole ToString result is copied
             // instead.
-            if (null == pix)
-                value = ani.ToString();
+            if (null == sourceProperty)
+                value = source.ToString();
             else
-                value = pix.GetValue(ani,new object[]{});
+                value = sourceProperty.GetValue(source,new object[]{});
             // FindControl looks only in the page's naming container, so the target control must
             // sit directly under the page, not inside a nested naming container.
             Control control = Page.FindControl(DestControlId);
             if (null == control)
                 throw new ArgumentException();
-            PropertyInfo pix2 = control.GetType().GetProperty(DestControlPropertyName);
-            if (null == pix2)
+            PropertyInfo destProperty = control.GetType().GetProperty(DestControlPropertyName);
+            if (null == destProperty)
                 throw new ArgumentException();
             // The destination property must accept the value's runtime type, or SetValue throws.
-            pix2.SetValue(control, value, new object[] { });
+            destProperty.SetValue(control, value, new object[] { });
         }
     }
 }
