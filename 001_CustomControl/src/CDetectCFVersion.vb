@@ -16,7 +16,7 @@ Public Class cDetectCFVersion
 
         ' The result is True when the framework key cannot be opened. When it opens, the result is
         ' True only if a subkey starts with 2.0., otherwise False.
-        Dim bWrongCFLibary As Boolean = False
+        Dim bCorrectCFLibrary As Boolean = False
         Dim rkValue As RegistryKey = Nothing
         Dim szSubKeys() As String
 
@@ -59,9 +59,9 @@ Public Class cDetectCFVersion
                 Next szHold
             End If
         Else
-            bWrongCFLibary = True
+            bCorrectCFLibrary = True
         End If
-        Return bWrongCFLibary
+        Return bCorrectCFLibrary
 
     End Function
 
