@@ -2402,7 +2402,7 @@ Partial Public Class TablePlan
     Private Sub DoDrawTable(ByVal objRec As TablePlanDetRec, ByVal e As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal iWidth As Integer, ByVal iHeight As Integer, ByVal iSeatWidth As Integer, ByVal tc As Color)
         Dim objPen As Pen = Nothing
         Dim bDisabled As Boolean
-        Dim colorBase, c2, b2 As Color
+        Dim colorTop, colorMid, colorBottom As Color
         Dim objBrush As Drawing2D.LinearGradientBrush = Nothing
         Dim objInActiveBrush As Drawing2D.LinearGradientBrush = Nothing
 
@@ -2412,21 +2412,21 @@ Partial Public Class TablePlan
         ' Highlighted tables are mixed toward DarkGray and others toward White. The three stops
         ' run top to bottom at 0, 0.5 and 1 over the table height.
         If objRec.m_bHiLight Then
-            colorBase = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, tc, 70), Color.DarkGray, 20)
-            c2 = modColorFunctions.OpacityMix(Color.DarkGray, tc, 50)
-            b2 = modColorFunctions.OpacityMix(Color.DarkGray, c2, 80)
+            colorTop = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, tc, 70), Color.DarkGray, 20)
+            colorMid = modColorFunctions.OpacityMix(Color.DarkGray, tc, 50)
+            colorBottom = modColorFunctions.OpacityMix(Color.DarkGray, colorMid, 80)
         Else
-            colorBase = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, tc, 55), Color.White, 60)
-            c2 = modColorFunctions.OpacityMix(Color.White, tc, 55)
-            b2 = modColorFunctions.OpacityMix(Color.Black, c2, 15)
+            colorTop = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, tc, 55), Color.White, 60)
+            colorMid = modColorFunctions.OpacityMix(Color.White, tc, 55)
+            colorBottom = modColorFunctions.OpacityMix(Color.Black, colorMid, 15)
         End If
 
         'Fill With gradienrt
         Dim blend As New Drawing2D.ColorBlend()
         ' Three stops at top, middle and bottom of the table height.
-        blend.Colors = New Color() {colorBase, c2, b2}
+        blend.Colors = New Color() {colorTop, colorMid, colorBottom}
         blend.Positions = New Single() {0.0F, 0.5F, 1.0F}
-        objBrush = New Drawing2D.LinearGradientBrush(New Point(x, y), New Point(x, y + iHeight), colorBase, b2)
+        objBrush = New Drawing2D.LinearGradientBrush(New Point(x, y), New Point(x, y + iHeight), colorTop, colorBottom)
         objBrush.InterpolationColors = blend
         objInActiveBrush = New Drawing2D.LinearGradientBrush(New Point(x, y), New Point(x, y + iHeight), Color.LightGray, Color.DarkGray)
 
@@ -2919,19 +2919,19 @@ Partial Public Class TablePlan
         Dim objBrush As Drawing2D.LinearGradientBrush = Nothing, rSeat As Rectangle
         Dim z As Single, xr As Integer, yr As Integer, yrDown As Integer
 
-        Dim b1, s2, b3 As Color
+        Dim colorLeft, colorMid, colorRight As Color
 
         Dim blend As New Drawing2D.ColorBlend
         If bSelected Then
-            b1 = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, tc, 70), Color.DarkGray, 20)
-            s2 = modColorFunctions.OpacityMix(Color.DarkGray, tc, 50)
-            b3 = modColorFunctions.OpacityMix(Color.DarkGray, s2, 80)
+            colorLeft = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, tc, 70), Color.DarkGray, 20)
+            colorMid = modColorFunctions.OpacityMix(Color.DarkGray, tc, 50)
+            colorRight = modColorFunctions.OpacityMix(Color.DarkGray, colorMid, 80)
         Else
-            b1 = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, tc, 55), Color.White, 60)
-            s2 = modColorFunctions.OpacityMix(Color.White, tc, 55)
-            b3 = modColorFunctions.OpacityMix(Color.Black, s2, 15)
+            colorLeft = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, tc, 55), Color.White, 60)
+            colorMid = modColorFunctions.OpacityMix(Color.White, tc, 55)
+            colorRight = modColorFunctions.OpacityMix(Color.Black, colorMid, 15)
         End If
-        blend.Colors = New Color() {b1, s2, b3}
+        blend.Colors = New Color() {colorLeft, colorMid, colorRight}
         blend.Positions = New Single() {0.0F, 0.5F, 1.0F}
 
         'Fill each seat in
@@ -2956,7 +2956,7 @@ Partial Public Class TablePlan
 
             ' Seats use a horizontal gradient across each seat, unlike the vertical one on the
             ' table body.
-            objBrush = New Drawing2D.LinearGradientBrush(rSeat, b1, b3, Drawing2D.LinearGradientMode.Horizontal)
+            objBrush = New Drawing2D.LinearGradientBrush(rSeat, colorLeft, colorRight, Drawing2D.LinearGradientMode.Horizontal)
             objBrush.InterpolationColors = blend
             If Not g Is Nothing Then
                 FillPill(objBrush, rSeat, g)
@@ -3047,22 +3047,22 @@ Partial Public Class TablePlan
                 End Select
             End If
         Next
-        Dim b1, s2, b3 As Color
+        Dim colorLeft, colorMid, colorRight As Color
 
         Dim blend As New Drawing2D.ColorBlend
         If bSelected Then
-            b1 = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, objColor, 70), Color.DarkGray, 20)
-            s2 = modColorFunctions.OpacityMix(Color.DarkGray, objColor, 50)
-            b3 = modColorFunctions.OpacityMix(Color.DarkGray, s2, 80)
+            colorLeft = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.DarkGray, objColor, 70), Color.DarkGray, 20)
+            colorMid = modColorFunctions.OpacityMix(Color.DarkGray, objColor, 50)
+            colorRight = modColorFunctions.OpacityMix(Color.DarkGray, colorMid, 80)
         Else
-            b1 = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, objColor, 55), Color.White, 60)
-            s2 = modColorFunctions.OpacityMix(Color.White, objColor, 55)
-            b3 = modColorFunctions.OpacityMix(Color.Black, s2, 15)
+            colorLeft = modColorFunctions.OverlayMix(modColorFunctions.OpacityMix(Color.White, objColor, 55), Color.White, 60)
+            colorMid = modColorFunctions.OpacityMix(Color.White, objColor, 55)
+            colorRight = modColorFunctions.OpacityMix(Color.Black, colorMid, 15)
         End If
 
-        blend.Colors = New Color() {b1, s2, b3}
+        blend.Colors = New Color() {colorLeft, colorMid, colorRight}
         blend.Positions = New Single() {0.0F, 0.5F, 1.0F}
-        br = New Drawing2D.LinearGradientBrush(objSeatRect, b1, b3, Drawing2D.LinearGradientMode.Horizontal)
+        br = New Drawing2D.LinearGradientBrush(objSeatRect, colorLeft, colorRight, Drawing2D.LinearGradientMode.Horizontal)
         br.InterpolationColors = blend
         Return br
     End Function
