@@ -584,7 +584,7 @@ Partial Public Class ComboBoxEx2
 
             If m_bDroppedDown Then
                 ' The wheel can advance the top index one step further than the scroll button, up
-                ' to Count - MaxDropItems + 1, which matches the clamp at 1345.
+                ' to Count - MaxDropItems + 1, which matches the clamp in HandleKey.
                 If Me.m_iTopListIndex <= m_arrItems.Count - MaxDropItems Then
                     Me.m_iTopListIndex += 1
                     Invalidate()
