@@ -1133,8 +1133,8 @@ Public Class cUtils
                 Dim newW As Integer = areawidth
                 Dim newH As Integer = areaheight
 
-                ratioW = CType(newW / orgW, Double)
-                ratioH = CType(newH / orgH, Double)
+                ratioW = newW / orgW
+                ratioH = newH / orgH
 
                 If ratioW < ratioH Then
                     imgWidth = CInt((orgW * ratioW))
