@@ -1565,7 +1565,7 @@ Public Partial Class ButtonOptionsList
                     If e.X > objComponent.Left And e.X < objComponent.Left + objComponent.Width And _
                                                     e.Y > objComponent.Top And e.Y < objComponent.Top + objComponent.Height Then
                         lInControlCount += 1
-                        m_objMouseDownItem = CType(objComponent, cScrollBlock)
+                        m_objMouseDownItem = objComponent
                         If objComponent.State <> CustomControl.Theme.States.MouseDown Then
                             objComponent.State = CustomControl.Theme.States.MouseDown
                             SafeInvalidate(objComponent.Rect)

@@ -247,7 +247,7 @@ Public Class CalendarControl
                     CalItemHeight = CInt((ViewHeight - m_iStartY) / (iGap))
                 Else
                     'We only have detail rows!
-                    CalItemHeight = CInt((ViewHeight - m_iStartY))
+                    CalItemHeight = ViewHeight - m_iStartY
                 End If
             Else
                 CalItemHeight = m_iCalItemHeight

@@ -625,7 +625,7 @@ Public Class ListBoxEx
                         Return Nothing
                     End If
                     'we have a good index to return
-                    Return CType(m_ArrData(lItemRow - 1).objColour, Color)
+                    Return m_ArrData(lItemRow - 1).objColour
                 End If
             End Get
 

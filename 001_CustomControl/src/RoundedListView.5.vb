@@ -258,7 +258,7 @@ Partial Public Class RoundedListview
                 If (m_ArrData Is Nothing) Then
                     Return 0
                 End If
-                Return CInt(m_ArrData.Length)
+                Return m_ArrData.Length
             End Get
         End Property
 

@@ -570,7 +570,7 @@ Partial Public Class SlidingButtonControl
                     iTotal = 0
                 End Try
 
-                iPos = CInt(iTotal)
+                iPos = iTotal
 
                 ' A Windows Forms Timer rejects an Interval below 1, so a zero or negative value
                 ' turns the glide off instead.
@@ -912,7 +912,7 @@ Partial Public Class SlidingButtonControl
         If lPos > 0 Then
             ' With a '.' decimal separator, the digits up to the point are kept and 1 is added, so
             ' 14.4 becomes 15. A whole number has no point and comes back unchanged.
-            dblEndVal = CStr(Mid(strTmp, 1, lPos)) + 1
+            dblEndVal = Mid(strTmp, 1, lPos) + 1
             Return dblEndVal
         Else
             Return Val(Format(dblValue, "#0.00000000"))

@@ -993,8 +993,8 @@ Public Class VoucherDesign
         iMaxWidth = m_iCols * m_iGridSpacing
         ' Draws a dot at every grid intersection, including the far edges, so 47 columns give 48
         ' dots across.
-        For i = 0 To CInt(iMaxWidth) Step CInt(m_iGridSpacing)
-            For j = 0 To CInt(iMaxHeight) Step CInt(m_iGridSpacing)
+        For i = 0 To iMaxWidth Step m_iGridSpacing
+            For j = 0 To iMaxHeight Step m_iGridSpacing
                 If i <= bm.Width And j <= bm.Height Then
                     Try
                         bm.SetPixel(i, j, Color.Black)
