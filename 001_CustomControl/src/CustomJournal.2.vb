@@ -602,7 +602,7 @@ Partial Public Class CustomJournal
                 End If
                 ' The description/qty column takes whatever width is left. For example, width 400,
                 ' no gap, price 70, seat 25 and no side info gives 305.
-                iQtySize = CInt(Me.Width - m_iBorderGap - iPriceSize - iSeatSize - Me.SideInfoWidth)
+                iQtySize = Me.Width - m_iBorderGap - iPriceSize - iSeatSize - Me.SideInfoWidth
                 Me.m_arrCols(0).m_lSize = iSeatSize
                 Me.m_arrCols(1).m_lSize = iQtySize
                 Me.m_arrCols(2).m_lSize = iPriceSize
@@ -634,7 +634,7 @@ Partial Public Class CustomJournal
                     End If
                 End If
 
-                iQtySize = CInt(Me.Width - m_iBorderGap - iPriceSize - iSeatSize - Me.SideInfoWidth - iDeleteSize)
+                iQtySize = Me.Width - m_iBorderGap - iPriceSize - iSeatSize - Me.SideInfoWidth - iDeleteSize
                 Me.m_arrCols(0).m_lSize = iSeatSize
                 Me.m_arrCols(1).m_lSize = iQtySize
                 Me.m_arrCols(2).m_lSize = iPriceSize
@@ -657,7 +657,7 @@ Partial Public Class CustomJournal
 
                 End If
 
-                iQtySize = CInt(Me.Width - m_iBorderGap - iPriceSize - iSeatSize - iDateSize - Me.SideInfoWidth)
+                iQtySize = Me.Width - m_iBorderGap - iPriceSize - iSeatSize - iDateSize - Me.SideInfoWidth
                 ' In the dated layout the column order is date, seat, qty, price, so the indices
                 ' differ from the other layouts.
                 Me.m_arrCols(0).m_lSize = iDateSize
