@@ -723,7 +723,7 @@ Partial Public Class KeyboardControl
                 End If
                 ' Pages are replaced by clones, so references to page objects taken before this
                 ' call no longer point into m_KeyboardPages.
-                hTemp.Add(objPage.m_iPageNo, CObj(objPage.Clone))
+                hTemp.Add(objPage.m_iPageNo, objPage.Clone)
             Next
             m_KeyboardPages.Clear()
 
@@ -820,7 +820,7 @@ Partial Public Class KeyboardControl
                 objPage.m_iPageNo -= 1
                 objPage.MarkAllChanged()
             End If
-            objTemp.Add(objPage.m_iPageNo, CObj(objPage.Clone))
+            objTemp.Add(objPage.m_iPageNo, objPage.Clone)
         Next
         m_KeyboardPages.Clear()
 

@@ -205,7 +205,7 @@ Partial Public Class KeyboardControl
         Get
             ' Counts grid cells, including cells covered by merged keys. For example, 10 across
             ' and 4 down give 40.
-            Return (CInt(Me.m_iKEYS_ACCROSS) * CInt(Me.m_iKEYS_DOWN))
+            Return (Me.m_iKEYS_ACCROSS * Me.m_iKEYS_DOWN)
         End Get
     End Property
 
@@ -836,18 +836,18 @@ Partial Public Class KeyboardControl
                                 ' Starting at 5,3 and moving to 2,1 hilights columns 2 to 5 and
                                 ' rows 1 to 3.
                                 If Me.m_lEndRow < Me.m_lStartRow Then
-                                    lToRow = CInt(Me.m_lStartRow)
-                                    lFromRow = CInt(Me.m_lEndRow)
+                                    lToRow = Me.m_lStartRow
+                                    lFromRow = Me.m_lEndRow
                                 End If
 
                                 If Me.m_lEndCol < Me.m_lStartCol Then
-                                    lToCol = CInt(Me.m_lStartCol)
-                                    lFromCol = CInt(Me.m_lEndCol)
+                                    lToCol = Me.m_lStartCol
+                                    lFromCol = Me.m_lEndCol
                                 End If
 
                                 For lX = lFromCol To lToCol
                                     For lY = lFromRow To lToRow
-                                        objKey = CType(Me.GetKey(CInt(lX), CInt(lY)), cButton)
+                                        objKey = Me.GetKey(lX, lY)
                                         If Not objKey Is Nothing Then
                                             ' Locked keys inside the rectangle stay unhilighted.
                                             If Not objKey.DesignLocked Then
