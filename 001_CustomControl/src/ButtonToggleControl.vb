@@ -10,7 +10,7 @@ Public Class ButtonToggleControl
 
     ' string font details
     Dim m_szFontName As String = cFonts.DefaultFontName()
-    Dim m_eFontStyle As FontStyle = 0
+    Dim m_eFontStyle As FontStyle = FontStyle.Regular
     Dim m_iFontSize As Single = 10
     Dim m_objOffColour As Color = Color.Red
     Dim m_objOnColour As Color = Color.Green

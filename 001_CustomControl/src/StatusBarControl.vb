@@ -690,7 +690,7 @@ Namespace CustomControl
 
         Public Property PaneBitMapAlignment(ByVal iPane As eStatusTypes) As StringAlignment
             Get
-                Dim eRet As StringAlignment = 0
+                Dim eRet As StringAlignment = StringAlignment.Near
 
                 SyncLock (m_objCollItemsLock)
                     Try
@@ -995,7 +995,7 @@ Namespace CustomControl
                                 If objItem.FontBold Then
                                     objStyle = FontStyle.Bold
                                 Else
-                                    objStyle = 0
+                                    objStyle = FontStyle.Regular
                                 End If
 
                                 Dim szDisp As String = objItem.Text

@@ -205,7 +205,7 @@ Public Class cFonts
     End Function
 
     Public Shared Function DefaultFontStyle() As FontStyle
-        Dim iFontStyle As FontStyle = 0
+        Dim iFontStyle As FontStyle = FontStyle.Regular
         Dim objFont As Font = Nothing
 
         Try

@@ -327,9 +327,9 @@ Public Class frmPopupMessage
             If m_bRunning = False Then Exit Sub
         Loop
         If m_bRunning Then
-            ' A DialogResult of 0 means no button has closed the form yet, so a button press is
+            ' A DialogResult of None means no button has closed the form yet, so a button press is
             ' never overwritten with Cancel.
-            If Me.DialogResult = 0 Then
+            If Me.DialogResult = DialogResult.None Then
                 ' This path ends with Cancel and leaves ButtonSelected unchanged.
                 ' SetAutoCloseTimeOut is the separate countdown that picks a default button and
                 ' ends with OK.
