@@ -159,8 +159,6 @@ Public Module modColorFunctions
     ''' zero size. With bNoWrap the text stays one line.
     ''' </summary>
     Public Function MeasureStringExtend(ByVal g As Graphics, ByVal text As String, ByVal objFont As Font, ByVal desWidth As Int32, ByVal bNoWrap As Boolean) As MeasureStringExtend_Struct
-        Dim ttext As String
-        ttext = text
         Dim myLines As String()
         Dim linecnt As Integer = 0
         Dim rtnStruct As New MeasureStringExtend_Struct
@@ -169,12 +167,9 @@ Public Module modColorFunctions
 
         ReDim myLines(linecnt)
 
-        '---- dummy operation just to get rid of warning 'not used'
-        g.MeasureString(text, objFont)
-
         ' Split keeps empty entries, so runs of spaces yield empty words that are carried into the
         ' lines.
-        Dim words As String() = Split(ttext, " ")
+        Dim words As String() = Split(text, " ")
         Dim strWord As String = ""
         If words.Length > 1 And Not bNoWrap Then
             For i As Integer = 0 To words.Length - 1
@@ -207,7 +202,7 @@ Public Module modColorFunctions
         Else
             ' Text without a space (or with bNoWrap) becomes one line as it stands, even when it is wider than
             ' desWidth. Empty text also lands here and yields one empty line.
-            myLines(0) = ttext
+            myLines(0) = text
             strWord = ""
         End If
 
