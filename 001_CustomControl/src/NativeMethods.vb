@@ -630,13 +630,11 @@ Namespace CustomControl
                 Return Nothing
             End If
 
-            Dim path As String = ResPath
-            Dim name As String = ResName__1
             Try
                 ' ResPath is the ResourceManager base name, and lookup falls back from Culture to
                 ' the neutral resources. A missing resource set throws, which is swallowed. Values
                 ' that are not byte arrays, such as strings or images, also yield Nothing.
-                Dim ret As Object = New Resources.ResourceManager(path, ResAssembly).GetObject(name, Culture)
+                Dim ret As Object = New Resources.ResourceManager(ResPath, ResAssembly).GetObject(ResName__1, Culture)
                 If (Not ret Is Nothing) AndAlso (TypeOf ret Is Byte()) Then
                     Return DirectCast(ret, Byte())
                 End If
