@@ -11,8 +11,7 @@ Friend Class gTimePickerCtrlDesigner
         Get
             ' Leaving out the sizeable flags removes resize handles, so the control can only be
             ' moved.
-            Dim selectionRulesValue = System.Windows.Forms.Design.SelectionRules.Visible Or System.Windows.Forms.Design.SelectionRules.Moveable
-            Return selectionRulesValue
+            Return System.Windows.Forms.Design.SelectionRules.Visible Or System.Windows.Forms.Design.SelectionRules.Moveable
         End Get
     End Property
 
