@@ -1079,7 +1079,7 @@ Public Class cUtils
                 Case fsButton.Themes.FlatRoundTheme
                     Dim objBrush As SolidBrush
                     objBrush = New SolidBrush(HeaderBackColour)
-                    g.FillRectangle(objBrush, New Rectangle(objHeadRec.Left, objHeadRec.Top, objHeadRec.Width, objHeadRec.Height))
+                    g.FillRectangle(objBrush, objHeadRec)
                     objBrush.Dispose()
                     objBrush = Nothing
                 Case Else
@@ -1099,7 +1099,7 @@ Public Class cUtils
                     objGradientPath.InterpolationColors = objColorBlend
                     objGradientPath.GammaCorrection = True
 
-                    g.FillRectangle(objGradientPath, New Rectangle(objHeadRec.Left, objHeadRec.Top, objHeadRec.Width, objHeadRec.Height))
+                    g.FillRectangle(objGradientPath, objHeadRec)
 
                     objGradientPath.Dispose()
                     objGradientPath = Nothing
