@@ -15,7 +15,7 @@ Partial Public Class KeyboardControl
         Dim iVerticalKeyPos As Integer
         Dim iGapOffset As Integer
         Dim t As Long
-        Dim u As Long
+        Dim lYPos As Long
         Dim objKey As cButton
 
 
@@ -213,14 +213,14 @@ Partial Public Class KeyboardControl
         End If
 
         t = m_iStartXPos
-        u = m_iStartYPos
+        lYPos = m_iStartYPos
 
 
         If m_objCurrentPage.m_CollKeys Is Nothing Then
             m_objCurrentPage.m_CollKeys = New Hashtable
         End If
         ' Columns are the outer loop and rows the inner, and cell codes are "column,row" counted
-        ' from 1. u returns to the top for each column.
+        ' from 1. lYPos returns to the top for each column.
         For i = 1 To m_iKEYS_ACCROSS
             For j = 1 To m_iKEYS_DOWN
                 objKey = Nothing
@@ -232,7 +232,7 @@ Partial Public Class KeyboardControl
 
                 If m_objCurrentPage.m_CollKeys.ContainsKey(szCode) Then
                     ' Outside program mode a missing cell stays Nothing and is left blank, but t
-                    ' and u still advance so the following keys keep their grid positions.
+                    ' and lYPos still advance so the following keys keep their grid positions.
                     objKey = m_objCurrentPage.m_CollKeys(szCode)
                 ElseIf Me.m_bProgramMode Then
                     objKey = New cButton(DefaultButtonColor, i, j, Me.m_iCurrentPage, Me.m_lLoadedLevel, cButton.eKeyBoardType.eNone)
@@ -287,22 +287,22 @@ Partial Public Class KeyboardControl
 
                 If Not objKey Is Nothing Then
                     objKey.xPos = CInt(t)
-                    objKey.yPos = CInt(u)
+                    objKey.yPos = CInt(lYPos)
                     objKey.SingleKeyWidth = m_iKeyWidth
                     objKey.KeyGap = KeyGap
                     objKey.SingleKeyHeight = m_iKeyHeight
                 End If
                 'here move the y pos down
-                u += (m_iKeyHeight + KeyGap)
-                ' u has already moved past the gap below this row, so m_iLastKeyPos is one key
+                lYPos += (m_iKeyHeight + KeyGap)
+                ' lYPos has already moved past the gap below this row, so m_iLastKeyPos is one key
                 ' height plus one gap beyond the last row's top.
-                If u > m_iLastKeyPos Then m_iLastKeyPos = CInt(u)
+                If lYPos > m_iLastKeyPos Then m_iLastKeyPos = CInt(lYPos)
             Next
             t += (m_iKeyWidth + KeyGap)
             ' After the last row this equals m_iStartYPos + m_iKEYS_DOWN * (m_iKeyHeight +
             ' KeyGap).
-            m_iKeyboardHeight = u
-            u = m_iStartYPos
+            m_iKeyboardHeight = lYPos
+            lYPos = m_iStartYPos
         Next
         ' The 200 ms timer is created once in program mode and then kept; it is not created in the
         ' designer.
