@@ -14,7 +14,7 @@ Partial Public Class KeyboardControl
         Dim iHorizontalKeyPos As Integer
         Dim iVerticalKeyPos As Integer
         Dim iGapOffset As Integer
-        Dim t As Long
+        Dim lXPos As Long
         Dim lYPos As Long
         Dim objKey As cButton
 
@@ -212,7 +212,7 @@ Partial Public Class KeyboardControl
             Return
         End If
 
-        t = m_iStartXPos
+        lXPos = m_iStartXPos
         lYPos = m_iStartYPos
 
 
@@ -231,7 +231,7 @@ Partial Public Class KeyboardControl
                 ''if we cant find it
 
                 If m_objCurrentPage.m_CollKeys.ContainsKey(szCode) Then
-                    ' Outside program mode a missing cell stays Nothing and is left blank, but t
+                    ' Outside program mode a missing cell stays Nothing and is left blank, but lXPos
                     ' and lYPos still advance so the following keys keep their grid positions.
                     objKey = m_objCurrentPage.m_CollKeys(szCode)
                 ElseIf Me.m_bProgramMode Then
@@ -286,7 +286,7 @@ Partial Public Class KeyboardControl
                 End If
 
                 If Not objKey Is Nothing Then
-                    objKey.xPos = CInt(t)
+                    objKey.xPos = CInt(lXPos)
                     objKey.yPos = CInt(lYPos)
                     objKey.SingleKeyWidth = m_iKeyWidth
                     objKey.KeyGap = KeyGap
@@ -298,7 +298,7 @@ Partial Public Class KeyboardControl
                 ' height plus one gap beyond the last row's top.
                 If lYPos > m_iLastKeyPos Then m_iLastKeyPos = CInt(lYPos)
             Next
-            t += (m_iKeyWidth + KeyGap)
+            lXPos += (m_iKeyWidth + KeyGap)
             ' After the last row this equals m_iStartYPos + m_iKEYS_DOWN * (m_iKeyHeight +
             ' KeyGap).
             m_iKeyboardHeight = lYPos
