@@ -1672,9 +1672,7 @@ Public Class KVDocumentView
 
         If gxOff Is Nothing Then Return
 
-        If Not gxOff Is Nothing Then
-            gxOff.Clear(Me.BackColor)
-        End If
+        gxOff.Clear(Me.BackColor)
 
         ' In the designer only the cleared background is shown.
         If Not Me.DesignMode Then
