@@ -157,12 +157,13 @@ Public Class StatusBar
                     m_collItems.Add(objItem, eType.ToString)
                 Else
                     'Reference the existing item and update the font settings
-                    With DirectCast(m_collItems.Item(eType.ToString), StatusBarItem)
+                    Dim objExistItem As StatusBarItem = DirectCast(m_collItems.Item(eType.ToString), StatusBarItem)
+                    With objExistItem
                         .FontName = objItem.FontName
                         .FontSize = objItem.FontSize
                         .FontBold = objItem.FontBold
                     End With
-                    objItem = DirectCast(m_collItems.Item(eType.ToString), StatusBarItem)
+                    objItem = objExistItem
                 End If
             Catch ex As Exception
             End Try
