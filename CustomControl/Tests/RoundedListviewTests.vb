@@ -159,6 +159,15 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ResizeColSizesTheFirstRowAlsoWhenTheItemsHaveTwoRows()
+            Using l = NewList(3)
+                l.AddCol(1, 2, 100, StringAlignment.Near, "Note")
+                l.ResizeCol(1, 10)
+                Assert.Equal(CInt(l.GetCharWidth(New String("X"c, 10))), CInt(l.ColSize(1)))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub AutoSetColWidthsKeepsAFixedWidthNarrowerThanItsTexts()
             Using l = NewList(3)
                 l.ShowHeaders = True

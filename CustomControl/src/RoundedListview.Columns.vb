@@ -135,7 +135,7 @@ Partial Public Class RoundedListview
         szChars = szChars.PadLeft(iCharSize, "X")
 
         If m_arrCols IsNot Nothing Then
-            If m_arrCols.Length <= iRow + 1 Then
+            If m_arrCols.Length >= iRow + 1 Then
                 If (m_arrCols(iRow) Is Nothing) Then m_arrCols(iRow) = New cExtendedListColoum
                 Try
                     m_arrCols(iRow).arrSize(iColNo - 1) = GetCharWidth(szChars)

@@ -726,9 +726,8 @@ Partial Public Class RoundedListview
         lItemRow = 0
 
         If Not m_arrCols Is Nothing Then
-            ' This acts only while a single item row is defined; with more rows the call does
-            ' nothing. A column out of range is ignored.
-            If m_arrCols.Length <= lItemRow + 1 Then
+            ' This sizes the column of the first item row. A column out of range is ignored.
+            If m_arrCols.Length >= lItemRow + 1 Then
                 If m_arrCols(lItemRow) Is Nothing Then
                     m_arrCols(lItemRow) = New cExtendedListColoum
                 End If
@@ -743,14 +742,14 @@ Partial Public Class RoundedListview
     End Sub
 
     ''' <summary>
-    ''' Same single-row rule as ColSizeFromChar. The getter returns 0 for a missing column or when
-    ''' more rows exist, and the setter is then ignored.
+    ''' Same first-row rule as ColSizeFromChar. The getter returns 0 for a missing column, and the
+    ''' setter is then ignored.
     ''' </summary>
     Public Property ColSize(iColNo As Integer) As Single
         Get
             Dim lItemRow As Long = 0, fResult As Single = 0
             If Not m_arrCols Is Nothing Then
-                If m_arrCols.Length <= lItemRow + 1 Then
+                If m_arrCols.Length >= lItemRow + 1 Then
                     If Not m_arrCols(lItemRow) Is Nothing Then
                         Try
                             fResult = m_arrCols(lItemRow).arrSize(iColNo - 1)
@@ -764,7 +763,7 @@ Partial Public Class RoundedListview
         Set(value As Single)
             Dim lItemRow As Long = 0
             If Not m_arrCols Is Nothing Then
-                If m_arrCols.Length <= lItemRow + 1 Then
+                If m_arrCols.Length >= lItemRow + 1 Then
                     If m_arrCols(lItemRow) Is Nothing Then
                         m_arrCols(lItemRow) = New cExtendedListColoum
                     End If
