@@ -262,6 +262,7 @@ Namespace Tests
                 Assert.Equal("Select Message", szTitle)
                 Assert.Equal(DialogResult.OK, frm.DialogResult)
                 Assert.Equal("Call back", frm.Text)
+                Assert.Equal("Call back", txtTarget.Text)
             End Using
         End Sub
     End Class

@@ -605,17 +605,18 @@ Public Class frmPopupKeyboard
 
         frmMessageSelect.Dispose()
         frmMessageSelect = Nothing
-        ' Choosing a message replaces the whole edit text and closes the dialog with OK;
-        ' cancelling the picker leaves the text as it was.
+        ' Choosing a message replaces the whole edit text, copies it back as OK does and closes
+        ' the dialog with OK; cancelling the picker leaves the text as it was.
         If objItem IsNot Nothing Then
             txtEdit.Text = objItem.Item(1, 1)
+            If m_Control IsNot Nothing Then m_Control.Text = txtEdit.Text
             CloseForm(Windows.Forms.DialogResult.OK)
         End If
     End Sub
     Private Sub InputKeyboard1_OnButtonEnter(ByVal sender As Object, ByVal e As OnScreenKeyboard.OnButtonEventArgs) Handles InputKeyboard1.OnButtonEnter
         If m_Control IsNot Nothing Then
-            ' Only OK and Enter copy the edited text back; Cancel leaves the caller's control
-            ' untouched.
+            ' Only OK, Enter and a picked message copy the edited text back; Cancel leaves the
+            ' caller's control untouched.
             m_Control.Text = txtEdit.Text
         End If
         CloseForm(DialogResult.OK)
