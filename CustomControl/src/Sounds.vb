@@ -18,6 +18,8 @@ Public Class Sounds
         Dim stream As System.IO.Stream
         stream = My.Resources.click
         ReDim m_objSoundBytes(CInt(stream.Length - 1))
+        ' Pinned for good: an SND_ASYNC play reads the bytes after PlaySound has returned.
+        System.Runtime.InteropServices.GCHandle.Alloc(m_objSoundBytes, System.Runtime.InteropServices.GCHandleType.Pinned)
         stream.Read(m_objSoundBytes, 0, Fix(stream.Length))
         stream.Close()
         stream.Dispose()
@@ -45,6 +47,8 @@ Public Class Sounds
         Dim stream As System.IO.Stream
         stream = My.Resources.done
         ReDim m_objKPSoundBytes(CInt(stream.Length - 1))
+        ' Pinned for good: an SND_ASYNC play reads the bytes after PlaySound has returned.
+        System.Runtime.InteropServices.GCHandle.Alloc(m_objKPSoundBytes, System.Runtime.InteropServices.GCHandleType.Pinned)
         stream.Read(m_objKPSoundBytes, 0, Fix(stream.Length))
         stream.Close()
         stream.Dispose()
