@@ -835,6 +835,17 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub VoucherDesignDrawsADoubleWidthFieldNarrowedToOneCell()
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim obj = CType(vd.GetObjects(0), VoucherDesign.ObjectClass)
+                obj.DoubleWidth = True
+                DragMouse(vd, 130, 205, 0, 205)         ' its right edge dragged past its left
+                Assert.Equal(1, obj.MaxWidth)
+                Assert.True(Ink(vd, 5, 20, 1) > 0, "the field is drawn with its text")
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub VoucherDesignResizesTheGridByItsEdges()
             Using host As New Form(), vd = NewVoucher(host)
                 Dim changes As New List(Of Integer())

@@ -363,8 +363,9 @@ Public Class VoucherDesign
         Dim iW As Integer
         iW = obj.MaxWidth
         ' The "/" result is a Double that is rounded back to Integer with halves going to even.
-        ' MaxWidth 7 therefore gives 4 cells, and MaxWidth 5 gives 2.
-        If obj.DoubleWidth Then iW = iW / 2
+        ' MaxWidth 7 therefore gives 4 cells, and MaxWidth 5 gives 2. MaxWidth 1 keeps one cell,
+        ' as a bitmap cannot be zero wide.
+        If obj.DoubleWidth Then iW = Math.Max(1, iW / 2)
         iW = iW * m_iGridSpacing
         If obj.MaxWidth > 0 And obj.Height > 0 Then
             ' The bitmap holds one row of cells at single size. DrawImage below stretches it into
