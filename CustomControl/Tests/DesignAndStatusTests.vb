@@ -158,15 +158,19 @@ Namespace Tests
             End Using
         End Sub
 
-        <Fact>
-        Public Sub DateTimePopupKeepsThePreviousValueForAnImpossibleDate()
-            Using tb As New TextBox(), f = NewDateTime(tb, New Date(2024, 1, 31), frmPopupDateTime.eDisplayFormat.eDateOnly)
+        <Theory>
+        <InlineData(frmPopupDateTime.eDisplayFormat.eDateOnly)>
+        <InlineData(frmPopupDateTime.eDisplayFormat.eDateTme)>
+        Public Sub DateTimePopupKeepsThePreviousValueForAnImpossibleDate(eFormat As frmPopupDateTime.eDisplayFormat)
+            Using tb As New TextBox(), f = NewDateTime(tb, New Date(2024, 1, 31), eFormat)
                 f.Show()
                 Spin(Ctl(Of UpDownEx)(f, "txtMonth"), True)   ' 31 February
                 Dim ok = Ctl(Of fsButton)(f, "btnOK")
                 ClickMessage(ok, 10, 10)
-                Assert.Equal(DialogResult.OK, f.DialogResult)
+                ' OK is refused: the pop-up stays open and nothing is written back.
+                Assert.Equal(DialogResult.None, f.DialogResult)
                 Assert.Equal(New Date(2024, 1, 31), f.DateTimeValue)
+                Assert.Equal("", tb.Text)
             End Using
         End Sub
 

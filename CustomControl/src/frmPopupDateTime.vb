@@ -154,13 +154,15 @@ Public Class frmPopupDateTime
                 Try
                     m_dtDateTime = New DateTime(CType(txtYear.Value, Integer), CType(txtMonth.Value, Integer), CType(txtDay.Value, Integer), CType(txtHour.Value, Integer), CType(txtMinute.Value, Integer), 0)
                 Catch ex As Exception
+                    Exit Sub
                 End Try
             Case Else
-                ' An impossible date such as day 31 in month 2 throws. The catch keeps the
-                ' previous value, which is still written out and returned with OK.
+                ' An impossible date such as day 31 in month 2 throws. OK is then refused: the
+                ' previous value is kept, nothing is written out and the form stays open.
                 Try
                     m_dtDateTime = New DateTime(CType(txtYear.Value, Integer), CType(txtMonth.Value, Integer), CType(txtDay.Value, Integer), 0, 0, 0)
                 Catch ex As Exception
+                    Exit Sub
                 End Try
         End Select
 
