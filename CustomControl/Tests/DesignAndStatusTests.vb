@@ -839,6 +839,19 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub VoucherDesignKeepsAFieldDraggedPastTheLeftOrTopEdgeOnTheGrid()
+            Using host As New Form(), vd = NewVoucher(host)
+                Dim obj = CType(vd.GetObjects(0), VoucherDesign.ObjectClass)
+                DragMouse(vd, 120, 205, 20, 205)        ' grabbed 70 px right of its left edge
+                Assert.Equal({5, 20}, {obj.Col, obj.Row})
+                DragMouse(vd, 120, 205, 67, 205)        ' its left edge 3 px short of the grid: column 0
+                Assert.Equal({0, 20}, {obj.Col, obj.Row})
+                DragMouse(vd, 20, 208, 20, 0)           ' grabbed 8 px below its top, its top 8 px above the grid
+                Assert.Equal({0, 20}, {obj.Col, obj.Row})
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub VoucherDesignDrawsADoubleWidthFieldNarrowedToOneCell()
             Using host As New Form(), vd = NewVoucher(host)
                 Dim obj = CType(vd.GetObjects(0), VoucherDesign.ObjectClass)

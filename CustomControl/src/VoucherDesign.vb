@@ -835,7 +835,7 @@ Public Class VoucherDesign
             End If
         End If
         If m_objCurrentObject IsNot Nothing Then
-            If X >= 0 And Y >= 0 Then
+            If CInt((X - m_objCurrentObject.ClickX) / m_iGridSpacing) >= 0 And CInt((Y - m_objCurrentObject.ClickY) / m_iGridSpacing) >= 0 Then
                 m_objCurrentObject.MoveError = False
                 Dim rect As Rectangle
                 rect = New Rectangle
@@ -869,9 +869,9 @@ Public Class VoucherDesign
                 End If
                 Cursor = Cursors.Hand
             Else
-                ' A pointer above or left of the layout marks the move as failed, and MouseUp then
-                ' leaves the field where it was. A later move back inside the layout clears the
-                ' flag.
+                ' A field that would snap above or left of the layout marks the move as failed, and
+                ' MouseUp then leaves the field where it was. A later move back inside the layout
+                ' clears the flag.
                 m_objCurrentObject.MoveError = True
             End If
         End If
