@@ -561,6 +561,30 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub ReportScrollKeyDownReachesTheLastLineUnderAHeading()
+            Using host As New Form(), rv = NewReport(host)
+                For i As Integer = 1 To 30
+                    Click(rv, KeyPoint(rv, "2"))
+                    H.Snap(rv).Dispose()
+                Next
+                Dim objLine = rv.GetLineType(30)
+                Assert.True(objLine.Y1 > 0 AndAlso objLine.Y2 <= rv.Height, "last line shown whole")
+                Using bmp = H.Snap(rv)
+                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the last line")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ReportPageKeyDownStartsAtTheFirstLineNotShownWhole()
+            Using host As New Form(), rv = NewReport(host)
+                Dim iWhole = Enumerable.Range(1, 30).TakeWhile(Function(i) rv.GetLineType(i).Y2 > 0 AndAlso rv.GetLineType(i).Y2 <= rv.Height).Count()
+                Click(rv, KeyPoint(rv, "4"))
+                Assert.Equal(1L + iWhole, TopRow(rv))
+            End Using
+        End Sub
+
         <Theory>
         <InlineData(False)>
         <InlineData(True)>

@@ -1351,8 +1351,8 @@ EndFunct:
                 End While
             End If
 
-            ' m_lLinesInView counts the heading rows plus the detail rows drawn, including the
-            ' last one that crosses the bottom edge. ScrollDOWN and PageDOWN clamp with it.
+            ' m_lLinesInView counts the detail rows drawn whole, or 1 when the first one already
+            ' crosses the bottom edge. ScrollDOWN and PageDOWN step and clamp with it.
             Me.m_lLinesInView = 0
             lPos = 0
 
@@ -1395,9 +1395,8 @@ EndFunct:
                         End If
                     Next
                     ' Heading rows are drawn above the detail rows on every paint and do not
-                    ' scroll. They also count toward m_lLinesInView.
+                    ' scroll, so they do not count toward m_lLinesInView.
                     lPos += lRowHeight
-                    Me.m_lLinesInView += 1
                     If lPos > Me.Height Then Exit For
 
                 Next
@@ -1574,7 +1573,7 @@ EndFunct:
                     Me.m_Lines(lPrintRowCntr).Y2 = lPos + Me.m_Lines(lPrintRowCntr).MaxRowHeight
 
                     lPos += Me.m_Lines(lPrintRowCntr).MaxRowHeight
-                    Me.m_lLinesInView += 1
+                    If lPos <= Me.Height OrElse Me.m_lLinesInView = 0 Then Me.m_lLinesInView += 1
                     If lPos > Me.Height Then Exit For
 
                 Next
