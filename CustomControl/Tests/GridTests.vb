@@ -654,6 +654,27 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ReportDragOnASingleLineKeepsItShown()
+            Using host As New Form(), rv = NewReport(host)
+                rv.ClearReport()
+                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, cFonts.DefaultFontName()))
+                rv.AddLine({"Total"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+                H.Mouse(rv, "OnMouseDown", 100, 200)
+                For y As Integer = 180 To 100 Step -20
+                    H.Input(rv, "OnMouseMove", New MouseEventArgs(MouseButtons.Left, 0, 100, y, 0))
+                Next
+                Assert.Equal(1L, TopRow(rv))
+                H.Mouse(rv, "OnMouseUp", 100, 100)
+                Pump(500)
+                Assert.Equal(1L, TopRow(rv))
+                Using bmp = H.Snap(rv)
+                    Dim objLine = rv.GetLineType(1)
+                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the line")
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ReportDrawsAnImageLine()
             Using host As New Form(), rv = NewReport(host), logo As New Bitmap(40, 20)
                 Using g = Graphics.FromImage(logo)

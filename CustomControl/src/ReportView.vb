@@ -1640,6 +1640,7 @@ EndFunct:
                     ' This limit differs from the key clamp, which uses m_lLinesInView. With 50
                     ' slots (rows 1 to 49) the top row can be 48.
                     If m_lStartRow > m_Lines.Length - 2 Then m_lStartRow = m_Lines.Length - 2
+                    If m_lStartRow < 1 Then m_lStartRow = 1
                 End If
             ElseIf iDif < 0 Then
                 m_objMouseScroll.m_eDirection = eDirection.eDown
@@ -1844,6 +1845,7 @@ SafeExit:
                     m_lStartRow += 1
                     If Not m_Lines Is Nothing Then
                         If m_lStartRow > m_Lines.Length - 2 Then m_lStartRow = m_Lines.Length - 2
+                        If m_lStartRow < 1 Then m_lStartRow = 1
                     End If
                 Case eDirection.eDown
                     m_lStartRow -= 1
