@@ -229,6 +229,17 @@ Namespace Tests
         End Sub
 
         <Theory>
+        <InlineData(120, 70)>
+        <InlineData(80, 100)>
+        Public Sub InSetupModePressingAnEdgeAndReleasingWithoutAMoveKeepsTheSize(x As Integer, y As Integer)
+            m_objPlan.ProgramMode = True
+            m_objPlan.Tap(x, y)
+            Assert.Equal(New Rectangle(40, 40, 80, 60), m_objFree.getRect)
+            Assert.Equal(120, m_objFree.m_X2)
+            Assert.Equal(100, m_objFree.m_Y2)
+        End Sub
+
+        <Theory>
         <InlineData(TablePlan.SizeOperation.eRight_Right, 80, 40, 40, 90, 60)>
         <InlineData(TablePlan.SizeOperation.eLeft_Left, 80, 30, 40, 90, 60)>
         <InlineData(TablePlan.SizeOperation.eTop_Up, 80, 40, 30, 80, 70)>

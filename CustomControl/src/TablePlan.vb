@@ -1966,6 +1966,12 @@ Partial Public Class TablePlan
                                             'Yup - Return master table insrtead
                                             objTable = objTempRec
                                         End If
+                                        ' A release without a move commits m_lTemp as it stands,
+                                        ' so it starts as the unchanged size for the right and
+                                        ' bottom edges and as no change for the left and top.
+                                        objTable.m_lTemp = 0
+                                        If m_MoveOperation = MoveOperation.eMoveRight Then objTable.m_lTemp = objTable.m_lWidth
+                                        If m_MoveOperation = MoveOperation.eMoveDown Then objTable.m_lTemp = objTable.m_lHeight
                                     End If
 
                                     ' No bill events are raised in setup mode.
