@@ -178,6 +178,22 @@ Namespace Tests
             Assert.False(m_objSeated.Hilight)
         End Sub
 
+        ''' <summary>Two seats across the seated table, laid out as zoomed seat records by a draw without a Graphics, and the plan zoomed.</summary>
+        Private Sub ZoomSeats()
+            m_objPlan.setSeats(m_objSeated, 2, 0)
+            GetType(TablePlan).GetMethod("DrawTable", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(m_objPlan, New Object() {m_objSeated, Nothing, 200, 40, 80, 60, 10})
+            m_objPlan.Mode = TablePlan.enumMode.eTableZoomed
+        End Sub
+
+        <Fact>
+        Public Sub InZoomedModeTappingASeatLightsItsTableOnly()
+            ZoomSeats()
+            ' The first seat pill sits above the table at x 215 to 225, y 30 to 40.
+            m_objPlan.Tap(220, 35)
+            Assert.True(m_objSeated.Hilight)
+            Assert.False(m_objFree.Hilight)
+        End Sub
+
         <Fact>
         Public Sub InMultiSelectModeTapsToggleTablesAndKeepTheOthers()
             m_objPlan.MultiSelectMode = True

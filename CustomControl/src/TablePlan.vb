@@ -2975,6 +2975,7 @@ Partial Public Class TablePlan
                 objDet.m_lWidth = rSeat.Width
                 objDet.m_lHeight = rSeat.Height
                 objDet.m_bIsSeat = True
+                objDet.m_lTableNo = objRec.m_lTableNo
                 objDet.m_TblType = TablePlanDetRec.TableType.eCircle
                 objDet.m_iSeatNo = i + 1
                 objDet.m_lLevelNo = m_iCurrentLevel
@@ -3126,6 +3127,7 @@ Partial Public Class TablePlan
                     objDet.m_lWidth = r2.Width
                     objDet.m_lHeight = r2.Height
                     objDet.m_bIsSeat = True
+                    objDet.m_lTableNo = objRec.m_lTableNo
                     objDet.m_TblType = TablePlanDetRec.TableType.eCircle
                     objDet.m_iSeatNo = iSeatNo
                     objDet.m_lLevelNo = m_iCurrentLevel
@@ -3153,6 +3155,7 @@ Partial Public Class TablePlan
                     objDet.m_lWidth = r2.Width
                     objDet.m_lHeight = r2.Height
                     objDet.m_bIsSeat = True
+                    objDet.m_lTableNo = objRec.m_lTableNo
                     objDet.m_TblType = TablePlanDetRec.TableType.eCircle
                     objDet.m_iSeatNo = iSeatNo
                     objDet.m_lLevelNo = m_iCurrentLevel
@@ -3197,6 +3200,7 @@ Partial Public Class TablePlan
                     objDet.m_lWidth = r2.Width
                     objDet.m_lHeight = r2.Height
                     objDet.m_bIsSeat = True
+                    objDet.m_lTableNo = objRec.m_lTableNo
                     objDet.m_TblType = TablePlanDetRec.TableType.eCircle
                     objDet.m_iSeatNo = iSeatNo
                     objDet.m_lLevelNo = m_iCurrentLevel
@@ -3223,6 +3227,7 @@ Partial Public Class TablePlan
                     objDet.m_lWidth = r2.Width
                     objDet.m_lHeight = r2.Height
                     objDet.m_bIsSeat = True
+                    objDet.m_lTableNo = objRec.m_lTableNo
                     objDet.m_TblType = TablePlanDetRec.TableType.eCircle
                     objDet.m_iSeatNo = iSeatNo
                     objDet.m_lLevelNo = m_iCurrentLevel
