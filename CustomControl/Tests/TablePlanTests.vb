@@ -195,6 +195,15 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub InZoomedModeTappingASeatRaisesNoTableChanged()
+            ZoomSeats()
+            Dim objChanged As TablePlanDetRec = Nothing
+            AddHandler m_objPlan.TableChanged, Sub(s, e) objChanged = e.Table
+            m_objPlan.Tap(220, 35)
+            Assert.Null(objChanged)
+        End Sub
+
+        <Fact>
         Public Sub InMultiSelectModeTapsToggleTablesAndKeepTheOthers()
             m_objPlan.MultiSelectMode = True
             m_objPlan.Tap(60, 60)

@@ -1625,7 +1625,8 @@ Partial Public Class TablePlan
     End Sub
     ''' <summary>
     ''' This follows the same hit test and master resolution as MouseDown, but it also sets
-    ''' m_Drawing, so the following MouseUp raises TableChanged for this table as well.
+    ''' m_Drawing, so the following MouseUp raises TableChanged for this table as well (for a
+    ''' table, not for a zoomed seat).
     ''' </summary>
     Private Sub TablePlan_MouseDoubleClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDoubleClick
         Dim bFound As Boolean
@@ -1754,7 +1755,7 @@ Partial Public Class TablePlan
                     End If
                 End If
                 ' m_Drawing set here is what makes the next MouseUp commit the operation and raise
-                ' TableChanged.
+                ' TableChanged for a table of the plan.
                 m_Drawing = True
                 m_lStartX = e.X
                 m_lStartY = e.Y
@@ -2320,7 +2321,8 @@ Partial Public Class TablePlan
         Cursor = Cursors.Default
         If m_Drawing Then
             m_Drawing = False
-            If m_lCurrentIndex >= 1 Then
+            ' In zoomed mode the index is a seat's place among the zoomed seats, not a table's.
+            If m_lCurrentIndex >= 1 And m_eMode = enumMode.eTablePlan Then
                 Try
                     objRec = m_CollTables.Item(m_lCurrentIndex)
                 Catch exp As Exception
