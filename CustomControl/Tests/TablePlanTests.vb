@@ -596,5 +596,16 @@ Namespace Tests
                 Assert.Equal(Color.Black.ToArgb(), bmp.GetPixel(450, RowY(m_objKey, 3)).ToArgb())
             End Using
         End Sub
+
+        <Fact>
+        Public Sub AToggleColumnSetRightOfAnEarlierOneIsAddedToIt()
+            MakeList()
+            m_objKey.SetToggleCol(1, "Y", "N")
+            m_objKey.SetToggleCol(3, "Y", "N")
+            m_objKey.SelectedIndex = 5
+            Using bmp As Bitmap = Snapshot(m_objKey)
+                Assert.Equal("W", Hue(bmp.GetPixel(450, RowY(m_objKey, 5))))
+            End Using
+        End Sub
     End Class
 End Namespace

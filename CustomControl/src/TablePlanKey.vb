@@ -891,7 +891,7 @@ Public Class TablePlanKey
     Public Sub SetToggleCol(ByVal iColNo As Integer, ByVal szToggleOn As String, ByVal szToggleOff As String)
         Dim iRow As Long
         Dim iCol As Integer = iColNo - 1
-        If m_arrCols(0).bToggleCol Is Nothing Then ReDim Preserve m_arrCols(0).bToggleCol(iCol)
+        If m_arrCols(0).bToggleCol Is Nothing OrElse m_arrCols(0).bToggleCol.Length <= iCol Then ReDim Preserve m_arrCols(0).bToggleCol(iCol)
         m_arrCols(iRow).bToggleCol(iCol) = True
         m_szToggleOn = szToggleOn
         m_szToggleOff = szToggleOff
