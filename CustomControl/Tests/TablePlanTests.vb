@@ -507,6 +507,17 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ALegendKeyTooCloseToTheHeaderTextColourGetsAContrastingText()
+            MakeKey()
+            m_objKey.Status_InUseColour = Color.FromArgb(64, 64, 64)
+            Dim objKey As CustomJournalKey = Nothing
+            AddHandler m_objKey.OnButton, Sub(s, e) objKey = e.ButtonItem
+            m_objKey.Tap(525, 100)
+            Assert.Equal("In Use", objKey.szKeyText)
+            Assert.True(Math.Abs(objKey.objTextColour.R - 64) > 100, objKey.objTextColour.ToString())
+        End Sub
+
+        <Fact>
         Public Sub TappingARowOfTheListSelectsItAndRaisesItemClicked()
             MakeList()
             Dim arrClicked As New List(Of RoundedListview.RoundedListViewItem)

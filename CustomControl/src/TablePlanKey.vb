@@ -1211,18 +1211,19 @@ Public Class TablePlanKey
 
         ' The foreground is kept unless all three channels differ from the background by less than
         ' 100. Black text on Color.Green (0,128,0) differs by 128 in green, so it is kept. When
-        ' the test fails, the result is built from the background channels.
+        ' the test fails, the result is built from the background channels, each moved half way
+        ' round (128 added, wrapped at 255), so every channel then differs by about 128.
         If iRedTest < iBump And iGreenTest < iBump And iBlueTest < iBump Then
             'contrast to low we need to alter something!
-            iRedTest = objBackCol.R + 255
+            iRedTest = objBackCol.R + 128
             Do Until iRedTest < 255
                 iRedTest = iRedTest - 255
             Loop
-            iGreenTest = objBackCol.G + 255
+            iGreenTest = objBackCol.G + 128
             Do Until iGreenTest < 255
                 iGreenTest = iGreenTest - 255
             Loop
-            iBlueTest = objBackCol.B + 255
+            iBlueTest = objBackCol.B + 128
             Do Until iBlueTest < 255
                 iBlueTest = iBlueTest - 255
             Loop
