@@ -254,6 +254,20 @@ Namespace Tests
         End Sub
 
         <Theory>
+        <InlineData(40, 70, 125, 70, 30, 70, 30, 40, 90, 60)>
+        <InlineData(80, 40, 80, 105, 80, 30, 40, 30, 80, 70)>
+        Public Sub InSetupModeDraggingTheLeftOrTopEdgePastTheOtherAndBackSizesFromTheOtherEdge(x As Integer, y As Integer, iPastX As Integer, iPastY As Integer, iBackX As Integer, iBackY As Integer, iX As Integer, iY As Integer, iWidth As Integer, iHeight As Integer)
+            m_objPlan.ProgramMode = True
+            m_objPlan.Press(x, y)
+            m_objPlan.Drag(iPastX, iPastY)
+            m_objPlan.Drag(iBackX, iBackY)
+            m_objPlan.Release(iBackX, iBackY)
+            Assert.Equal(New Rectangle(iX, iY, iWidth, iHeight), m_objFree.getRect)
+            Assert.Equal(120, m_objFree.m_X2)
+            Assert.Equal(100, m_objFree.m_Y2)
+        End Sub
+
+        <Theory>
         <InlineData(120, 70)>
         <InlineData(80, 100)>
         Public Sub InSetupModePressingAnEdgeAndReleasingWithoutAMoveKeepsTheSize(x As Integer, y As Integer)

@@ -2169,9 +2169,9 @@ Partial Public Class TablePlan
                 Return
             End If
 
-            ' While m_Drawing is set, nothing is written back to the record except the
-            ' minimum-size cases below. The pending change lives in m_X1, m_Y1 and m_lTemp, and is
-            ' drawn straight onto the screen Graphics over the snapshot. MouseUp commits it.
+            ' While m_Drawing is set, nothing is written back to the record but m_lTemp. The
+            ' pending change lives in m_X1, m_Y1 and m_lTemp, and is drawn straight onto the
+            ' screen Graphics over the snapshot. MouseUp commits it.
             Dim iXDiff As Integer = e.X - m_lStartX
             Dim iYDiff As Integer = e.Y - m_lStartY
             If m_CollTables Is Nothing = False Then
@@ -2215,14 +2215,13 @@ Partial Public Class TablePlan
                     SnapToGrid(m_X1, m_Y1)
                     iDiff = objRec.m_X1 - m_X1
                     objRec.m_lTemp = iDiff
-                    ' Shrinking below one grid step is refused. Unlike the normal path, the
-                    ' record's width is set to one step here at once, and m_lTemp 0 makes MouseUp
-                    ' keep it.
+                    ' Shrinking below one grid step is refused: m_lTemp then makes MouseUp give a
+                    ' width of one step against the right edge, and the record stays as it was, so
+                    ' a later move still measures from it.
                     If objRec.m_lWidth + iDiff < GridSpacing Then
                         Console.WriteLine("ALERT " & iDiff)
-                        objRec.m_lTemp = 0
+                        objRec.m_lTemp = GridSpacing - objRec.m_lWidth
                         m_X1 = objRec.m_X2 - GridSpacing
-                        objRec.m_lWidth = GridSpacing
                         Windows.Forms.Cursor.Current = Cursors.No
                         Exit Sub
                     End If
@@ -2291,11 +2290,10 @@ Partial Public Class TablePlan
                     SnapToGrid(m_X1, m_Y1)
                     iDiff = objRec.m_Y1 - m_Y1
                     objRec.m_lTemp = iDiff
-                    ' The height is forced to one grid step at once, as in the left-edge case, and
-                    ' m_lTemp 0 keeps it at MouseUp.
+                    ' As in the left-edge case, m_lTemp then makes MouseUp give a height of one
+                    ' grid step against the bottom edge, and the record stays as it was.
                     If objRec.m_lHeight + iDiff < GridSpacing Then
-                        objRec.m_lTemp = 0
-                        objRec.m_lHeight = GridSpacing
+                        objRec.m_lTemp = GridSpacing - objRec.m_lHeight
                         Windows.Forms.Cursor.Current = Cursors.No
                         m_Y1 = objRec.m_Y2 - GridSpacing
                         Exit Sub
