@@ -810,6 +810,26 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub UpDownDropDownStartsAtTheFirstRowWhenTheCurrentItemCannotBeTheTop()
+            Using f As New Form() With {.ClientSize = New Size(400, 600)}, u As New UpDownEx() With {.Size = New Size(120, 40), .BeepDisabled = True, .ButtonPosition = UpDownEx.eButtonPos.eDropDown}
+                f.Controls.Add(u)
+                f.Show()
+                u.InitRange(1, 5, 3)  ' fewer items than the ten rows
+                Tap(u, 100, 20)
+                Paint(u).Dispose()
+                Tap(u, 40, 100)       ' the second row
+                Assert.Equal(2L, u.Value)
+                Tap(u, 100, 20)       ' closes
+                u.ClearItem()
+                u.InitRange(1, 20)    ' a long list with no current item
+                Tap(u, 100, 20)
+                Paint(u).Dispose()
+                Tap(u, 40, 60)        ' the first row
+                Assert.Equal(1L, u.Value)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UpDownDropDownFitsInsideItsParent()
             Using f As New Form() With {.ClientSize = New Size(400, 300)}, u As New UpDownEx() With {.Bounds = New Rectangle(0, 60, 120, 40), .BeepDisabled = True, .ButtonPosition = UpDownEx.eButtonPos.eDropDown}
                 f.Controls.Add(u)

@@ -930,12 +930,13 @@ Public Class UpDownEx
                     Next
 
                     If bCurrentFound = False Then
-                        m_iTopListIndex = m_iCurrentArrayPos
+                        ' With no current item (-1) the list starts at its first row.
+                        m_iTopListIndex = Math.Max(0, m_iCurrentArrayPos)
                         ' Keeps the list from scrolling past its end. For example, with 20 items,
                         ' 10 rows and current item 15, 15 is more than 10, so the top index
-                        ' becomes 11.
+                        ' becomes 11. A list shorter than that starts at 0.
                         If m_iTopListIndex > m_arrText.Count - MaxDropItems Then
-                            m_iTopListIndex = m_arrText.Count - MaxDropItems + 1
+                            m_iTopListIndex = Math.Max(0, m_arrText.Count - MaxDropItems + 1)
                         End If
                     End If
 
