@@ -263,6 +263,25 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub ComboWithNoSelectionOpensALongListAtItsFirstRow()
+            Using f As New Form() With {.ClientSize = New Size(400, 400)}, c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True, .SingleClickSelection = True}
+                f.Controls.Add(c)
+                f.Show()
+                c.AddCol(1, 200)
+                c.ClearItem()
+                For i As Integer = 1 To 15     ' more than the ten rows
+                    Dim objItem As New ComboBoxExItem()
+                    objItem(1) = "Item " & i
+                    c.Items.Add(objItem)
+                Next
+                c.Click(10, 10)                   ' opens the list
+                Assert.True(c.Height > 30, "dropped down")
+                c.Click(10, 30 + 2 + 10)          ' the first row
+                Assert.Equal(0, c.SelectedIndex)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ComboShowsTheItemPickedWithTheWheel()
             Using f As New Form() With {.StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0), .ClientSize = New Size(400, 100)}, c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True}
                 f.Controls.Add(c)

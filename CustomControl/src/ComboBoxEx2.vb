@@ -1399,7 +1399,8 @@ Partial Public Class ComboBoxEx2
                     If bSelectionVisible = False Then
                         ' Scrolls so the selection is the first visible row, clamped near the end.
                         ' Example: 30 items, 10 rows and selection 25 give a top index of 21.
-                        Me.m_iTopListIndex = m_iCurrentArrayPos
+                        ' With no selection (-1) the list starts at its first row.
+                        Me.m_iTopListIndex = Math.Max(0, m_iCurrentArrayPos)
                         If m_arrItems.Count <= m_iMaxDropItems Then
                             m_bAllDropDownsShown = True
                             Me.m_iTopListIndex = 0
