@@ -153,6 +153,15 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub WindowsXPDrawsABodyUnderTheMouse()
+            Using n = DrawKey(fsButton.Themes.WindowsXP, Theme.States.Normal), o = DrawKey(fsButton.Themes.WindowsXP, Theme.States.MouseOver)
+                ' Not the dark blue base alone: a light face, unlike the normal body.
+                Assert.True(o.GetPixel(50, 30).GetBrightness() > 0.5, o.GetPixel(50, 30).ToString())
+                Assert.False(Same(n.GetPixel(50, 30), o.GetPixel(50, 30)), "differs from normal")
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LiquidChromeRimIsMixedFromTheThemeColour()
             ' Drawn on a fresh theme object, so the colour of this very call must reach the rim.
             Using bmp = DrawKey(fsButton.Themes.LiquidChromeXP, Theme.States.Normal)

@@ -165,6 +165,8 @@ Public Class WindowsXP
                 DrawButtonBody(e)
             ElseIf state = States.Focused Then
                 DrawFocusButtonBody(e)
+            ElseIf state = States.MouseOver Then
+                DrawOverButtonBody(e)
             ElseIf state = States.MouseDown Then
                 DrawDownButtonBody(e)
                 ' The outline is drawn after the pressed body, so it sits on top of it. The
