@@ -162,6 +162,18 @@ Namespace Tests
         End Sub
 
         <Fact>
+        Public Sub WindowsXPHoverBodyStaysInsideAButtonAwayFromTheOrigin()
+            Using bmp As New Bitmap(140, 100), g = Graphics.FromImage(bmp), f As New Font(FontFamily.GenericSansSerif, 10)
+                g.Clear(Back)
+                Theme.cUtils.DrawButton(g, "", "", "", fsButton.Themes.WindowsXP, 20, 20, 100, 60, Theme.States.MouseOver, Color.SteelBlue, Color.Black, False,
+                                        Theme.ImagePosition.CentreNoSizing, Nothing, False, f, False, Theme.TextAlignment.Centre, Nothing, Nothing)
+                Using bmpAbove = bmp.Clone(New Rectangle(0, 0, 140, 20), bmp.PixelFormat)
+                    Assert.Equal(0, CountOther(bmpAbove, Back)) ' nothing above the button
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LiquidChromeRimIsMixedFromTheThemeColour()
             ' Drawn on a fresh theme object, so the colour of this very call must reach the rim.
             Using bmp = DrawKey(fsButton.Themes.LiquidChromeXP, Theme.States.Normal)

@@ -104,16 +104,16 @@ Public Class WindowsXP
         Dim cFill1, cFill2, cFill3 As Color
         cFill1 = Color.FromArgb(255, 218, 140)
         cFill2 = Color.FromArgb(255, 184, 52)
-        gr = New LinearGradientBrush(New Point(0, 1), New Point(0, My.Height - 1), cFill1, cFill2)
+        gr = New LinearGradientBrush(New Point(My.Left, My.Top + 1), New Point(My.Left, My.Top + My.Height - 1), cFill1, cFill2)
         gr.GammaCorrection = True
         FillRoundedRectangle(gr, 1, New Rectangle(My.Left + 1, My.Top + 1, My.Width - 2, My.Height - 2), e)
-        e.DrawLine(StartLeft, My.Left + 2, My.Top + 1, My.Width - 3, 1)
-        e.DrawLine(StartRight, My.Left + 2, My.Height - 2, My.Width - 3, My.Height - 2)
+        e.DrawLine(StartLeft, My.Left + 2, My.Top + 1, My.Left + My.Width - 3, My.Top + 1)
+        e.DrawLine(StartRight, My.Left + 2, My.Top + My.Height - 2, My.Left + My.Width - 3, My.Top + My.Height - 2)
         cFill1 = Color.FromArgb(255, 255, 255)
         cFill2 = Color.FromArgb(244, 242, 232)
         cFill3 = Color.FromArgb(220, 215, 203)
         gr.Dispose()
-        gr = New LinearGradientBrush(New Point(0, 1), New Point(0, My.Height - 1), cFill1, cFill3)
+        gr = New LinearGradientBrush(New Point(My.Left, My.Top + 1), New Point(My.Left, My.Top + My.Height - 1), cFill1, cFill3)
         cblend.Colors = {cFill1, cFill2, cFill3}
         cblend.Positions = {0.0F, (My.Height - 5) / My.Height, 1.0F}
         gr.InterpolationColors = cblend
