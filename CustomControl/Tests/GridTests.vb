@@ -508,6 +508,12 @@ Namespace Tests
             Return H.Field(Of Long)(rv, "m_lStartRow")
         End Function
 
+        ''' <summary>Dark pixels in the first 200 pixels of line iLine's band as last drawn.</summary>
+        Private Shared Function LineInk(rv As ReportView, bmp As Bitmap, iLine As Integer) As Integer
+            Dim objLine = rv.GetLineType(iLine)
+            Return H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1))
+        End Function
+
         <Fact>
         Public Sub ReportShowsItsHeadingAndLinesInTheirColumns()
             Using host As New Form(), rv = NewReport(host)
@@ -555,8 +561,7 @@ Namespace Tests
                 H.Snap(rv).Dispose()
                 Click(rv, KeyPoint(rv, "2"))
                 Using bmp = H.Snap(rv)
-                    Dim objLine = rv.GetLineType(1)
-                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the line")
+                    Assert.True(LineInk(rv, bmp, 1) > 10, "the line")
                 End Using
             End Using
         End Sub
@@ -571,7 +576,7 @@ Namespace Tests
                 Dim objLine = rv.GetLineType(30)
                 Assert.True(objLine.Y1 > 0 AndAlso objLine.Y2 <= rv.Height, "last line shown whole")
                 Using bmp = H.Snap(rv)
-                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the last line")
+                    Assert.True(LineInk(rv, bmp, 30) > 10, "the last line")
                 End Using
             End Using
         End Sub
@@ -668,8 +673,7 @@ Namespace Tests
                 Pump(500)
                 Assert.Equal(1L, TopRow(rv))
                 Using bmp = H.Snap(rv)
-                    Dim objLine = rv.GetLineType(1)
-                    Assert.True(H.Dark(bmp, New Rectangle(0, objLine.Y1, 200, objLine.Y2 - objLine.Y1)) > 10, "the line")
+                    Assert.True(LineInk(rv, bmp, 1) > 10, "the line")
                 End Using
             End Using
         End Sub
