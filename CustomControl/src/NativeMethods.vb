@@ -556,7 +556,7 @@ Namespace CustomControl
 
         'Sound
         <DllImport("kernel32.dll", EntryPoint:="GetShortPathNameW", CharSet:=CharSet.Unicode)> _
-        Friend Shared Function GetShortPathName(ByVal lpszLongPath As String, ByVal lpszShortPath As String, ByVal lBuffer As Long) As Long
+        Friend Shared Function GetShortPathName(ByVal lpszLongPath As String, ByVal lpszShortPath As StringBuilder, ByVal lBuffer As Integer) As Integer
         End Function
         Friend Declare Function MsgWaitForMultipleObjects Lib "User32" (ByVal nCount As Integer, ByVal pHandles As IntPtr, ByVal bWaitAll As Integer, ByVal dwMilliseconds As Integer, ByVal dwWakeMask As Integer) As Integer
         ''' <summary>

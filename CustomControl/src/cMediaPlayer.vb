@@ -68,10 +68,10 @@ Public Class cMediaPlayer
 
     ''' <summary>MCI commands take the short (8.3) name, which has no spaces; the long name is kept if there is none.</summary>
     Private Function GetShortName(ByVal szFile As String) As String
-        Dim szShort As String = New String(Chr(0), MAX_PATH)
-        Dim lLength As Long = NativeMethods.GetShortPathName(szFile, szShort, MAX_PATH)
+        Dim sbShort As New StringBuilder(MAX_PATH)
+        Dim lLength As Integer = NativeMethods.GetShortPathName(szFile, sbShort, MAX_PATH)
         If lLength > 0 AndAlso lLength < MAX_PATH Then
-            Return szShort.Substring(0, CInt(lLength))
+            Return sbShort.ToString()
         End If
         Return szFile
     End Function
