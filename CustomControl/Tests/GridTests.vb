@@ -724,5 +724,23 @@ Namespace Tests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub ReportFullWidthUnderlineLeavesTheColumnsOfLaterLinesShown()
+            Using host As New Form(), rv = NewReport(host)
+                rv.ClearReport()
+                Dim szFont = cFonts.DefaultFontName()
+                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
+                rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
+                rv.AddLine({"Total", "9.00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+                rv.AddUnderLine(Nothing, szFont, 14, FontStyle.Bold, True)
+                rv.autoCalcWidths()
+                Dim lRow = rv.AddLine({"Tax", "1.00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
+                Using bmp = H.Snap(rv)
+                    Dim objLine = rv.GetLineType(CInt(lRow))
+                    Assert.True(H.Dark(bmp, New Rectangle(300, objLine.Y1, 50, objLine.Y2 - objLine.Y1)) > 5, "second column of the later line")
+                End Using
+            End Using
+        End Sub
+
     End Class
 End Namespace

@@ -437,10 +437,18 @@ Public Class ReportView : Inherits Control
                 Dim objCol As ReportViewCol
 
                 Do While lCntr <= lUB
-                    objCol = Me.m_Colls(lCntr)
+                    ' A copy of the m_Colls entry, as AddLine takes, so the font set below and
+                    ' the widths autoCalcWidths gives this line stay off the column definition.
+                    objCol = New ReportViewCol(DefaultTextColor)
+                    If Me.m_Colls(lCntr) IsNot Nothing Then
+                        objCol.StringAlignment = Me.m_Colls(lCntr).StringAlignment
+                        objCol.Font = Me.m_Colls(lCntr).Font
+                        objCol.FontColour = Me.m_Colls(lCntr).FontColour
+                        objCol.StringFormat = Me.m_Colls(lCntr).StringFormat
+                        objCol.Left = Me.m_Colls(lCntr).Left
+                        objCol.Width = Me.m_Colls(lCntr).Width
+                    End If
                     Me.m_Lines(lNewRow).ColData(lCntr)
-                    ' This assigns the m_Colls entry itself, not a copy, so the font set below
-                    ' also applies to that column definition.
                     Me.m_Lines(lNewRow).ColData(lCntr).CollInfo = objCol
 
                     If szFont IsNot Nothing Then
