@@ -240,12 +240,13 @@ Namespace Tests
         End Sub
 
         <Theory>
-        <InlineData(143, 100)>
-        <InlineData(45, 10)>
-        Public Sub InSetupModeDraggingTheRightEdgeSizesTheTableToTheGridButNotBelowOneStep(iToX As Integer, iWidth As Integer)
+        <InlineData(120, 143, 100)>
+        <InlineData(120, 45, 10)>
+        <InlineData(123, 143, 100)>
+        Public Sub InSetupModeDraggingTheRightEdgeSizesTheTableToTheGridButNotBelowOneStep(iFromX As Integer, iToX As Integer, iWidth As Integer)
             m_objPlan.ProgramMode = True
-            m_objPlan.Hover(122, 70)
-            m_objPlan.Press(120, 70)
+            m_objPlan.Hover(iFromX, 70)
+            m_objPlan.Press(iFromX, 70)
             m_objPlan.Drag(iToX, 70)
             m_objPlan.Release(iToX, 70)
             Assert.Equal(iWidth, m_objFree.m_lWidth)
@@ -265,6 +266,24 @@ Namespace Tests
             Assert.Equal(New Rectangle(iX, iY, iWidth, iHeight), m_objFree.getRect)
             Assert.Equal(120, m_objFree.m_X2)
             Assert.Equal(100, m_objFree.m_Y2)
+        End Sub
+
+        <Fact>
+        Public Sub InSetupModeATablePulledBackInsideIsHitWhereItIsDrawn()
+            Dim objEdge = AddTable(1, 3, 350, 200)
+            m_objPlan.ProgramMode = True
+            m_objPlan.Width = 401
+            Assert.Equal(New Rectangle(320, 200, 80, 60), objEdge.getRect)
+            Assert.Equal(400, objEdge.m_X2)
+            Assert.Equal(260, objEdge.m_Y2)
+        End Sub
+
+        <Fact>
+        Public Sub SetDisabledChangesTheTableOnTheLevelAskedFor()
+            Dim objUpstairs = AddTable(2, 1, 40, 40)
+            m_objPlan.SetDisabled(2, 1, True, True)
+            Assert.True(objUpstairs.m_bTableDisabled)
+            Assert.False(m_objFree.m_bTableDisabled)
         End Sub
 
         <Theory>

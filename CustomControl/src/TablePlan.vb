@@ -1923,7 +1923,11 @@ Partial Public Class TablePlan
                         End Try
                         If objTable Is Nothing = False Then
                             If objTable.m_lLevelNo = m_iCurrentLevel Then
-                                If e.X >= objTable.m_X1 And e.X <= objTable.m_X2 And y >= objTable.m_Y1 And y <= objTable.m_Y2 Then
+                                ' In setup mode the 4 px grips beside the left and right edges,
+                                ' where MouseMove shows the resize cursor, count as the table.
+                                Dim iGrip As Integer = 0
+                                If m_bProgramMode And y > objTable.m_Y1 And y < objTable.m_Y2 Then iGrip = 4
+                                If e.X >= objTable.m_X1 - iGrip And e.X <= objTable.m_X2 + iGrip And y >= objTable.m_Y1 And y <= objTable.m_Y2 Then
                                     Dim bValid As Integer = 1
                                     bFound = True
                                     If bValid Then
@@ -3396,7 +3400,7 @@ Partial Public Class TablePlan
     End Property
 
     ''' <summary>
-    ''' Searches the current level only and stops at the first table with that number.
+    ''' Searches level lLevelNo and stops at the first table with that number.
     ''' </summary>
     Public Sub SetDisabled(ByVal lLevelNo As Long, ByVal lTableNo As Long, ByVal bDisabled As Boolean, ByVal bInvalidate As Boolean)
         Dim objTable As TablePlanDetRec
@@ -3404,7 +3408,7 @@ Partial Public Class TablePlan
             Try
                 For Each objTable In m_CollTables
                     If objTable Is Nothing = False Then
-                        If objTable.m_lLevelNo = Me.m_iCurrentLevel Then
+                        If objTable.m_lLevelNo = lLevelNo Then
                             If objTable.m_lTableNo = lTableNo Then
                                 SetDisabled(objTable, bDisabled, bInvalidate)
                                 Exit For
@@ -3513,9 +3517,12 @@ Partial Public Class TablePlan
                                 objTable.m_Y1 = 1
                             End If
                             ' The table is pulled back inside with a 1 px margin. With width 800
-                            ' and a table 100 wide at X1 750, X1 becomes 699.
+                            ' and a table 100 wide at X1 750, X1 becomes 699. X2 and Y2 follow,
+                            ' so the hit tests match the drawing.
                             If objTable.m_X1 + objTable.m_lWidth > Width Then objTable.m_X1 = Width - objTable.m_lWidth - 1
                             If objTable.m_Y1 + objTable.m_lHeight > Height Then objTable.m_Y1 = Height - objTable.m_lHeight - 1
+                            objTable.m_X2 = objTable.m_X1 + objTable.m_lWidth
+                            objTable.m_Y2 = objTable.m_Y1 + objTable.m_lHeight
                         End If
                     End If
                 Next
