@@ -258,18 +258,25 @@ Namespace Tests
             End Sub
         End Class
 
+        ''' <summary>A 300 x 30 combo shown in f, one column, iItems items "Item n" with ItemData n * 10.</summary>
+        Private Shared Function NewCombo(f As Form, iItems As Integer) As TestCombo
+            f.ClientSize = New Size(400, 400)
+            Dim c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True, .SingleClickSelection = True}
+            f.Controls.Add(c)
+            f.Show()
+            c.AddCol(1, 200)
+            For i As Integer = 1 To iItems
+                Dim objItem As New ComboBoxExItem()
+                objItem(1) = "Item " & i
+                objItem.ItemData = i * 10
+                c.Items.Add(objItem)
+            Next
+            Return c
+        End Function
+
         <Fact>
         Public Sub ComboSelectsTheItemClickedInItsList()
-            Using f As New Form() With {.ClientSize = New Size(400, 400)}, c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True, .SingleClickSelection = True}
-                f.Controls.Add(c)
-                f.Show()
-                c.AddCol(1, 200)
-                For i As Integer = 1 To 3
-                    Dim objItem As New ComboBoxExItem()
-                    objItem(1) = "Item " & i
-                    objItem.ItemData = i * 10
-                    c.Items.Add(objItem)
-                Next
+            Using f As New Form(), c = NewCombo(f, 3)
                 Dim iChanged As Integer = 0
                 AddHandler c.SelectedIndexChanged, Sub() iChanged += 1
                 c.Click(10, 10)                   ' opens the list
@@ -285,16 +292,8 @@ Namespace Tests
 
         <Fact>
         Public Sub ComboWithNoSelectionOpensALongListAtItsFirstRow()
-            Using f As New Form() With {.ClientSize = New Size(400, 400)}, c As New TestCombo() With {.Bounds = New Rectangle(0, 0, 300, 30), .BeepDisabled = True, .SingleClickSelection = True}
-                f.Controls.Add(c)
-                f.Show()
-                c.AddCol(1, 200)
-                c.ClearItem()
-                For i As Integer = 1 To 15     ' more than the ten rows
-                    Dim objItem As New ComboBoxExItem()
-                    objItem(1) = "Item " & i
-                    c.Items.Add(objItem)
-                Next
+            Using f As New Form(), c = NewCombo(f, 15)     ' more than the ten rows
+                c.SelectedIndex = -1
                 c.Click(10, 10)                   ' opens the list
                 Assert.True(c.Height > 30, "dropped down")
                 c.Click(10, 30 + 2 + 10)          ' the first row

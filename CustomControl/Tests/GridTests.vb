@@ -493,16 +493,21 @@ Namespace Tests
             Dim rv As New ReportView() With {.Bounds = New Rectangle(0, 0, 400, 240), .BackColor = Color.White, .BeepDisabled = True}
             host.Controls.Add(rv)
             host.Show()
-            Dim szFont = cFonts.DefaultFontName()
-            rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
-            rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
-            rv.AddHeading("Sales", szFont)
+            TwoColumns(rv)
+            rv.AddHeading("Sales", cFonts.DefaultFontName())
             For i As Integer = 1 To 30
                 rv.AddLine({"Item " & i, i & ".00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
             Next
             H.Snap(rv).Dispose()
             Return rv
         End Function
+
+        ''' <summary>Column 1 at 0, 200 wide, left-aligned; column 2 at 200, 150 wide, right-aligned.</summary>
+        Private Shared Sub TwoColumns(rv As ReportView)
+            Dim szFont = cFonts.DefaultFontName()
+            rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
+            rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
+        End Sub
 
         Private Shared Function TopRow(rv As ReportView) As Long
             Return H.Field(Of Long)(rv, "m_lStartRow")
@@ -710,9 +715,8 @@ Namespace Tests
         Public Sub ReportUnderlinesTheColumnsAskedFor()
             Using host As New Form(), rv = NewReport(host)
                 rv.ClearReport()
+                TwoColumns(rv)
                 Dim szFont = cFonts.DefaultFontName()
-                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
-                rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
                 rv.AddLine({"Total", "9.00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
                 rv.AddUnderLine({False, True}, szFont, 10, FontStyle.Regular, True)
                 Using bmp = H.Snap(rv)
@@ -728,9 +732,8 @@ Namespace Tests
         Public Sub ReportFullWidthUnderlineLeavesTheColumnsOfLaterLinesShown()
             Using host As New Form(), rv = NewReport(host)
                 rv.ClearReport()
+                TwoColumns(rv)
                 Dim szFont = cFonts.DefaultFontName()
-                rv.ColInfo(1, New ReportViewCol(0, 200, StringAlignment.Near, 10, szFont))
-                rv.ColInfo(2, New ReportViewCol(200, 150, StringAlignment.Far, 10, szFont))
                 rv.AddLine({"Total", "9.00"}, ReportViewLine.enumPrinterLineTypes.eStdReportDetail)
                 rv.AddUnderLine(Nothing, szFont, 14, FontStyle.Bold, True)
                 rv.autoCalcWidths()
